@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Friend MustInherit Class CacheBase(Of type As IEquatable(Of type))
+Friend MustInherit Class CacheBase(Of type)
     Implements IDisposable
     Private lists As SortedArrayMap(Of String, UInt64), loading As SortedFastList(Of String)
     Private changesP As SortedArrayMap(Of String, CacheBase(Of type).Slot)
@@ -46,7 +46,7 @@ Friend MustInherit Class CacheBase(Of type As IEquatable(Of type))
             SyncLock lists
                 _entries.Clear() : lists.Clear() : savedLength = 0
                 changesP = Nothing : changesIDS = Nothing
-                ShellFileOps.Delete(AppPaths.F5 & FileBaseName & ".dat", True, False)
+                ShellFileOps.Delete(NameHelper.F5 & FileBaseName & ".dat", True, False)
             End SyncLock
         End SyncLock
     End Sub
@@ -56,7 +56,7 @@ Friend MustInherit Class CacheBase(Of type As IEquatable(Of type))
         Dim ids As New SortedArrayMap(Of String, UInt64)(GraphicsResources.OrdinalStringSorter, b)
         Dim AI As IO.Stream = Nothing, opened As Boolean
         Try
-            AI = FileHelper.tw(AppPaths.F5 & FileBaseName & ".dat") : opened = True
+            AI = FileHelper.tw(NameHelper.F5 & FileBaseName & ".dat") : opened = True
         Catch ex As Exception
             If Not API.eR(ex) Then Throw
         End Try
@@ -82,7 +82,7 @@ Friend MustInherit Class CacheBase(Of type As IEquatable(Of type))
                 Try
                     If Monitor.TryEnter(lists, t) Then
                         Try
-                            Dim ga As New FileIO.MemoryBuffer(1048576L)
+                            Dim ga As New FileHelper.MemoryBuffer(1048576L)
                             Try
                                 Dim g As New BinaryDataWriter(ga), full As Boolean = (savedLength = 0)
                                 If Not full Then
@@ -92,14 +92,14 @@ Friend MustInherit Class CacheBase(Of type As IEquatable(Of type))
                                         changesIDS = Nothing : changesP = Nothing
                                     End Try
                                     Try
-                                        FileHelper.KW(AppPaths.F5 & FileBaseName & ".dat", savedLength, ga) : savedLength += ga.Length
+                                        FileHelper.KW(NameHelper.F5 & FileBaseName & ".dat", savedLength, ga) : savedLength += ga.Length
                                     Catch
                                         savedLength = 0 : ga.SetLength(0) : full = True
                                     End Try
                                 End If
                                 If full Then
                                     save(g, _entries, lists)
-                                    FileHelper.KW(AppPaths.F5 & FileBaseName & ".dat", ga)
+                                    FileHelper.KW(NameHelper.F5 & FileBaseName & ".dat", ga)
                                     savedLength = ga.Length
                                 End If
                             Finally
@@ -195,7 +195,8 @@ Friend MustInherit Class CacheBase(Of type As IEquatable(Of type))
             If TryLoadValue(key, zt) Then
                 Dim now As UInt64 = API.gT()
                 If now > s Then s = now
-                If x >= 0 AndAlso zt.Equals(z.t) Then
+                ' The default comparer uses IEquatable where the type has it (the shell cache holds Object).
+                If x >= 0 AndAlso EqualityComparer(Of type).Default.Equals(zt, z.t) Then
                     result = 2
                 Else
                     z._created = s : z.t = zt : result = 1

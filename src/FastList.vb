@@ -65,7 +65,7 @@ Partial Friend Class FastList(Of T) : Implements IValueCollection(Of T), IItemSe
     ''' <summary>
     ''' Pops last item or indicates failure
     ''' </summary>
-    Friend Overridable Function Pop(<Out> ByRef a As T) As Boolean
+    Friend Overridable Function Pop(<Out> ByRef a As T) As Boolean Implements IValueCollection(Of T).D5
         ' The vacated slot is set to Nothing so the list stops referencing the popped item.
         Dim u As Integer = Count
         If u > 0 Then
@@ -226,6 +226,58 @@ Partial Friend Class FastList(Of T) : Implements IValueCollection(Of T), IItemSe
     Friend Sub AddIfMissing(ByVal a As T)
         If Not Contains(a) Then Add(a)
     End Sub
+
+#Region "Index/Contains"
+    ''' <summary>Returns True if f is present in this instance.</summary>
+    Friend Overridable Function Contains(ByVal f As T) As Boolean Implements IItemSet(Of T).contains
+        Return IndexOf(f) >= 0
+    End Function
+
+    ''' <summary>Removes f from this instance.</summary>
+    Friend Overridable Function Remove(ByVal f As T) As Boolean Implements IItemSet(Of T).remove
+        Dim i As Integer = IndexOf(f)
+        If i < 0 Then Return False
+        ' RemoveAt moves the last item into the freed slot, so order is not kept.
+        RemoveAt(i)
+        Return True
+    End Function
+
+    ''' <summary>Returns the index of item f in this instance, or -1 if it is not found.</summary>
+    Friend Overridable Function IndexOf(ByVal f As T) As Integer
+        Dim C As Integer = Count
+        If C > 0 Then
+            Dim k() As T = _items, i As Integer = 0
+            Do
+                ' Calls f.Equals, so f must not be Nothing when T is a reference type.
+                If f.Equals(k(i)) Then Return i
+                i += 1
+            Loop While i < C
+        End If
+        Return -1
+    End Function
+
+    ''' <summary>Replaces the first occurrence of f with x.</summary>
+    Friend Overridable Function Replace(ByVal f As T, ByVal x As T) As Boolean
+        Dim i As Integer = IndexOf(f)
+        If i < 0 Then Return False
+        _items(i) = x
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Moves the items from index i to the end onto the end of o; this list keeps the first i.
+    ''' </summary>
+    Friend Overridable Function Shift(ByVal i As Integer, ByVal o As FastList(Of T)) As Boolean
+        Dim n As Integer = Count - i
+        If i < 0 OrElse n <= 0 Then Return False
+        Dim g(n - 1) As T
+        Array.Copy(_items, i, g, 0, n)
+        o.Add(CType(g, ICollection(Of T)))
+        Array.Clear(_items, i, n)
+        Count = i
+        Return True
+    End Function
+#End Region
 
 #Region "Thread-safe"
 #Region "Add"

@@ -6,6 +6,12 @@ Friend Module GraphicsHelpers
         Do : r(Z) = Color.FromArgb(g(Z)) : Z -= 1 : Loop While Z >= 0
         Return r
     End Function
+    ' Pairs a flat coordinate list x0, y0, x1, y1, ... into points.
+    Public Function p(ByVal c() As Single) As PointF()
+        Dim Z As Integer = (c.Length >> 1) - 1, r(Z) As PointF
+        Do While Z >= 0 : r(Z) = New PointF(c(Z << 1), c((Z << 1) + 1)) : Z -= 1 : Loop
+        Return r
+    End Function
     Public Sub MultiplyAlpha(ByVal q As Bitmap, ByVal t As Bitmap, ByVal w As Integer, ByVal h As Integer)
         Dim v As New Rectangle(0, 0, w, h), s8 As BitmapData = t.LockBits(v, ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
         With s8

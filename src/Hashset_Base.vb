@@ -14,6 +14,8 @@ Partial Friend MustInherit Class IndexSetBase
     Friend MustOverride Sub EnsureCapacity(ByVal c As Integer) 'Ensure the total capacity of the set. For clearing, or initializing with a fixed max.
     Friend MustOverride Function TryAdd(ByVal z As Integer) As Boolean
     Friend MustOverride Sub Enqueue(ByVal z As Integer)
+    '---FIELDS--- asc head, dsc tail (asc < 0: empty), sr last slot, r links, o/d member stamps
+    Protected asc, dsc, sr As Integer, r As API.Node(), o As Byte(), d As Byte
     '---CONSTRUCTORS---
     Public Sub New()
         ' A head and tail of -1 mean the set is empty. Members test asc < 0 before they read any
@@ -33,11 +35,11 @@ Partial Friend MustInherit Class IndexSetBase
         Return (asc <> so OrElse dsc <> st)
     End Function
     Friend Function MergeBuffer(ByVal z As ValueList(Of Integer)) As Boolean
-        Dim sc As Integer = z.l
+        Dim sc As Integer = z.Count
         If sc = 0 Then Return False
         Dim a As Boolean = asc < 0
         Dim st As Integer = dsc
-        Dim x As Integer() = z.z
+        Dim x As Integer() = z._items
         ' This walks from the last buffer item to the first, so the buffer's last item ends up
         ' nearest the front.
         While sc > 0

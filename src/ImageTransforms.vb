@@ -9,7 +9,7 @@ Friend Module ImageTransforms
  ''' Rotates the image file at t in place by a degrees clockwise.
  ''' </summary>
  Friend Sub RotateImageFile(ByVal t As String, ByVal a As Single)
-  Dim m As FileIO.MemoryBuffer = Nothing
+  Dim m As FileHelper.MemoryBuffer = Nothing
   ' This turns -90 into 270. A result of 0 leaves the file untouched.
   a = (360 + a) Mod 360
   If a > 0 Then
@@ -25,13 +25,13 @@ Friend Module ImageTransforms
          ' 12 + a \ 90 gives EncoderValue.TransformRotate90, 180 or 270 (13 to 15), so the JPEG
          ' encoder does the rotation.
          jps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Transformation, CLng(12 + CInt(a) \ 90))
-         m = New FileIO.MemoryBuffer(s.Length)
+         m = New FileHelper.MemoryBuffer(s.Length)
          i.Save(m, u, jps)
         End Using
        Else
         ' a \ 90 maps to Rotate90FlipNone, Rotate180FlipNone or Rotate270FlipNone (1 to 3).
         i.RotateFlip(CType(0 + (CInt(a) \ 90), RotateFlipType))
-        m = New FileIO.MemoryBuffer(s.Length)
+        m = New FileHelper.MemoryBuffer(s.Length)
         i.Save(m, f)
        End If
       Else
@@ -64,7 +64,7 @@ Friend Module ImageTransforms
          gg.RotateTransform(a, MatrixOrder.Prepend)
          gg.DrawImage(i, 0, 0, dw, dh)
         End Using
-        m = New FileIO.MemoryBuffer(s.Length)
+        m = New FileHelper.MemoryBuffer(s.Length)
         Select Case f.Guid
          Case GraphicsResources.JpegFormat.Guid
           u = GraphicsResources.JpegCodecInfo

@@ -27,7 +27,7 @@ Friend NotInheritable Class IndexMap
         Dim forward(), reverse() As Integer
         Dim last, i As Integer
         Dim items() As Integer
-        Dim value As Integer = list.l
+        Dim value As Integer = list.Count
         last = value - 1
         ' Arrays are reused when the length or the largest value is unchanged.
         If _length <> value Then
@@ -38,7 +38,7 @@ Friend NotInheritable Class IndexMap
         Else
             forward = _forwardIndex
         End If
-        items = list.z
+        items = list._items
         Dim maxKey As Integer = -1
         For i = last To 0 Step -1
             value = items(i)

@@ -1,10 +1,10 @@
 Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports Microsoft.Win32
-Imports shll = AldaRix.lib_shell
+Imports shll = AldaRix.ShellLauncher
 
 Friend NotInheritable Class lib_shell_queries
-    Inherits mu(Of Object)
+    Inherits CacheBase(Of Object)
 
     ''' <summary>
     ''' Must stay sorted. Entries are found by binary search over the first eight, and indexes 3
@@ -12,7 +12,7 @@ Friend NotInheritable Class lib_shell_queries
     ''' </summary>
     Private Shared kk1 As String() = New String() {"EDIT", "EXPLORE", "FIND", "OPEN", "OPENAS", "OPENNEW", "PREVIEW", "PRINT", "PRINTTO", "PROPERTIES"}
 
-    Protected Overrides ReadOnly Property nm As String
+    Protected Overrides ReadOnly Property FileBaseName As String
         Get
             Return "shc"
         End Get
@@ -23,11 +23,11 @@ Friend NotInheritable Class lib_shell_queries
     End Sub
 
     ''' <summary>
-    ''' Reads one entry written by ZQ. Every read must return 2, and anything else returns
+    ''' Reads one entry written by WriteRecord. Every read must return 1, and anything else returns
     ''' False. Tag 0 is a ri record and tag 2 a string list. Fields must be read in exactly the
-    ''' order ZQ writes them.
+    ''' order WriteRecord writes them.
     ''' </summary>
-    Protected Overrides Function ZL(ByVal fs As mam, <[In], Out> ByRef i As Object) As Boolean
+    Protected Overrides Function TryReadRecord(ByVal fs As BinaryDataReader, <[In], Out> ByRef i As Object) As Boolean
         Dim tag As Byte
         Dim flags As Byte, kind As Byte
         Dim count As Integer
@@ -35,44 +35,44 @@ Friend NotInheritable Class lib_shell_queries
         Dim key As String
         Dim verbFlags As Byte
         Dim verb As oe
-        Dim verbIcon, icon As shll.xi
+        Dim verbIcon, icon As shll.IndexedPath
         Dim progId As String
         Dim newFlags As Byte
         Dim template As fd
         Dim names As String()
-        If fs.rByte(tag) = 2 Then
+        If fs.rByte(tag) = 1 Then
             Select Case tag
                 Case 0
-                    ' Record bits: 1 verbs, 2 icon as String, 4 icon as shll.xi, 8 dc, 16 n,
+                    ' Record bits: 1 verbs, 2 icon as String, 4 icon as shll.IndexedPath, 8 dc, 16 n,
                     ' 64 r, 128 w. A zero byte is rejected, so a stored record needs at least
                     ' one part.
-                    If fs.rByte(flags) <> 2 OrElse flags = 0 Then Return False
-                    If fs.rByte(kind) <> 2 Then Return False
+                    If fs.rByte(flags) <> 1 OrElse flags = 0 Then Return False
+                    If fs.rByte(kind) <> 1 Then Return False
                     info = New ri()
                     info.p = kind
                     If (flags And 1) = 1 Then
                         ' An empty verb list is rejected when bit 1 is set. count also sizes
                         ' info.c.
-                        If fs.rUInt16(count) <> 2 OrElse count = 0 Then Return False
-                        info.c = New YGC(Of String, oe)(mvr.cS, count)
+                        If fs.ReadUInt16(count) <> 1 OrElse count = 0 Then Return False
+                        info.c = New SortedArrayMap(Of String, oe)(GraphicsResources.OrdinalStringSorter, count)
                         Do While count > 0
                             ' Verb bits: 1 a, 2 c, 4 n, then one icon form: 8 string, 32 the
-                            ' command itself, 16 shll.xi.
-                            If fs.rByte(verbFlags) <> 2 OrElse fs.rStr16(key) <> 2 Then Return False
+                            ' command itself, 16 shll.IndexedPath.
+                            If fs.rByte(verbFlags) <> 1 OrElse fs.rStr16(key) <> 1 Then Return False
                             verb = New oe()
-                            If (verbFlags And 1) = 1 AndAlso fs.rStr16(verb.a) <> 2 Then Return False
-                            If (verbFlags And 2) = 2 AndAlso fs.rStr16(verb.c) <> 2 Then Return False
-                            If (verbFlags And 4) = 4 AndAlso fs.rStr16(verb.n) <> 2 Then Return False
+                            If (verbFlags And 1) = 1 AndAlso fs.rStr16(verb.a) <> 1 Then Return False
+                            If (verbFlags And 2) = 2 AndAlso fs.rStr16(verb.c) <> 1 Then Return False
+                            If (verbFlags And 4) = 4 AndAlso fs.rStr16(verb.n) <> 1 Then Return False
                             If (verbFlags And 8) = 8 Then
-                                If fs.rStr16(verb.d) <> 2 Then Return False
+                                If fs.rStr16(verb.d) <> 1 Then Return False
                             ElseIf (verbFlags And 32) = 32 Then
                                 ' Bit 32 means nothing was written for the icon. Pointing d at
                                 ' c rebuilds the shared reference, so saving this verb again
                                 ' gives bit 32 again. Bit 8 is tested first, then 32, then 16.
                                 verb.d = verb.c
                             ElseIf (verbFlags And 16) = 16 Then
-                                verbIcon = New shll.xi()
-                                If fs.rStr16(verbIcon.a) <> 2 OrElse fs.rInt32(verbIcon.b) <> 2 Then Return False
+                                verbIcon = New shll.IndexedPath()
+                                If fs.rStr16(verbIcon._path) <> 1 OrElse fs.ReadInt32(verbIcon._index) <> 1 Then Return False
                                 verb.d = verbIcon
                             End If
                             info.c.Add(key, verb)
@@ -80,39 +80,39 @@ Friend NotInheritable Class lib_shell_queries
                         Loop
                     End If
                     If (flags And 2) = 2 Then
-                        If fs.rStr16(info.d) <> 2 Then Return False
+                        If fs.rStr16(info.d) <> 1 Then Return False
                     ElseIf (flags And 4) = 4 Then
-                        icon = New shll.xi()
-                        If fs.rStr16(icon.a) <> 2 OrElse fs.rInt32(icon.b) <> 2 Then Return False
+                        icon = New shll.IndexedPath()
+                        If fs.rStr16(icon._path) <> 1 OrElse fs.ReadInt32(icon._index) <> 1 Then Return False
                         info.d = icon
                     End If
-                    If (flags And 8) = 8 AndAlso fs.rStr16(info.dc) <> 2 Then Return False
-                    If (flags And 16) = 16 AndAlso fs.rStr16(info.n) <> 2 Then Return False
+                    If (flags And 8) = 8 AndAlso fs.rStr16(info.dc) <> 1 Then Return False
+                    If (flags And 16) = 16 AndAlso fs.rStr16(info.n) <> 1 Then Return False
                     If (flags And 64) = 64 Then
-                        If fs.rUInt16(count) <> 2 Then Return False
-                        ' Only names are stored. Each ad resolves its ri through lb.SH.DEW on
+                        If fs.ReadUInt16(count) <> 1 Then Return False
+                        ' Only names are stored. Each ad resolves its ri through AppConfig.SH.TryGet on
                         ' first read of r. Unlike the verb list, a zero count is accepted.
-                        info.r = New NLU(Of ad(Of ri))(count)
+                        info.r = New FastList(Of ad(Of ri))(count)
                         Do While count > 0
                             count -= 1
-                            If fs.rStr16(progId) <> 2 Then Return False
+                            If fs.rStr16(progId) <> 1 Then Return False
                             info.r.Add(New ad(Of ri)(progId))
                         Loop
                     End If
                     If (flags And 128) = 128 Then
                         ' Bits: 1 item name, then one template form: 2 String, 4 Byte(), or 16
                         ' and 8 for an fd's a and c. A zero byte is rejected.
-                        If fs.rByte(newFlags) <> 2 OrElse newFlags = 0 Then Return False
+                        If fs.rByte(newFlags) <> 1 OrElse newFlags = 0 Then Return False
                         info.w = New cN()
-                        If (newFlags And 1) = 1 AndAlso fs.rStr16(info.w.n) <> 2 Then Return False
+                        If (newFlags And 1) = 1 AndAlso fs.rStr16(info.w.n) <> 1 Then Return False
                         If (newFlags And 2) = 2 Then
-                            If fs.rStr16(info.w.t) <> 2 Then Return False
+                            If fs.rStr16(info.w.t) <> 1 Then Return False
                         ElseIf (newFlags And 4) = 4 Then
-                            If fs.rByB(info.w.t) <> 2 Then Return False
+                            If fs.ReadBytes32(info.w.t) <> 1 Then Return False
                         ElseIf (newFlags And 24) <> 0 Then
                             template = New fd()
-                            If (newFlags And 16) = 16 AndAlso fs.rStr16(template.a) <> 2 Then Return False
-                            If (newFlags And 8) = 8 AndAlso fs.rStr16(template.c) <> 2 Then Return False
+                            If (newFlags And 16) = 16 AndAlso fs.rStr16(template.a) <> 1 Then Return False
+                            If (newFlags And 8) = 8 AndAlso fs.rStr16(template.c) <> 1 Then Return False
                             info.w.t = template
                         End If
                     End If
@@ -120,8 +120,8 @@ Friend NotInheritable Class lib_shell_queries
                     Return True
                 Case 2
                     ' A failed array read falls out of the Select to Return False.
-                    If fs.rArrStr16(names) = 2 Then
-                        i = New NLU(Of String)(names)
+                    If fs.rArrStr16(names) = 1 Then
+                        i = New FastList(Of String)(names)
                         Return True
                     End If
                 Case Else
@@ -132,10 +132,10 @@ Friend NotInheritable Class lib_shell_queries
     End Function
 
     ''' <summary>
-    ''' Writes a ri as tag 0 or an NLU(Of String) as tag 2. Any other object writes nothing.
-    ''' Parts go out in the order ZL reads them: verbs, icon, dc, n, r, w.
+    ''' Writes a ri as tag 0 or an FastList(Of String) as tag 2. Any other object writes nothing.
+    ''' Parts go out in the order TryReadRecord reads them: verbs, icon, dc, n, r, w.
     ''' </summary>
-    Protected Overrides Sub ZQ(<[In]> ByVal fs As mwm, <[In]> ByVal o As Object)
+    Protected Overrides Sub WriteRecord(<[In]> ByVal fs As BinaryDataWriter, <[In]> ByVal o As Object)
         Dim flags As Byte
         Dim index As Integer
         Dim newItem As cN
@@ -151,12 +151,12 @@ Friend NotInheritable Class lib_shell_queries
         If TypeOf o Is ri Then
             With DirectCast(o, ri)
                 If .c IsNot Nothing Then flags = 1
-                ' An icon of any type other than String or shll.xi sets no bit and is not
+                ' An icon of any type other than String or shll.IndexedPath sets no bit and is not
                 ' written, so it is lost after a save and load.
                 If .d IsNot Nothing Then
                     If TypeOf .d Is String Then
                         flags = flags Or CByte(2)
-                    ElseIf TypeOf .d Is shll.xi Then
+                    ElseIf TypeOf .d Is shll.IndexedPath Then
                         flags = flags Or CByte(4)
                     End If
                 End If
@@ -176,7 +176,7 @@ Friend NotInheritable Class lib_shell_queries
                         verbs = .Values
                         ' Counts are written as 16 bits. CUShort throws OverflowException
                         ' above 65535.
-                        fs.wUInt16(CUShort(.Count))
+                        fs.WriteUInt16(CUShort(.Count))
                         Do While index < count
                             key = keys(index)
                             ' flags is reused per verb. The record's flag byte is already
@@ -193,14 +193,14 @@ Friend NotInheritable Class lib_shell_queries
                                     If TypeOf .d Is String Then
                                         ' A verb icon that is the very same String object as
                                         ' the command is flagged with bit 32 and not written.
-                                        ' ZL restores it by pointing d back at c. An equal but
+                                        ' TryReadRecord restores it by pointing d back at c. An equal but
                                         ' separate string gets bit 8 and is written in full.
                                         If Object.ReferenceEquals(.d, .c) Then
                                             flags = flags Or CByte(32)
                                         Else
                                             flags = flags Or CByte(8)
                                         End If
-                                    ElseIf TypeOf .d Is shll.xi Then
+                                    ElseIf TypeOf .d Is shll.IndexedPath Then
                                         flags = flags Or CByte(16)
                                     End If
                                 End If
@@ -212,10 +212,10 @@ Friend NotInheritable Class lib_shell_queries
                                 If .d IsNot Nothing Then
                                     If TypeOf .d Is String Then
                                         If Not Object.ReferenceEquals(.d, .c) Then fs.wStr16(DirectCast(.d, String))
-                                    ElseIf TypeOf .d Is shll.xi Then
-                                        Dim verbIcon As shll.xi = DirectCast(.d, shll.xi)
-                                        fs.wStr16(verbIcon.a)
-                                        fs.wInt32(verbIcon.b)
+                                    ElseIf TypeOf .d Is shll.IndexedPath Then
+                                        Dim verbIcon As shll.IndexedPath = DirectCast(.d, shll.IndexedPath)
+                                        fs.wStr16(verbIcon._path)
+                                        fs.WriteInt32(verbIcon._index)
                                     End If
                                 End If
                             End With
@@ -226,21 +226,21 @@ Friend NotInheritable Class lib_shell_queries
                 If .d IsNot Nothing Then
                     If TypeOf .d Is String Then
                         fs.wStr16(DirectCast(.d, String))
-                    ElseIf TypeOf .d Is shll.xi Then
-                        Dim icon As shll.xi = DirectCast(.d, shll.xi)
-                        fs.wStr16(icon.a)
-                        fs.wInt32(icon.b)
+                    ElseIf TypeOf .d Is shll.IndexedPath Then
+                        Dim icon As shll.IndexedPath = DirectCast(.d, shll.IndexedPath)
+                        fs.wStr16(icon._path)
+                        fs.WriteInt32(icon._index)
                     End If
                 End If
                 If .dc IsNot Nothing Then fs.wStr16(.dc)
                 If .n IsNot Nothing Then fs.wStr16(.n)
-                ' Only the first .l names of .z are written, not their resolved records. On
+                ' Only the first .Count names of ._items are written, not their resolved records. On
                 ' load each name is resolved again on first use.
                 If .r IsNot Nothing Then
                     With .r
-                        itemCount = .l
-                        items = .z
-                        fs.wUInt16(CUShort(itemCount))
+                        itemCount = .Count
+                        items = ._items
+                        fs.WriteUInt16(CUShort(itemCount))
                         index = 0
                         Do While index < itemCount
                             fs.wStr16(items(index).rn)
@@ -273,7 +273,7 @@ Friend NotInheritable Class lib_shell_queries
                         If TypeOf template Is String Then
                             fs.wStr16(DirectCast(template, String))
                         ElseIf TypeOf template Is Byte() Then
-                            fs.wByB(DirectCast(template, Byte()))
+                            fs.WriteBytes(DirectCast(template, Byte()))
                         ElseIf TypeOf template Is fd Then
                             With DirectCast(template, fd)
                                 If .a IsNot Nothing Then fs.wStr16(.a)
@@ -283,10 +283,10 @@ Friend NotInheritable Class lib_shell_queries
                     End If
                 End If
             End With
-        ElseIf TypeOf o Is NLU(Of String) Then
+        ElseIf TypeOf o Is FastList(Of String) Then
             fs.wByte(2)
-            With DirectCast(o, NLU(Of String))
-                fs.wArrStr16(.z, .l)
+            With DirectCast(o, FastList(Of String))
+                fs.wArrStr16(._items, .Count)
             End With
         End If
     End Sub
@@ -309,9 +309,9 @@ Friend NotInheritable Class lib_shell_queries
                 Dim data As Object
                 If Not String.IsNullOrEmpty(value) Then
                     Dim arguments As String
-                    ' If NG.xcf rejects the command, the method returns at once and ItemName
+                    ' If NameHelper.xcf rejects the command, the method returns at once and ItemName
                     ' is never read.
-                    If Not NG.xcf(value, arguments) Then Return item
+                    If Not NameHelper.xcf(value, arguments) Then Return item
                     item = New cN()
                     item.t = New fd(value, arguments)
                 Else
@@ -322,9 +322,9 @@ Friend NotInheritable Class lib_shell_queries
                         If value.Length <= 0 Then Return item
                         item = New cN()
                         ' A Data string is turned into bytes. t as a String therefore always
-                        ' means FileName and Byte() always means Data, which ZQ relies on to
+                        ' means FileName and Byte() always means Data, which WriteRecord relies on to
                         ' pick bit 2 or 4.
-                        item.t = srf.C5X.GetBytes(value)
+                        item.t = TextEncodings.AsciiEncoding.GetBytes(value)
                     Else
                         If Not TypeOf data Is Byte() Then Return item
                         item = New cN()
@@ -350,17 +350,17 @@ Friend NotInheritable Class lib_shell_queries
     ''' or under root\default-value. Returns Nothing when no root is available or nothing
     ''' qualifies, which makes "*\New" fail.
     ''' </summary>
-    Private Shared Function cx() As NLD(Of String)
-        Dim types As NLD(Of String) = Nothing
+    Private Shared Function cx() As FastList(Of String)
+        Dim types As FastList(Of String) = Nothing
         Dim names As String()
         Dim index As Integer
         Dim root As RegistryKey
-        If mrg.d() Then
-            root = mrg.s
-        ElseIf mrg.b() Then
-            root = mrg.lu
-        ElseIf mrg.a() Then
-            root = mrg.u
+        If RegistryAccess.d() Then
+            root = RegistryAccess.s
+        ElseIf RegistryAccess.b() Then
+            root = RegistryAccess.lu
+        ElseIf RegistryAccess.a() Then
+            root = RegistryAccess.u
         Else
             Return types
         End If
@@ -374,7 +374,7 @@ Friend NotInheritable Class lib_shell_queries
                 ' Only names of the form ".x" qualify. ".LNK" is compared after uppercasing,
                 ' so ".lnk" is excluded too.
                 If extension(0) = "."c AndAlso extension.Length > 1 Then
-                    extension = mvr.cco.ToUpper(extension)
+                    extension = GraphicsResources.InvariantTextInfo.ToUpper(extension)
                     If Not String.Equals(extension, ".LNK") Then
                         Dim progId As String
                         Dim extensionKey As RegistryKey = root.OpenSubKey(extension, RegistryKeyPermissionCheck.ReadSubTree, RegistryRights.QueryValues Or RegistryRights.EnumerateSubKeys)
@@ -421,10 +421,10 @@ Friend NotInheritable Class lib_shell_queries
                                     ' The list is created on the first hit, so an empty list
                                     ' is never returned.
                                     If types Is Nothing Then
-                                        types = New NLD(Of String)()
+                                        types = New FastList(Of String)()
                                         types.Add(extension)
                                     Else
-                                        types.Pm(extension)
+                                        types.AddIfMissing(extension)
                                     End If
                                 End If
                             Finally
@@ -434,11 +434,11 @@ Friend NotInheritable Class lib_shell_queries
                     End If
                 End If
             Loop While index > 0
-            ' Same root order as ZCT, but this walk never reaches mrg.e.
-            If root Is mrg.s AndAlso mrg.b() Then
-                root = mrg.lu
-            ElseIf (root Is mrg.s OrElse root Is mrg.lu) AndAlso mrg.a() Then
-                root = mrg.u
+            ' Same root order as TryLoadValue, but this walk never reaches RegistryAccess.e.
+            If root Is RegistryAccess.s AndAlso RegistryAccess.b() Then
+                root = RegistryAccess.lu
+            ElseIf (root Is RegistryAccess.s OrElse root Is RegistryAccess.lu) AndAlso RegistryAccess.a() Then
+                root = RegistryAccess.u
             Else
                 Exit Do
             End If
@@ -452,7 +452,7 @@ Friend NotInheritable Class lib_shell_queries
     ''' leading dot (kind 2). "App", "*", "Dir" and "New" are matched case-sensitively. An empty
     ''' key throws at y(0) and is caught, so it returns False.
     ''' </summary>
-    Protected Overrides Function ZCT(ByVal y As String, <Out> ByRef t As Object) As Boolean
+    Protected Overrides Function TryLoadValue(ByVal y As String, <Out> ByRef t As Object) As Boolean
         Dim kind As Integer
         Dim info As ri = Nothing
         Dim exePath As String = Nothing
@@ -482,7 +482,7 @@ Friend NotInheritable Class lib_shell_queries
                     If count - index <> 3 Then Return False
                     If y(index) = "N"c Then
                         If y(index + 1) = "e"c AndAlso y(index + 2) = "w"c Then
-                            Dim newTypes As NLU(Of String) = cx()
+                            Dim newTypes As FastList(Of String) = cx()
                             If newTypes IsNot Nothing Then
                                 t = newTypes
                                 Return True
@@ -503,14 +503,14 @@ Friend NotInheritable Class lib_shell_queries
                 ' A key starting with "." leaves kind at 0 and is read as an extension.
                 kind = 2
             End If
-            ' Only kind 0 may start at mrg.s. Roots are then walked in the fixed order mrg.s,
-            ' mrg.lu, mrg.u, mrg.e, skipping any whose check returns False.
-            If kind = 0 AndAlso mrg.d() Then
-                root = mrg.s
-            ElseIf mrg.b() Then
-                root = mrg.lu
-            ElseIf mrg.a() Then
-                root = mrg.u
+            ' Only kind 0 may start at RegistryAccess.s. Roots are then walked in the fixed order RegistryAccess.s,
+            ' RegistryAccess.lu, RegistryAccess.u, RegistryAccess.e, skipping any whose check returns False.
+            If kind = 0 AndAlso RegistryAccess.d() Then
+                root = RegistryAccess.s
+            ElseIf RegistryAccess.b() Then
+                root = RegistryAccess.lu
+            ElseIf RegistryAccess.a() Then
+                root = RegistryAccess.u
             Else
                 Return False
             End If
@@ -573,7 +573,7 @@ Friend NotInheritable Class lib_shell_queries
                                             If info Is Nothing Then info = New ri()
                                             ' dc is uppercased, matching the uppercased verb
                                             ' names used as keys in info.c.
-                                            info.dc = mvr.cco.ToUpper(name)
+                                            info.dc = GraphicsResources.InvariantTextInfo.ToUpper(name)
                                         End If
                                     End If
                                     names = subKey.GetSubKeyNames()
@@ -583,8 +583,8 @@ Friend NotInheritable Class lib_shell_queries
                                             ' Names are uppercased before the kk1 search and
                                             ' storage. Registry names are case-insensitive, so
                                             ' opening the uppercased name still finds the key.
-                                            name = mvr.cco.ToUpper(names(index))
-                                            If info IsNot Nothing AndAlso info.c IsNot Nothing AndAlso info.c.cK(name) Then Continue For
+                                            name = GraphicsResources.InvariantTextInfo.ToUpper(names(index))
+                                            If info IsNot Nothing AndAlso info.c IsNot Nothing AndAlso info.c.ContainsKey(name) Then Continue For
                                             verbKey = subKey.OpenSubKey(name, RegistryKeyPermissionCheck.ReadSubTree, RegistryRights.QueryValues Or RegistryRights.EnumerateSubKeys)
                                             If verbKey IsNot Nothing Then
                                                 Try
@@ -597,9 +597,9 @@ Friend NotInheritable Class lib_shell_queries
                                                         End Try
                                                         command = TryCast(data, String)
                                                         ' The verb is added only when its command key has a
-                                                        ' non-empty default value and NG.xcf accepts it.
+                                                        ' non-empty default value and NameHelper.xcf accepts it.
                                                         ' Otherwise nothing is stored for that name.
-                                                        If Not String.IsNullOrEmpty(command) AndAlso NG.xcf(command, arguments) Then
+                                                        If Not String.IsNullOrEmpty(command) AndAlso NameHelper.xcf(command, arguments) Then
                                                             Dim standard As Boolean = False
                                                             position = name.Length
                                                             ' Only names of 4 to 10 characters are searched. Any
@@ -608,11 +608,11 @@ Friend NotInheritable Class lib_shell_queries
                                                                 ' Only kk1(0) through kk1(7) are searched, so
                                                                 ' PRINTTO and PROPERTIES are never found and are
                                                                 ' handled as custom verbs. kk1 must stay sorted for
-                                                                ' mvr.cS. The test below relies on OPEN being at
+                                                                ' GraphicsResources.OrdinalStringSorter. The test below relies on OPEN being at
                                                                 ' index 3 and OPENNEW at 5, so inserting an entry
                                                                 ' before them changes which verbs get the executable
                                                                 ' caption and icon.
-                                                                position = Array.BinarySearch(Of String)(kk1, 0, 8, name, mvr.cS)
+                                                                position = Array.BinarySearch(Of String)(kk1, 0, 8, name, GraphicsResources.OrdinalStringSorter)
                                                                 Dim verbIndex As Integer = position
                                                                 If verbIndex = 3 OrElse verbIndex = 5 Then
                                                                     ' OPEN and OPENNEW on kind 2 or 3 take the
@@ -684,7 +684,7 @@ Friend NotInheritable Class lib_shell_queries
                                                             End If
                                                             If info Is Nothing Then info = New ri()
                                                             ' count is this shell key's subkey count.
-                                                            If info.c Is Nothing Then info.c = New YGC(Of String, oe)(mvr.cS, count)
+                                                            If info.c Is Nothing Then info.c = New SortedArrayMap(Of String, oe)(GraphicsResources.OrdinalStringSorter, count)
                                                             info.c.Add(name, New oe(command, arguments, caption, data))
                                                             exePath = Nothing
                                                         End If
@@ -719,12 +719,12 @@ Friend NotInheritable Class lib_shell_queries
                                     ' An empty value name is the key's default value, not a
                                     ' program.
                                     If Not String.IsNullOrEmpty(name) Then
-                                        name = mvr.cco.ToUpper(name)
+                                        name = GraphicsResources.InvariantTextInfo.ToUpper(name)
                                         Dim listed As Boolean = False
                                         If info IsNot Nothing AndAlso info.r IsNot Nothing Then
                                             With info.r
-                                                items = .z
-                                                itemCount = .l
+                                                items = ._items
+                                                itemCount = .Count
                                                 itemIndex = 0
                                                 ' Matching on rn keeps a program already listed,
                                                 ' from an earlier root or list, from being added
@@ -738,9 +738,9 @@ Friend NotInheritable Class lib_shell_queries
                                                 Loop While itemIndex < itemCount
                                             End With
                                         End If
-                                        If Not listed AndAlso DEW(name, data) AndAlso TypeOf data Is ri Then
+                                        If Not listed AndAlso TryGet(name, data) AndAlso TypeOf data Is ri Then
                                             If info Is Nothing Then info = New ri()
-                                            If info.r Is Nothing Then info.r = New NLU(Of ad(Of ri))(count + 1)
+                                            If info.r Is Nothing Then info.r = New FastList(Of ad(Of ri))(count + 1)
                                             info.r.Add(New ad(Of ri)(name, DirectCast(data, ri)))
                                         End If
                                     End If
@@ -759,12 +759,12 @@ Friend NotInheritable Class lib_shell_queries
                                     ' The "App\" prefix gives each OpenWithList entry the same
                                     ' form this method parses into an Applications key, e.g.
                                     ' "notepad.exe" becomes "App\NOTEPAD.EXE".
-                                    name = "App\" & mvr.cco.ToUpper(names(count))
+                                    name = "App\" & GraphicsResources.InvariantTextInfo.ToUpper(names(count))
                                     Dim listed As Boolean = False
                                     If info IsNot Nothing AndAlso info.r IsNot Nothing Then
                                         With info.r
-                                            items = .z
-                                            itemCount = .l
+                                            items = ._items
+                                            itemCount = .Count
                                             itemIndex = 0
                                             Do
                                                 If String.Equals(items(itemIndex).rn, name) Then
@@ -775,9 +775,9 @@ Friend NotInheritable Class lib_shell_queries
                                             Loop While itemIndex < itemCount
                                         End With
                                     End If
-                                    If Not listed AndAlso DEW(name, data) AndAlso TypeOf data Is ri Then
+                                    If Not listed AndAlso TryGet(name, data) AndAlso TypeOf data Is ri Then
                                         If info Is Nothing Then info = New ri()
-                                        If info.r Is Nothing Then info.r = New NLU(Of ad(Of ri))(count + 1)
+                                        If info.r Is Nothing Then info.r = New FastList(Of ad(Of ri))(count + 1)
                                         info.r.Add(New ad(Of ri)(name, DirectCast(data, ri)))
                                     End If
                                 Loop
@@ -787,15 +787,15 @@ Friend NotInheritable Class lib_shell_queries
                             ' the first entry of r is the default.
                             name = TryCast(key.GetValue(Nothing, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames), String)
                             If String.IsNullOrEmpty(name) Then Exit Do
-                            name = mvr.cco.ToUpper(name)
+                            name = GraphicsResources.InvariantTextInfo.ToUpper(name)
                             Dim hasDefault As Boolean = False
                             If info IsNot Nothing AndAlso info.r IsNot Nothing Then
                                 itemIndex = 0
                                 With info.r
                                     Do
-                                        If String.Equals(.z(itemIndex).rn, name) Then
+                                        If String.Equals(._items(itemIndex).rn, name) Then
                                             If itemIndex <> 0 Then
-                                                moved = .z(itemIndex)
+                                                moved = ._items(itemIndex)
                                                 .RemoveAt(itemIndex)
                                                 .Insert(0, moved)
                                             End If
@@ -803,13 +803,13 @@ Friend NotInheritable Class lib_shell_queries
                                             Exit Do
                                         End If
                                         itemIndex += 1
-                                    Loop While itemIndex < .l
+                                    Loop While itemIndex < .Count
                                 End With
                             End If
-                            If Not hasDefault AndAlso DEW(name, data) AndAlso TypeOf data Is ri Then
+                            If Not hasDefault AndAlso TryGet(name, data) AndAlso TypeOf data Is ri Then
                                 If info Is Nothing Then info = New ri()
                                 If info.r Is Nothing Then
-                                    info.r = New NLU(Of ad(Of ri))(1)
+                                    info.r = New FastList(Of ad(Of ri))(1)
                                     info.r.Add(New ad(Of ri)(name, DirectCast(data, ri)))
                                 Else
                                     info.r.Insert(0, New ad(Of ri)(name, DirectCast(data, ri)))
@@ -871,12 +871,12 @@ Friend NotInheritable Class lib_shell_queries
                     End Try
                 End If
                 ' The walk moves to the next root even when y was missing under this one.
-                If root Is mrg.s AndAlso mrg.b() Then
-                    root = mrg.lu
-                ElseIf (root Is mrg.s OrElse root Is mrg.lu) AndAlso mrg.a() Then
-                    root = mrg.u
-                ElseIf root IsNot mrg.e AndAlso mrg.c() Then
-                    root = mrg.e
+                If root Is RegistryAccess.s AndAlso RegistryAccess.b() Then
+                    root = RegistryAccess.lu
+                ElseIf (root Is RegistryAccess.s OrElse root Is RegistryAccess.lu) AndAlso RegistryAccess.a() Then
+                    root = RegistryAccess.u
+                ElseIf root IsNot RegistryAccess.e AndAlso RegistryAccess.c() Then
+                    root = RegistryAccess.e
                 Else
                     Exit Do
                 End If
@@ -898,11 +898,11 @@ Friend NotInheritable Class lib_shell_queries
     ''' </summary>
     Friend NotInheritable Class ri
         Friend p As Byte
-        Friend c As YGC(Of String, oe)
+        Friend c As SortedArrayMap(Of String, oe)
         Friend d As Object
         Friend dc As String
         Friend n As String
-        Friend r As NLU(Of ad(Of ri))
+        Friend r As FastList(Of ad(Of ri))
         Friend w As cN
     End Class
 
@@ -945,7 +945,7 @@ Friend NotInheritable Class lib_shell_queries
                     If Not (TypeOf r.d Is String) Then Return True
                     Return Not String.Equals(CStr(d), CStr(r.d), StringComparison.OrdinalIgnoreCase)
                 Else
-                    Return DirectCast(d, shll.xi) <> DirectCast(r.d, shll.xi)
+                    Return DirectCast(d, shll.IndexedPath) <> DirectCast(r.d, shll.IndexedPath)
                 End If
             End If
             Return True
@@ -965,7 +965,7 @@ Friend NotInheritable Class lib_shell_queries
                 If Not g Then
                     g = True
                     Dim o As Object = Nothing
-                    If lb.SH.DEW(rn, o) AndAlso TypeOf o Is t Then y = DirectCast(o, t)
+                    If AppConfig.SH.TryGet(rn, o) AndAlso TypeOf o Is t Then y = DirectCast(o, t)
                 End If
                 Return y
             End Get

@@ -12,7 +12,7 @@ Friend Module Localizer
             Dim N As String = Nothing
             Dim Found As Boolean
 
-            If Not AppConfig.Database.E9(Of String)("lang", LanguageCode) Then
+            If Not AppConfig.Database.TryGetValue(Of String)("lang", LanguageCode) Then
                 LanguageCode = GraphicsResources.InvariantTextInfo.ToUpper(GraphicsResources.UiCulture.ThreeLetterISOLanguageName)
                 If String.Equals(LanguageCode, "ENG") Then Exit Sub
                 If FileHelper.KZ(NameHelper.C1E & LanguageCode & ".xml", N) >= 4096 Then

@@ -384,6 +384,33 @@ L2:
     End Function
 
     ''' <summary>
+    ''' Samples the folder for a mosaic: fills items from index 0 with the first files found (up to
+    ''' items.Length, nine for a tile) and returns how many. Hidden entries (bit 2) and folders are
+    ''' skipped.
+    ''' </summary>
+    Friend Function MA(ByVal BJ As String, ByVal items As FileStamp()) As Integer
+        Dim findData As New FindData
+        Dim count As Integer
+        BJ = NameHelper.ZCb(BJ)
+        Dim handle As IntPtr = If(SystemMonitor.OsVersionIndex > 2,
+            FindFirstFileEx(FileHelper.aNC(BJ & "*"), 1, findData, 0, 0, 2),
+            FindFirstFile(FileHelper.aNC(BJ & "*"), findData)
+            )
+        Try
+            If AppConfig.ProcAddress1 <> handle Then
+                Do
+                    If (findData.FileAttributes And 18) <> 0 Then Continue Do
+                    items(count) = New FileStamp(BJ, findData)
+                    count += 1
+                Loop While count < items.Length AndAlso FindNextFile(handle, findData)
+            End If
+        Finally
+            If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+        End Try
+        Return count
+    End Function
+
+    ''' <summary>
     ''' Snapshot of a file's path, times and size. Equality compares write time, creation time, size
     ''' and Path, using ordinal, case-sensitive String.Equals. Extension plays no part in equality.
     ''' Path must not be Nothing when stamps are compared.
@@ -609,7 +636,7 @@ L0:         handle = If(useEx,
                             If ext Is "LNK" Then
                                 ' The shortcut is dropped when DEW returns False. Otherwise target
                                 ' is used as its resolved destination.
-                                If Not AppConfig.DH8.DEW(BJ & name, target, findData.LastWriteTime()) Then Continue Do
+                                If Not AppConfig.DH8.TryGetTarget(BJ & name, target, findData.LastWriteTime()) Then Continue Do
                                 Dim kind As Integer = NameHelper.YZ(target)
                                 ' Kind 1 is treated as a file target and filtered by its own
                                 ' extension. Kinds above 1 are queued as folders to walk, and any
@@ -718,7 +745,7 @@ L0:         handle = If(useEx,
                             ext = NameHelper.C1K(name, Nothing)
                             If ext Is Nothing Then Continue Do
                             If ext Is "LNK" Then
-                                If Not AppConfig.DH8.DEW(BJ & name, target, findData.LastWriteTime()) Then Continue Do
+                                If Not AppConfig.DH8.TryGetTarget(BJ & name, target, findData.LastWriteTime()) Then Continue Do
                                 Dim kind As Integer = NameHelper.YZ(target)
                                 If kind = 1 Then
                                     ext = NameHelper.C1K(target, Nothing)

@@ -30,7 +30,7 @@ Friend NotInheritable Partial Class PlaceSorter
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
             ' Fetched once here. Build a new comparer if the item list is given a different array.
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByS : Inherits IndexComparerBase
@@ -39,7 +39,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szS(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByC : Inherits IndexComparerBase
@@ -48,7 +48,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szC(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByL : Inherits IndexComparerBase
@@ -57,7 +57,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szL(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByE : Inherits IndexComparerBase
@@ -66,7 +66,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szE(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByF : Inherits IndexComparerBase
@@ -75,7 +75,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szF(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByU : Inherits IndexComparerBase
@@ -84,7 +84,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szU(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByB : Inherits IndexComparerBase
@@ -93,7 +93,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szB(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
     Private NotInheritable Class SortByR : Inherits IndexComparerBase
@@ -102,7 +102,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szR(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -120,7 +120,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szN(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -133,7 +133,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szS(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -143,7 +143,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szC(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -153,7 +153,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szL(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -163,7 +163,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szE(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -173,7 +173,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szF(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -183,7 +183,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szU(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -193,7 +193,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szB(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 
@@ -203,7 +203,7 @@ Friend NotInheritable Partial Class PlaceSorter
             Return S(a).szR(S(b))
         End Function
         Public Sub New(ByVal owner As PlaceSorter)
-            records = owner.Items.C39
+            records = owner.Items.KeyIndex
         End Sub
     End Class
 

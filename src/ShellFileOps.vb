@@ -141,7 +141,7 @@ Friend Module ShellFileOps
                     a(c) = b
                     c += 1
                 Else
-                    AppConfig.DH8.JI(b, Target & NameHelper.ZGE(b) & ".LNK")
+                    AppConfig.DH8.SaveLinkToPath(b, Target & NameHelper.ZGE(b) & ".LNK")
                 End If
             Next
 
@@ -152,14 +152,14 @@ Friend Module ShellFileOps
             End If
         Else
             For Each f As String In Sources
-                AppConfig.DH8.JI(f, Target & NameHelper.ZGE(f) & ".LNK")
+                AppConfig.DH8.SaveLinkToPath(f, Target & NameHelper.ZGE(f) & ".LNK")
             Next
         End If
     End Sub
 
     Friend Sub CreateShortcuts(ByVal Items As ShellLauncher.DropItem(), ByVal Target As String)
         For a As Integer = 0 To Items.Length - 1
-            AppConfig.DH8.JQ(Items(a)._path, Target & Items(a)._name)
+            AppConfig.DH8.SaveLinkForDisplayName(Items(a)._path, Target & Items(a)._name)
         Next
     End Sub
 

@@ -23,7 +23,7 @@ Friend Module StateGate
     ' This clears every bit of the 1894 mask and persists the value under "lock" before updating
     ' the in-memory copy.
     Dim Fg As Integer = AppConfig.RetryAttempts And Not 1894
-    AppConfig.Database.set("lock", Fg)
+    AppConfig.Database.SetValue("lock", Fg)
     AppConfig.RetryAttempts = Fg
    End If
    ' Waiters raise the state above 1 before they wait, so a pulse is only needed then.
@@ -50,7 +50,7 @@ Friend Module StateGate
     ' Only the 838 bits of the mask are set, so the mask is cleared without prompting.
     Case 838
      f = f And Not 1894
-     AppConfig.Database.set("lock", f)
+     AppConfig.Database.SetValue("lock", f)
      AppConfig.RetryAttempts = f
      Exit Sub
     Case Else
@@ -145,7 +145,7 @@ ish:
    f = AppConfig.RetryAttempts
    If (f And 838) <> 838 Then
     f = f Or 838
-    AppConfig.Database.set("lock", f)
+    AppConfig.Database.SetValue("lock", f)
     AppConfig.RetryAttempts = f
    End If
   End SyncLock
@@ -166,7 +166,7 @@ ish:
    GateState(0) = 0
    If g Then
     Dim f As Integer = AppConfig.RetryAttempts Or 1894
-    AppConfig.Database.set("lock", f)
+    AppConfig.Database.SetValue("lock", f)
     AppConfig.RetryAttempts = f
    End If
   End SyncLock

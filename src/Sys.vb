@@ -130,7 +130,7 @@ Friend Sub InstallCreateHook()
    If _foregroundHook <> IntPtr.Zero Then _foregroundHookActive = True Else If _classBufferHandle.IsAllocated Then _classBufferHandle.Free()
   End Try
  End If
- If Not _foregroundHookActive Then If AppConfig.Database.ce(Of Boolean)("pwd", True, False) Then MsgBox(Localizer.Translate("~n could not start listening to requested system events.").Replace("~n", "AldaRix") & vbCrLf & vbCrLf & Localizer.Translate("This can reduce its functionality.") & vbCrLf & vbCrLf & Localizer.Translate("This message will be shown only once."), Localizer.LayoutStyle Or MsgBoxStyle.Critical, Localizer.Translate("Events Listening Access Denied"))
+ If Not _foregroundHookActive Then If AppConfig.Database.SetIfChanged(Of Boolean)("pwd", True, False) Then MsgBox(Localizer.Translate("~n could not start listening to requested system events.").Replace("~n", "AldaRix") & vbCrLf & vbCrLf & Localizer.Translate("This can reduce its functionality.") & vbCrLf & vbCrLf & Localizer.Translate("This message will be shown only once."), Localizer.LayoutStyle Or MsgBoxStyle.Critical, Localizer.Translate("Events Listening Access Denied"))
 End Sub
 
 <DllImport("user32.dll")> _

@@ -62,7 +62,7 @@ Friend Module ThumbnailCache
         ' search them with fixed step sizes. Each format and tier entry pairs with the code at the
         ' same index.
         _extensionCodes = {16728, 4344142, 4345168, 4411468, 4475980, 4544581, 4671814, 4801359, 4870215, 5262919, 5721414, 1246774599, 1414088262}
-        ' 0, 1 and 2 select the icon-file, resource-library and FileIO.rI loaders in
+        ' 0, 1 and 2 select the icon-file, resource-library and FileHelper.rI loaders in
         ' LoadFrameImage and LoadImageFile.
         _extensionFormats = {1, 1, 2, 1, 1, 1, 2, 0, 2, 2, 2, 2, 2}
         _typeCodes = {4281929, 4345168, 4407898, 4544581, 4607062, 4671814, 4801359, 4870215, 5000779, 5065558, 5066804, 5066823, 5194823, 5194832, 5194835, 5194836, 5198401, 5262919, 5264196, 5527636, 5591628, 5721414, 5721430, 1246774599, 1297106247, 1414088262}
@@ -74,12 +74,12 @@ Friend Module ThumbnailCache
     ''' </summary>
     Friend Sub DeleteIgnoreMarker(key As String)
         If _primaryIgnoreKeys.RemoveSync(key) Then
-            ShellFileOps.Delete(AppPaths.CXK + key + ".ignore", True, False)
+            ShellFileOps.Delete(NameHelper.CXK + key + ".ignore", True, False)
         End If
     End Sub
     Friend Sub DeleteDatEntry(key As String)
         If _primaryDatKeys.RemoveSync(key) Then
-            ShellFileOps.Delete(AppPaths.CXK + key + ".dat", True, False)
+            ShellFileOps.Delete(NameHelper.CXK + key + ".dat", True, False)
         End If
     End Sub
     ''' <summary>
@@ -101,7 +101,7 @@ Friend Module ThumbnailCache
         ' File renames run after the lock is released, so disk work does not block other users of
         ' the list.
         If moveIgnore Then
-            ShellFileOps.Rename(AppPaths.CXK + oldKey + ".ignore", AppPaths.CXK + newKey + ".ignore", True, False)
+            ShellFileOps.Rename(NameHelper.CXK + oldKey + ".ignore", NameHelper.CXK + newKey + ".ignore", True, False)
             Return newKey
         End If
         SyncLock _primaryDatKeys
@@ -109,15 +109,15 @@ Friend Module ThumbnailCache
             ' touched.
             If Not (_primaryDatKeys.Remove(oldKey) AndAlso _primaryDatKeys.TryAdd(newKey)) Then Return newKey
         End SyncLock
-        ShellFileOps.Rename(AppPaths.CXK + oldKey + ".dat", AppPaths.CXK + newKey + ".dat", True, False)
+        ShellFileOps.Rename(NameHelper.CXK + oldKey + ".dat", NameHelper.CXK + newKey + ".dat", True, False)
         Return newKey
     End Function
     Friend Sub ClearSecondaryCache()
-        Dim folder = AppPaths.CXL
-        If FileIO.K5(folder) Then
+        Dim folder = NameHelper.CXL
+        If FileHelper.K5(folder) Then
             DeleteCacheFiles(folder)
         Else
-            FileIO.HP(folder, 8192)
+            FileHelper.HP(folder, 8192)
         End If
         SyncLock DatKeys
             DatKeys.Clear()
@@ -134,11 +134,11 @@ Friend Module ThumbnailCache
         ShellFileOps.Delete(folder + "*.ignore", True, False)
     End Sub
     Friend Sub ClearPrimaryCache()
-        Dim folder = AppPaths.CXK
-        If FileIO.K5(folder) Then
+        Dim folder = NameHelper.CXK
+        If FileHelper.K5(folder) Then
             DeleteCacheFiles(folder)
         Else
-            FileIO.HP(folder, 8192)
+            FileHelper.HP(folder, 8192)
         End If
         SyncLock _primaryDatKeys
             _primaryDatKeys.Clear()
@@ -154,7 +154,7 @@ Friend Module ThumbnailCache
     Private Function LoadIconFile(path As String, w As Integer, h As Integer) As Image
         Dim icon As IconFile = Nothing
         Try
-            Dim stream = FileIO.tw(path)
+            Dim stream = FileHelper.tw(path)
             Try
                 icon = IconFile.Open(stream)
             Finally
@@ -205,7 +205,7 @@ Friend Module ThumbnailCache
         ' Header sniffing: 00 00 01 00 is the icon-file header, "BM" marks a bitmap and "MZ" an
         ' executable.
         ReDim header(7)
-        index = FileIO.r(path, header, 8)
+        index = FileHelper.r(path, header, 8)
         If index >= 4 Then
             Select Case header(0)
                 Case 0
@@ -403,7 +403,7 @@ Friend Module ThumbnailCache
             Case 1
                 Return LoadResourceImage(path, index, w, h)
             Case 2
-                Return FileIO.rI(path, w, h)
+                Return FileHelper.rI(path, w, h)
             Case Else
                 Return Nothing
         End Select
@@ -416,7 +416,7 @@ Friend Module ThumbnailCache
             Case 1
                 Return LoadResourceImage(path, 0, w, h)
             Case 2
-                Return FileIO.rI(path, w, h)
+                Return FileHelper.rI(path, w, h)
             Case Else
                 Return Nothing
         End Select
@@ -641,7 +641,7 @@ Friend Module ThumbnailCache
     ''' Nothing when any size or position check fails.
     ''' </summary>
     Private Function LoadPsdThumbnail(path As String) As Image
-        Dim stream = FileIO.tw(path)
+        Dim stream = FileHelper.tw(path)
         Try
             Dim buffer(6) As Byte
             Dim length = stream.Length
@@ -747,11 +747,11 @@ Friend Module ThumbnailCache
         Return Nothing
     End Function
     ''' <summary>
-    ''' A page is rendered only when FileIO.MV returns more than zero, and it is disposed once
+    ''' A page is rendered only when FileHelper.MV returns more than zero, and it is disposed once
     ''' framed.
     ''' </summary>
     Private Function CreateTextThumbnail(path As String) As Image
-        If FileIO.MV(path, 1826, path) > 0 Then
+        If FileHelper.MV(path, 1826, path) > 0 Then
             Using page = TXT.RenderTextPage(path, mDPI.GapDiffZ, mDPI.GapDiffY)
                 Return DrawFramedThumbnail(page, GraphicsResources.WhiteColor)
             End Using
@@ -765,7 +765,7 @@ Friend Module ThumbnailCache
     Private Function LoadArchiveThumbnail(path As String, entryPattern As Regex, fallbackPattern As Regex) As Image
         Dim entry As IO.MemoryStream = Nothing
         Try
-            Dim stream = FileIO.tw(path)
+            Dim stream = FileHelper.tw(path)
             Try
                 entry = ZipEntryExtractor.ExtractMatchingEntry(stream, entryPattern, fallbackPattern)
             Finally
@@ -794,7 +794,7 @@ Friend Module ThumbnailCache
     Private Function LoadArchiveImage(path As String, entryPattern As Regex, fallbackPattern As Regex) As Image
         Dim entry As IO.MemoryStream = Nothing
         Try
-            Dim stream = FileIO.tw(path)
+            Dim stream = FileHelper.tw(path)
             Try
                 entry = ZipEntryExtractor.ExtractMatchingEntry(stream, entryPattern, fallbackPattern)
             Finally
@@ -900,7 +900,7 @@ Friend Module ThumbnailCache
     ''' must not delete them.
     ''' </summary>
     Friend Function GetThumbnailHandle(source As Object, size As Integer, Optional extension As String = Nothing) As IntPtr
-        Dim fromDisk As Boolean, buffer As FileIO.MemoryBuffer = Nothing, item As ShellLauncher.IndexedPath = Nothing, datPath As String = Nothing, thumb As Image = Nothing
+        Dim fromDisk As Boolean, buffer As FileHelper.MemoryBuffer = Nothing, item As ShellLauncher.IndexedPath = Nothing, datPath As String = Nothing, thumb As Image = Nothing
         Dim key = TryCast(source, String)
         If key IsNot Nothing Then
             key = HashUtil.CompactHash(key)
@@ -943,11 +943,11 @@ Friend Module ThumbnailCache
             Try
                 If Not _secondaryIgnoreKeys.ContainsSync(key) Then
                     Try
-                        datPath = AppPaths.CXL & key & ".dat"
+                        datPath = NameHelper.CXL & key & ".dat"
                         If DatKeys.ContainsSync(key) Then
                             fromDisk = True
                             Try
-                                thumb = FileIO.qI(datPath)
+                                thumb = FileHelper.qI(datPath)
                             Catch ex As Exception
                                 If Not API.eR(ex) Then Throw
                             End Try
@@ -981,7 +981,7 @@ Friend Module ThumbnailCache
                             Else
                                 _secondaryIgnoreKeys.AddSync(key)
                                 If fromDisk AndAlso DatKeys.RemoveSync(key) Then ShellFileOps.Delete(datPath, True, False)
-                                FileIO.CB(AppPaths.CXL & key & ".ignore")
+                                FileHelper.CB(NameHelper.CXL & key & ".ignore")
                                 Return IntPtr.Zero
                             End If
                         End If
@@ -1013,12 +1013,12 @@ Friend Module ThumbnailCache
                                     End If
                                 End Using
                                 handle = canvas.GetHbitmap(GraphicsResources.TransparentColor)
-                                buffer = New FileIO.MemoryBuffer(131072L)
+                                buffer = New FileHelper.MemoryBuffer(131072L)
                                 canvas.Save(buffer, GraphicsResources.PngFormat)
                             End Using
                         Else
                             handle = DirectCast(thumb, Bitmap).GetHbitmap(GraphicsResources.TransparentColor)
-                            buffer = New FileIO.MemoryBuffer(131072L)
+                            buffer = New FileHelper.MemoryBuffer(131072L)
                             thumb.Save(buffer, GraphicsResources.PngFormat)
                         End If
                     Finally
@@ -1033,7 +1033,7 @@ Friend Module ThumbnailCache
             End Try
             ' The PNG copy is written after the key is released, when other threads can already
             ' use the cached handle.
-            FileIO.KW(datPath, buffer)
+            FileHelper.KW(datPath, buffer)
             ' A key that came from disk is already in DatKeys.
             If Not fromDisk Then DatKeys.AddSync(key)
         Finally
@@ -1060,7 +1060,7 @@ Friend Module ThumbnailCache
     Friend Function LoadDiskCopy(key As String) As Image
         If _primaryDatKeys.ContainsSync(key) Then
             Try
-                Return FileIO.qI(AppPaths.CXK + key + ".dat")
+                Return FileHelper.qI(NameHelper.CXK + key + ".dat")
             Catch ex As Exception
                 DeleteDatEntry(key)
                 If Not API.eR(ex) Then Throw
@@ -1073,23 +1073,23 @@ Friend Module ThumbnailCache
     ''' target, that target once. isShared is set True when the shared extension image is returned
     ''' instead; the caller must not dispose that one.
     ''' </summary>
-    Private Function GetItemImage(path As String, extension As String, ByRef isShared As Boolean) As Image
+    Friend Function GetItemImage(path As String, extension As String, ByRef isShared As Boolean) As Image
         Dim hasTarget As Boolean, target As String = Nothing, usedTarget As Boolean, key As String, picture As Image = Nothing, resolved As Boolean
         ' Items without an extension share the image stored under the key ".".
         If extension Is Nothing Then
             extension = "."
         Else
             Dim folderType As Integer, shortcut As lib_shortcut.ShortcutData
-            If extension Is "LNK" AndAlso AppConfig.DH8.TryGet(path, shortcut, 0UL) <> 0 AndAlso (shortcut.f And 2) = 2 Then
+            If extension Is "LNK" AndAlso AppConfig.DH8.TryGet(path, shortcut, 0UL) <> 0 AndAlso (shortcut.Flags And 2) = 2 Then
                 hasTarget = True
-                target = shortcut.E0
+                target = shortcut.Target
             End If
             ' Only extensions known to TryGetFolderType get their own thumbnail. Any other
             ' extension goes straight to the shared extension image.
             Do While TryGetFolderType(extension, folderType)
-                If folderType = 1 AndAlso Not usedTarget AndAlso AppConfig.DH8.TryGet(path, shortcut, 0UL) <> 0 AndAlso (shortcut.f And 2) = 2 Then
+                If folderType = 1 AndAlso Not usedTarget AndAlso AppConfig.DH8.TryGet(path, shortcut, 0UL) <> 0 AndAlso (shortcut.Flags And 2) = 2 Then
                     hasTarget = True
-                    target = shortcut.E0
+                    target = shortcut.Target
                 End If
                 key = HashUtil.CompactHash(path)
                 If Not IsIgnored(key) Then
@@ -1158,7 +1158,7 @@ Friend Module ThumbnailCache
     ''' first one.
     ''' </summary>
     Friend Function GetOrCreateImage(key As String) As Image
-        Dim failed As Boolean, buffer As FileIO.MemoryBuffer = Nothing, picture As Image = Nothing
+        Dim failed As Boolean, buffer As FileHelper.MemoryBuffer = Nothing, picture As Image = Nothing
         Do
             SyncLock MemoryImages
                 If MemoryImages.TryGetValue(key, picture) Then Return picture
@@ -1182,11 +1182,11 @@ Friend Module ThumbnailCache
         Try
             Dim datPath As String
             Try
-                datPath = AppPaths.CXL & key & ".dat"
+                datPath = NameHelper.CXL & key & ".dat"
                 Dim loaded As Boolean
                 If DatKeys.ContainsSync(key) Then
                     Try
-                        picture = FileIO.qI(datPath)
+                        picture = FileHelper.qI(datPath)
                         loaded = True
                     Catch ex As Exception
                         If Not API.eR(ex) Then Throw
@@ -1197,7 +1197,7 @@ Friend Module ThumbnailCache
                 End If
                 If Not loaded Then
                     picture = CreateExtensionImage(key, mDPI.Height96, mDPI.Height96Alt)
-                    buffer = New FileIO.MemoryBuffer(131072L)
+                    buffer = New FileHelper.MemoryBuffer(131072L)
                     picture.Save(buffer, GraphicsResources.PngFormat)
                 End If
                 ' The image is published before the key is released, so woken waiters find it in
@@ -1208,7 +1208,7 @@ Friend Module ThumbnailCache
             Finally
                 API.mpr(_pendingKeys, key)
             End Try
-            If buffer IsNot Nothing Then FileIO.KW(datPath, buffer)
+            If buffer IsNot Nothing Then FileHelper.KW(datPath, buffer)
         Finally
             If buffer IsNot Nothing Then buffer.Close()
         End Try
@@ -1224,22 +1224,22 @@ Friend Module ThumbnailCache
     Private Function CreateThumbnail(pending As SortedFastList(Of String), path As String, folderType As Integer, key As String) As Image
         Dim picture As Image = Nothing
         Try
-            Dim buffer As FileIO.MemoryBuffer
+            Dim buffer As FileHelper.MemoryBuffer
             Try
                 Select Case folderType
                     Case 1
                         Dim shortcut As lib_shortcut.ShortcutData
                         If AppConfig.DH8.TryGet(path, shortcut, 0UL) <> 0 Then
-                            Dim flags As Byte = shortcut.f
+                            Dim flags As Byte = shortcut.Flags
                             If (flags And 64) = 64 Then
-                                picture = If((flags And 128) = 128, LoadFrameImage(shortcut.ZIC, shortcut.ZIX, mDPI.Height96, mDPI.Height96Alt), LoadImageFile(shortcut.ZIC, mDPI.Height96, mDPI.Height96Alt))
+                                picture = If((flags And 128) = 128, LoadFrameImage(shortcut.IconPath, shortcut.IconIndex, mDPI.Height96, mDPI.Height96Alt), LoadImageFile(shortcut.IconPath, mDPI.Height96, mDPI.Height96Alt))
                             End If
                             If picture Is Nothing Then
                                 If (flags And 1) = 1 Then
                                     Dim itemIndex As Integer, itemPath As String = Nothing
-                                    If ShellLauncher.TryGetShellItemInfo(path, shortcut.E0, itemPath, itemIndex) Then picture = LoadFrameImage(itemPath, If((flags And 128) = 128, shortcut.ZIX, itemIndex), mDPI.Height96, mDPI.Height96Alt)
+                                    If ShellLauncher.TryGetShellItemInfo(path, shortcut.Target, itemPath, itemIndex) Then picture = LoadFrameImage(itemPath, If((flags And 128) = 128, shortcut.IconIndex, itemIndex), mDPI.Height96, mDPI.Height96Alt)
                                 Else
-                                    picture = If((flags And 128) = 128, LoadFrameImage(shortcut.E0, shortcut.ZIX, mDPI.Height96, mDPI.Height96Alt), LoadImageFile(shortcut.E0, mDPI.Height96, mDPI.Height96Alt))
+                                    picture = If((flags And 128) = 128, LoadFrameImage(shortcut.Target, shortcut.IconIndex, mDPI.Height96, mDPI.Height96Alt), LoadImageFile(shortcut.Target, mDPI.Height96, mDPI.Height96Alt))
                                 End If
                             End If
                         Else
@@ -1250,7 +1250,7 @@ Friend Module ThumbnailCache
                     Case 3
                         picture = LoadIconFile(path, mDPI.Height96, mDPI.Height96Alt)
                     Case 4
-                        picture = FileIO.rI(path, mDPI.Height96, mDPI.Height96Alt)
+                        picture = FileHelper.rI(path, mDPI.Height96, mDPI.Height96Alt)
                     Case 5
                         picture = LoadPsdThumbnail(path)
                     Case 6
@@ -1273,7 +1273,7 @@ Friend Module ThumbnailCache
                 If Not (API.eD(ex) OrElse API.eF(ex)) Then Throw
             End Try
             If picture IsNot Nothing Then
-                buffer = New FileIO.MemoryBuffer(131072L)
+                buffer = New FileHelper.MemoryBuffer(131072L)
                 Try
                     ' Images with alpha are stored as PNG, all others as high-quality JPEG.
                     If DirectCast(picture.Tag, ImageInfo).HasAlpha Then
@@ -1281,7 +1281,7 @@ Friend Module ThumbnailCache
                     Else
                         picture.Save(buffer, GraphicsResources.JpegCodecInfo, GraphicsResources.HighQualityEncoderParams)
                     End If
-                    FileIO.KW(AppPaths.CXK & key & ".dat", buffer)
+                    FileHelper.KW(NameHelper.CXK & key & ".dat", buffer)
                 Finally
                     buffer.Close()
                 End Try
@@ -1294,7 +1294,7 @@ Friend Module ThumbnailCache
         Finally
             API.mpr(pending, key)
         End Try
-        FileIO.CB(AppPaths.CXK & key & ".ignore")
+        FileHelper.CB(NameHelper.CXK & key & ".ignore")
         Return Nothing
     End Function
     ''' <summary>
@@ -1321,7 +1321,7 @@ Friend Module ThumbnailCache
         If Not waited Then Return CreateThumbnail(_pendingKeys, path, folderType, key)
         If _primaryDatKeys.ContainsSync(key) Then
             Try
-                Return FileIO.qI(AppPaths.CXK & key & ".dat")
+                Return FileHelper.qI(NameHelper.CXK & key & ".dat")
             Catch ex As Exception
                 If Not API.eR(ex) Then Throw
             End Try
@@ -1348,10 +1348,10 @@ Friend Module ThumbnailCache
         _secondaryIgnoreKeys = New SortedFastList(Of String)(GraphicsResources.OrdinalStringSorter)
         SizedKeys = New SortedFastList(Of ThumbnailKey)(_sizeComparer, 64)
         _pendingKeys = New SortedFastList(Of String)(GraphicsResources.OrdinalStringSorter, 8)
-        NativeFileEnumerator.EnumerateFiles(AppPaths.CXK, "dat", _primaryDatKeys)
-        NativeFileEnumerator.EnumerateFiles(AppPaths.CXK, "ignore", _primaryIgnoreKeys)
-        NativeFileEnumerator.EnumerateFiles(AppPaths.CXL, "dat", DatKeys)
-        NativeFileEnumerator.EnumerateFiles(AppPaths.CXL, "ignore", _secondaryIgnoreKeys)
+        NativeFileEnumerator.EnumerateFiles(NameHelper.CXK, "dat", _primaryDatKeys)
+        NativeFileEnumerator.EnumerateFiles(NameHelper.CXK, "ignore", _primaryIgnoreKeys)
+        NativeFileEnumerator.EnumerateFiles(NameHelper.CXL, "dat", DatKeys)
+        NativeFileEnumerator.EnumerateFiles(NameHelper.CXL, "ignore", _secondaryIgnoreKeys)
     End Sub
     ''' <summary>
     ''' Deletes every cached HBITMAP, so any handle already returned by GetThumbnailHandle becomes

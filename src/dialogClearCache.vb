@@ -104,9 +104,9 @@ Friend NotInheritable Class dialogClearCache
             If BoundsCheck.Checked Then ClearRememberedBounds()
             If ThumbnailsIconsCheck.Checked Then ThumbnailCache.ClearPrimaryCache()
             If ExtensionsCheck.Checked Then ThumbnailCache.ClearSecondaryCache()
-            If ShortcutsCheck.Checked Then AppConfig.DH8.ZF()
-            If MusicCheck.Checked Then AppConfig.MusicTags.ZF()
-            If ShellCheck.Checked Then AppConfig.ShellLookup.ZF()
+            If ShortcutsCheck.Checked Then AppConfig.DH8.Clear()
+            If MusicCheck.Checked Then AppConfig.MusicTags.Clear()
+            If ShellCheck.Checked Then AppConfig.SH.Clear()
             ' The beep plays only when every selected clear has returned without throwing.
             System.Media.SystemSounds.Beep.Play()
         Catch

@@ -33,9 +33,9 @@ Friend NotInheritable Class dialogPassphrase
         If _passphraseBox.TextLength < 4 Then Return
         If _mode = ModeLock Then
             'lock
-            AppConfig.Database.[Set](Of String)("pps", HashUtil.Sha512Hex(_passphraseBox.Text))
+            AppConfig.Database.SetValue(Of String)("pps", HashUtil.Sha512Hex(_passphraseBox.Text))
         Else
-            If AppConfig.Database.TryGet(Of String)("pps", stored) Then
+            If AppConfig.Database.TryGetValue(Of String)("pps", stored) Then
                 If Not HashUtil.Sha512Hex(_passphraseBox.Text).Equals(stored) Then
                     ' On a mismatch the dialog stays open and keeps the entry.
                     _passphraseBox.ShowBalloon(Localizer.Translate("Incorrect passphrase"), Localizer.Translate("Entered passphrase does not match stored."), 3)

@@ -30,15 +30,15 @@ Friend NotInheritable Class dialogPortabilityLocal
 			'set vars
 			basePath = p & "Places\"
 			'write executable
-			ShellFileOps.Copy(AppPaths.CXO, p & "AldaRix.exe", True, True)
+			ShellFileOps.Copy(NameHelper.CXO, p & "AldaRix.exe", True, True)
 			'write Themes
-			ShellFileOps.Copy(New String() {AppPaths.C1E, AppPaths.F5 & "Themes\", AppPaths.F5 & "*.dat"}, basePath, True, True)
+			ShellFileOps.Copy(New String() {NameHelper.C1E, NameHelper.F5 & "Themes\", NameHelper.F5 & "*.dat"}, basePath, True, True)
 			'write containers and setup lib_database
 			Using u_lib As New AldaRix.lib_database(basePath & "np.dat", True)
 				u_lib.SetValue("mgc", True)
 				'get containers
 				basePath = basePath & "Containers\"
-				If Not FileIO.HP(basePath, 8192) Then Throw New Exception 'skip exception
+				If Not FileHelper.HP(basePath, 8192) Then Throw New Exception 'skip exception
 				' Stored paths become relative to the copy root; p is prepended only when the
 				' folders are copied.
 				basePath = "Places\Containers\"
@@ -46,11 +46,11 @@ Friend NotInheritable Class dialogPortabilityLocal
 				folderMap = u_lib.GetByPrefix(Of String)("fld_")
 				Do While folderMap.PopValue(key, value)
 					'get path
-					value = FileIO.EM(value)
+					value = FileHelper.EM(value)
 					' Folders failing these checks are not copied and keep their stored path.
-					If AppPaths.IST(value) = 6 Then
-						If FileIO.K5(value) Then
-							target = basePath & AppPaths.ZCb(AppPaths.ZGM(value))
+					If NameHelper.IST(value) = 6 Then
+						If FileHelper.K5(value) Then
+							target = basePath & NameHelper.ZCb(NameHelper.ZGM(value))
 							' A second container that resolves to an existing target gets a
 							' numbered folder instead, e.g. Places\Containers\0\, then 1\. Its
 							' name is stored first because the numbered folder no longer carries
@@ -142,7 +142,7 @@ Friend NotInheritable Class dialogPortabilityLocal
 		End Try
 	End Sub
 	Public Sub New()
-		Dim provider As AppPaths.PathProvider = AppPaths.PathProvider.n()
+		Dim provider As NameHelper.PathProvider = NameHelper.PathProvider.n()
 		Dim defaultPath As String
 		Try
 			defaultPath = provider.pD()
@@ -380,10 +380,10 @@ Friend NotInheritable Class dialogPortabilityLocal
 			If DestinationBox.TextLength > 0 Then
 				Dim destination As String
 				Try
-					destination = AppPaths.ZCb(DestinationBox.Text)
-					If FileIO.K5(destination) Then
+					destination = NameHelper.ZCb(DestinationBox.Text)
+					If FileHelper.K5(destination) Then
 						'check expected place folder
-						If FileIO.HP(destination & "Places\", 8192) Then
+						If FileHelper.HP(destination & "Places\", 8192) Then
 							' Set before the worker starts, because its loop stops as soon as the
 							' state is not 1.
 							copyState = 1

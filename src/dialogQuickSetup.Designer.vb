@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class dialogQuickSetup
         Header = New Controls.HeaderLabel
         SuspendLayout()
         AutoStartCheck.AutoSize = True : AutoStartCheck.Location = ScaledForm.ScalePoint(12, 13) : AutoStartCheck.TabIndex = 5
-        AutoStartCheck.UseMnemonic = True : If AppPaths.dx Then AutoStartCheck.Checked = True
+        AutoStartCheck.UseMnemonic = True : If NameHelper.dx Then AutoStartCheck.Checked = True
         AutoStartCheck.Text = Localizer.Translate("Run &automatically at startup") : AutoStartCheck.UseVisualStyleBackColor = True
         LayoutList.FormattingEnabled = True
         LayoutList.Items.AddRange(New Object() {Localizer.Translate("Casual (sides)"), Localizer.Translate("Casual (top)"), Localizer.Translate("Casual (bottom)"), Localizer.Translate("Artistic"), Localizer.Translate("Task list (side)"), Localizer.Translate("Organizer (side)")})

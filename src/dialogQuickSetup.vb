@@ -39,15 +39,15 @@ Partial Friend NotInheritable Class dialogQuickSetup
     End Sub
 
     Private Sub ApplySetup()
-        Dim minWidth As Integer, provider As AppPaths.PathProvider = Nothing
+        Dim minWidth As Integer, provider As NameHelper.PathProvider = Nothing
         Try
             If TemplateRadio.Checked Then
                 Dim dirPath As String
                 Dim primary As SystemMonitor.ScreenLayout.MonitorRect = SystemMonitor.CurrentLayout.PrimaryMonitor
                 '- define containers directory -
-                dirPath = AppPaths.F5 & "Containers\"
+                dirPath = NameHelper.F5 & "Containers\"
                 'pre-create it
-redoDirU:       If Not FileIO.HP(dirPath, 8192) Then
+redoDirU:       If Not FileHelper.HP(dirPath, 8192) Then
                     If MsgBox(Localizer.Translate("Containers directory could not be created."), Localizer.LayoutStyle + MsgBoxStyle.Critical + MsgBoxStyle.RetryCancel, Localizer.Translate("Containers Directory Creation Failure")) = MsgBoxResult.Cancel Then Return Else GoTo redoDirU
                 End If
 
@@ -61,36 +61,36 @@ redoDirU:       If Not FileIO.HP(dirPath, 8192) Then
                                     Case 2 'documents
                                         ' One provider is created lazily and shared by all tiles.
                                         ' The Finally calls d() on it only if it was created.
-                                        If provider Is Nothing Then provider = AppPaths.PathProvider.n
+                                        If provider Is Nothing Then provider = NameHelper.PathProvider.n
                                         path = provider.pM
                                     Case 1 'pictures
-                                        If provider Is Nothing Then provider = AppPaths.PathProvider.n
+                                        If provider Is Nothing Then provider = NameHelper.PathProvider.n
                                         path = provider.pFV
                                     Case 3 'downloads
                                         If SystemMonitor.OsVersionIndex >= 2 Then
-                                            If provider Is Nothing Then provider = New AppPaths.ShellPathProvider
-                                            path = CType(provider, AppPaths.ShellPathProvider).pDW
+                                            If provider Is Nothing Then provider = New NameHelper.ShellPathProvider
+                                            path = CType(provider, NameHelper.ShellPathProvider).pDW
                                         Else
                                             ' On lower OsVersionIndex values, an existing or
                                             ' creatable Downloads folder under ZRD is used as is.
                                             ' Otherwise the tile falls back to a folder under the
                                             ' containers directory.
-                                            path = AppPaths.ZRD & Localizer.Translate("Downloads")
-                                            If FileIO.HP(path, 8192) Then GoTo skipCrDir Else GoTo andSkipSPF
+                                            path = NameHelper.ZRD & Localizer.Translate("Downloads")
+                                            If FileHelper.HP(path, 8192) Then GoTo skipCrDir Else GoTo andSkipSPF
                                         End If
                                     Case Else
                                         GoTo andSkipSPF
                                 End Select
                                 ' The special folder is used only if it is non-empty and HP
                                 ' succeeds. Otherwise the tile gets dirPath plus its label.
-                                If path IsNot Nothing AndAlso path.Length <> 0 Then If FileIO.HP(path, 8192) Then GoTo skipCrDir
+                                If path IsNot Nothing AndAlso path.Length <> 0 Then If FileHelper.HP(path, 8192) Then GoTo skipCrDir
 andSkipSPF:                     path = dirPath & tile.Label
                             Catch
                                 Continue For
                             End Try
                             ' Ignore skips this tile. Abort returns and keeps the tiles already
                             ' stored.
-                            While Not FileIO.HP(path, 8192)
+                            While Not FileHelper.HP(path, 8192)
                                 Select Case MsgBox(Localizer.Translate("Container directory could not be created."), Localizer.LayoutStyle + MsgBoxStyle.Critical + MsgBoxStyle.AbortRetryIgnore, Localizer.Translate("Container Directory Creation Failure"))
                                     Case MsgBoxResult.Ignore : GoTo newSu
                                     Case MsgBoxResult.Abort : Return
@@ -119,7 +119,7 @@ skipCrDir:                  With primary
                             ' The key is hashed from the final path, so normalization must come
                             ' first. The same path yields the same key and overwrites earlier
                             ' values.
-                            path = AppPaths.ZCb(path) : If AppConfig.IsLoaded Then path = AppPaths.Z5a(path)
+                            path = NameHelper.ZCb(path) : If AppConfig.IsLoaded Then path = NameHelper.Z5a(path)
                             key = HashUtil.CompactHash(path) : .SetValue(Of String)("fld_" & key, path) : .SetValue(Of Byte)("type_" & key, tile.type)
                             ' The rectangle key includes the monitor's DeviceName, so the stored
                             ' bounds apply to this primary monitor only.

@@ -70,7 +70,7 @@ Friend NotInheritable Class dialogSorting : Inherits ThemedForm
                 .Maximum = _progressMaximum
                 .Value = _progressValue
             End With
-            If SystemMonitor.OsVersionIndex > SystemMonitor.MajorVersion.W2008 Then
+            If SystemMonitor.OsVersionIndex > SystemMonitor.OsVista Then
                 ShellLauncher.taskbar.SetProgressState(_handle, 2)
                 ShellLauncher.taskbar.SetProgressValue(_handle, _progressValue, _progressMaximum)
             End If
@@ -168,7 +168,7 @@ Friend NotInheritable Class dialogSorting : Inherits ThemedForm
         Else
             _progressBar.Value = v
             _progressValue = v
-            If SystemMonitor.OsVersionIndex > SystemMonitor.MajorVersion.W2008 Then
+            If SystemMonitor.OsVersionIndex > SystemMonitor.OsVista Then
                 ShellLauncher.taskbar.SetProgressState(_handle, 2)
                 ShellLauncher.taskbar.SetProgressValue(_handle, _progressValue, _progressMaximum)
             End If

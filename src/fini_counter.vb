@@ -43,7 +43,7 @@ Friend MustInherit Class fini_counter : Inherits Record
 		Dim sorter As PlaceSorter = CT
 		' The width grows with the text and has a minimum: 3 characters at 7 px each give 21,
 		' raised to Px22 when skinned.
-		Dim width As Integer = CInt(CSng(CounterText.Length * sorter.WZ.w))
+		Dim width As Integer = CInt(CSng(CounterText.Length * sorter.WZ.Width))
 		Dim h As Integer
 		If sorter.zsq Then
 			h = mDPI.Px20
@@ -110,9 +110,9 @@ Friend MustInherit Class fini_counter : Inherits Record
 					n = CFD
 					If n = limit Then GoTo AlignRight
 				Else
-					n = ii.h
+					n = ii.Height
 					ty = If(n = sorter.Q8, sorter.MMD, sorter.CCJ + n - mDPI.Px10)
-					n = ii.w
+					n = ii.Width
 					If n = limit Then GoTo AlignRight
 				End If
 				tx = sorter.CCI + n

@@ -13,17 +13,7 @@ Friend NotInheritable Class lib_database
     Implements IDisposable
     Private _saveTimer As QueueTimer
     Private _filePath As String
-    ''' <summary>
-    ''' Counts writers that hold or are waiting for the write lock. It rises on entry and falls only
-    ''' on exit, so ExitReadLock can tell whether a writer needs waking.
-    ''' </summary>
-    Private _waitingWriters As Integer
-    ''' <summary>
-    ''' Lock word. 0 means free and a positive n means n readers hold it. Integer.MinValue + n means
-    ''' a writer holds it while n readers have already counted themselves in and are waiting, so
-    ''' MinValue + 2 is a writer plus two queued readers.
-    ''' </summary>
-    Private _lockState As Integer
+    Private ReadOnly _gate As New ReadWriteGate()
     Private Const FORMAT_TEXT_V2 As Integer = 124
     Private Const FORMAT_BINARY As Integer = 125
     Private Const FORMAT_BINARY_CURRENT As Integer = 125
@@ -46,98 +36,23 @@ Friend NotInheritable Class lib_database
     Private Const DDM_UINT32 As Byte = 36
     Private Const DDM_UINT64 As Byte = 37
 
-    <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Sub WaitForWriteLock()
-        Monitor.Enter(Me)
-        Try
-            ' The state is retried while this thread holds the monitor. A releasing thread can
-            ' only pulse after Monitor.Enter, which it gets once this thread is inside Wait, so no
-            ' wake-up between a failed swap and Wait is lost.
-            While Interlocked.CompareExchange(_lockState, Integer.MinValue, 0) <> 0
-                If Not Monitor.Wait(Me, -1, False) Then Throw New Exception()
-            End While
-        Finally
-            Monitor.Exit(Me)
-        End Try
-    End Sub
-
+    ' The read/write lock is the one ReadWriteGate (search.vb), which Record uses too; these
+    ' members keep their names. The lock is not re-entrant: entering either side again on the
+    ' same thread while holding it blocks forever.
     Friend Sub EnterWriteLock()
-        Interlocked.Increment(_waitingWriters)
-        ' The swap from 0 succeeds only with no reader and no writer. A waiting writer does not
-        ' hold back new readers, because a positive state still admits them, so it gets in only
-        ' when the reader count drops to zero. The write lock is not re-entrant: entering either
-        ' lock again on the same thread while holding it blocks forever.
-        If Interlocked.CompareExchange(_lockState, Integer.MinValue, 0) <> 0 Then
-            WaitForWriteLock()
-        End If
+        _gate.EnterWrite()
     End Sub
-
-    <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Sub WaitForReadLock()
-        Monitor.Enter(Me)
-        Try
-            ' This reader is already counted in _lockState. It waits until a writer's exit makes
-            ' the state positive.
-            While _lockState <= 0
-                If Not Monitor.Wait(Me, -1, False) Then Throw New Exception()
-            End While
-        Finally
-            Monitor.Exit(Me)
-        End Try
-    End Sub
-
     Friend Sub EnterReadLock()
-        ' The reader is counted even while a writer holds the lock. A result of zero or less means
-        ' a writer is inside, and the writer's exit turns this queued count into an active read.
-        If Interlocked.Increment(_lockState) <= 0 Then
-            WaitForReadLock()
-        End If
+        _gate.EnterRead()
     End Sub
-
     Friend Function TryEnterReadLock() As Boolean
-        ' Unlike EnterReadLock, this never waits and never counts itself while a writer holds the
-        ' lock. It returns False instead.
-        Dim current As Integer = _lockState
-        Do
-            If current < 0 Then Return False
-            Dim found As Integer = Interlocked.CompareExchange(_lockState, current + 1, current)
-            If current = found Then Exit Do
-            current = found
-        Loop
-        Return True
+        Return _gate.TryEnterRead()
     End Function
-
-    <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Sub PulseWaiters()
-        Monitor.Enter(Me)
-        Monitor.PulseAll(Me)
-        Monitor.Exit(Me)
-    End Sub
-
     Friend Sub ExitWriteLock()
-        Dim current As Integer = _lockState
-        Dim found As Integer
-        Do
-            ' Subtracting MinValue removes the writer bit and keeps the queued readers, so
-            ' MinValue + 2 becomes 2 and both waiting readers now hold the lock. No overflow
-            ' occurs, because the result is just the reader count.
-            found = Interlocked.CompareExchange(_lockState, current - Integer.MinValue, current)
-            If current = found Then Exit Do
-            current = found
-        Loop
-        ' Wake waiters when other writers are still counted, or when readers queued up while this
-        ' writer held the lock.
-        If Interlocked.Decrement(_waitingWriters) > 0 OrElse found > Integer.MinValue Then
-            PulseWaiters()
-        End If
+        _gate.ExitWrite()
     End Sub
-
     Friend Sub ExitReadLock()
-        ' Only the last reader out wakes anyone, and only if a writer is counted. Readers never
-        ' wait on one another.
-        If Interlocked.Decrement(_lockState) = 0 AndAlso _waitingWriters > 0 Then
-            PulseWaiters()
-        End If
+        _gate.ExitRead()
     End Sub
 
     ''' <summary>
@@ -308,9 +223,9 @@ Friend NotInheritable Class lib_database
     End Function
 
     ''' <summary>
-    ''' Returns True and writes nothing when the stored value is of type t and equals compareValue;
-    ''' it compares with compareValue, not value. Otherwise it stores value, schedules a save and
-    ''' returns False. The read and the write take separate locks, so the pair is not atomic.
+    ''' Stores value, schedules a save and returns True when the key is missing or holds
+    ''' compareValue (a missing key counts as compareValue); otherwise writes nothing and returns
+    ''' False. The read and the write take separate locks, so the pair is not atomic.
     ''' </summary>
     Friend Function SetIfChanged(Of t As IEquatable(Of t))(key As String, value As t, compareValue As t) As Boolean
         EnterReadLock()
@@ -321,13 +236,15 @@ Friend NotInheritable Class lib_database
         Finally
             ExitReadLock()
         End Try
+        ' Mended: this returned True without writing and False after writing, so Sys.vb's
+        ' "shown only once" message (ce("pwd", True, False)) never showed.
         If found AndAlso TypeOf stored Is t Then
-            If DirectCast(stored, t).Equals(compareValue) Then
-                Return True
+            If Not DirectCast(stored, t).Equals(compareValue) Then
+                Return False
             End If
         End If
         SetValue(Of t)(key, value)
-        Return False
+        Return True
     End Function
 
     Public Function RemoveByPrefix(prefix As String) As Boolean
@@ -481,7 +398,7 @@ Friend NotInheritable Class lib_database
                     ' the order among entries with the same code is not kept.
                     Array.Sort(Of Byte, Integer)(typeCodes, itemIndexes, 0, itemCount, Nothing)
                     Dim pos As Integer
-                    Dim buffer As New FileIO.MemoryBuffer(262144L)
+                    Dim buffer As New FileHelper.MemoryBuffer(262144L)
                     Try
                         Dim writer As New BinaryDataWriter(buffer)
                         ' The first byte is the format code that the constructor checks.
@@ -554,7 +471,7 @@ Friend NotInheritable Class lib_database
                                             writer.wStr32(strings(pos))
                                         Next
                                     ElseIf TypeOf value Is ShiftList(Of String) Then
-                                        length = DirectCast(value, ShiftList(Of String)).l
+                                        length = DirectCast(value, ShiftList(Of String)).Count
                                         WriteArrayHeader(writer, length, DDM_SHIFTLIST)
                                         For pos = 0 To length - 1
                                             writer.wStr32(strings(pos))
@@ -624,7 +541,7 @@ Friend NotInheritable Class lib_database
                                 End If
                             End If
                         Loop While index < itemCount
-                        FileIO.KW(_filePath, buffer)
+                        FileHelper.KW(_filePath, buffer)
                     Finally
                         buffer.Dispose()
                     End Try
@@ -835,14 +752,14 @@ Friend NotInheritable Class lib_database
         Dim length16 As UShort
         Dim byteArray As Byte() = Nothing
         _saveTimer = New QueueTimer(New AppConfig.Funct(Of Integer, Boolean)(AddressOf Save), 180000UI)
-        ' A bare name becomes AppPaths.F5 & name & ".dat". With isFullPath the name is used as
+        ' A bare name becomes NameHelper.F5 & name & ".dat". With isFullPath the name is used as
         ' given.
-        name = If(isFullPath, name, AppPaths.F5 & name & ".dat")
+        name = If(isFullPath, name, NameHelper.F5 & name & ".dat")
         _filePath = name
         Do
             Dim answer As MsgBoxResult
             Try
-                Dim stream As IO.Stream = FileIO.tw(name)
+                Dim stream As IO.Stream = FileHelper.tw(name)
                 Try
                     Dim number As Integer
                     Dim reader As New BinaryDataReader(stream)

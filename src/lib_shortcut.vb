@@ -87,12 +87,12 @@ Partial Friend NotInheritable Class lib_shortcut
                 If i2.GetIDList(iip) = 0 AndAlso shll.DIA(iip, p) AndAlso p.Length > 1 AndAlso p(0) = ":"c AndAlso p(1) = ":"c Then
                     p = p.Substring(2)
                     Z7a2 = New DEN(p, 1)
-                    iip = API.gAM(0, lb.tBN)
+                    iip = API.GlobalAlloc(0, lb.tBN)
                     Try
                         If i2.GetIconLocation(iip, 32768, i) = 0 Then
                             Dim _ip As String
                             _ip = Marshal.PtrToStringUni(iip)
-                            Dim isr As Boolean = If(_ip.Length > 0 AndAlso NG.zm(_ip), True, False)
+                            Dim isr As Boolean = If(_ip.Length > 0 AndAlso NameHelper.zm(_ip), True, False)
                             If isr OrElse i <> 0 Then
                                 Dim ii As Integer
                                 If shll.cxi(shll.cf(p), p, ii) Then
@@ -118,20 +118,20 @@ Partial Friend NotInheritable Class lib_shortcut
                         API.GlobalFree(iip)
                     End Try
                 Else
-                    iip = API.gAM(0, lb.tBN)
+                    iip = API.GlobalAlloc(0, lb.tBN)
                     Try
                         If i2.GetPath(iip, 32768, IntPtr.Zero, 4) = 0 Then
                             p = Marshal.PtrToStringUni(iip)
-                            If p.Length > 0 AndAlso NG.zm(p) Then
+                            If p.Length > 0 AndAlso NameHelper.zm(p) Then
                                 Z7a2 = New DEN(p, 2)
                                 Dim _s As String
                                 If i2.GetWorkingDirectory(iip, 32768) = 0 Then
                                     _s = Marshal.PtrToStringUni(iip)
-                                    If _s.Length > 0 AndAlso NG.zm(_s) Then
-                                        _s = NG.ZCb(_s)
+                                    If _s.Length > 0 AndAlso NameHelper.zm(_s) Then
+                                        _s = NameHelper.ZCb(_s)
                                         ' The working folder is stored only when it differs from
-                                        ' the folder NG.ZDN derives from the target.
-                                        If Not String.Equals(_s, NG.ZDN(p)) Then
+                                        ' the folder NameHelper.ZDN derives from the target.
+                                        If Not String.Equals(_s, NameHelper.ZDN(p)) Then
                                             Z7a2.DEK = _s
                                             fl = fl Or 4
                                         End If
@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class lib_shortcut
                                 End If
                                 If i2.GetIconLocation(iip, 32768, i) = 0 Then
                                     _s = Marshal.PtrToStringUni(iip)
-                                    If _s.Length > 0 AndAlso NG.zm(_s) Then
+                                    If _s.Length > 0 AndAlso NameHelper.zm(_s) Then
                                         If Not String.Equals(_s, p) Then
                                             Z7a2.ZIC = _s
                                             fl = fl Or 64
@@ -158,7 +158,7 @@ Partial Friend NotInheritable Class lib_shortcut
                                     End If
                                 End If
                             Else
-                                ' A shortcut whose path is empty or fails NG.zm produces no entry.
+                                ' A shortcut whose path is empty or fails NameHelper.zm produces no entry.
                                 GoTo E0
                             End If
                         Else

@@ -1,7 +1,7 @@
 Imports System.IO, System.Text
 
 Friend NotInheritable Class lib_tags_music
-    Inherits FileBackedCache(Of lib_tags_music.MusicTag)
+    Inherits CacheBase(Of lib_tags_music.MusicTag)
 
     Friend NotInheritable Class MusicTag
         Implements System.IComparable(Of MusicTag)
@@ -249,7 +249,7 @@ Friend NotInheritable Class lib_tags_music
         If zt.Title Is Nothing OrElse zt.Title.Length = 0 Then zt.Title = NameHelper.ZGE(filePath)
         Return True
     End Function
-    Protected Overrides Function ReadValue(ByVal f As BinaryDataReader, ByRef i As MusicTag) As Boolean
+    Protected Overrides Function TryReadRecord(ByVal f As BinaryDataReader, ByRef i As MusicTag) As Boolean
         Dim b As Byte
         If f.rByte(b) <> 1 OrElse b = 0 Then Return False
         i = New MusicTag
@@ -261,7 +261,7 @@ Friend NotInheritable Class lib_tags_music
         If b And dt_f AndAlso f.rStr16(i.Album) <> 1 Then Return False
         Return True
     End Function
-    Protected Overrides Sub WriteValue(ByVal fs As BinaryDataWriter, ByVal i As MusicTag)
+    Protected Overrides Sub WriteRecord(ByVal fs As BinaryDataWriter, ByVal i As MusicTag)
         Dim k As Integer
         If i.TrackTotal > 0 Then k = 1
         If i.TrackNumber > 0 Then k = k Or 2
@@ -277,7 +277,7 @@ Friend NotInheritable Class lib_tags_music
         If k And dt_e Then fs.wStr16(i.Title)
         If k And dt_f Then fs.wStr16(i.Album)
     End Sub
-    Protected Overrides ReadOnly Property CacheName() As String
+    Protected Overrides ReadOnly Property FileBaseName() As String
         Get
             Return "mtg"
         End Get

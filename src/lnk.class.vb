@@ -235,6 +235,18 @@ L0:
     Partial Friend NotInheritable Class ShortcutData
         Implements IEquatable(Of ShortcutData)
 
+        Friend Target As String                    ' path/location
+        ''' <summary>
+        ''' 2 = path, 1 = shell location; bits above the kind mark the stored optional fields: 4
+        ''' WorkingDirectory, 16 ShowCommand, 32 Arguments, 64 IconPath, 128 IconIndex.
+        ''' </summary>
+        Friend Flags As Byte
+        Friend WorkingDirectory As String
+        Friend Arguments As String
+        Friend IconIndex As Integer
+        Friend IconPath As String                  ' icon location: file path or resource path
+        Friend ShowCommand As Byte
+
         Friend Function IsSameAs(o As ShortcutData) As Boolean
             ' Nothing never matches; otherwise every field is compared through operator =.
             If o Is Nothing OrElse Not (Me = o) Then Return False

@@ -185,6 +185,30 @@ Friend NotInheritable Class BinaryDataReader
    Return 0
   End If
  End Function
+ ''' <summary>
+ ''' Reads what wRect writes: Left, Top, Width and Height as four Int32 values.
+ ''' </summary>
+ Friend Function rRect(ByRef o As Rectangle) As Integer
+  Dim x, y, w, h As Int32
+  If ReadInt32(x) = 1 AndAlso ReadInt32(y) = 1 AndAlso ReadInt32(w) = 1 AndAlso ReadInt32(h) = 1 Then
+   o = New Rectangle(x, y, w, h)
+   Return 1
+  Else
+   Return 0
+  End If
+ End Function
+ ''' <summary>
+ ''' Reads what WriteRectSpec writes: Label, then Primary, Secondary, Tertiary and Quaternary.
+ ''' </summary>
+ Friend Function rDE3(ByRef o As LookupKey) As Integer
+  Dim l As String = Nothing, a, b, c, e As Int32
+  If rStr32(l) = 1 AndAlso ReadInt32(a) = 1 AndAlso ReadInt32(b) = 1 AndAlso ReadInt32(c) = 1 AndAlso ReadInt32(e) = 1 Then
+   o = New LookupKey(l, a, b, c, e)
+   Return 1
+  Else
+   Return 0
+  End If
+ End Function
  Friend Function rStr16(ByRef o As String) As Integer
   If fs.Read(d, 0, 2) = 2 Then
    Dim s As Integer

@@ -527,7 +527,7 @@ NotInheritable Class SimilaritySorter
                 Case 0
                     ' Files over &H1400000 bytes (20 MiB) are skipped unless AppConfig.IsDirty is
                     ' set.
-                    If (AppConfig.IsDirty OrElse FileSize <= &H1400000UI) AndAlso AppConfig.MusicTags.TryGet(FilePath, _tags) Then
+                    If (AppConfig.IsDirty OrElse FileSize <= &H1400000UI) AndAlso AppConfig.MusicTags.TryGet(FilePath, _tags) <> 0 Then
                         _tagState = 2
                         ' The recursive call lands in Case 2 and returns True.
                         Return LoadTags()
@@ -1026,6 +1026,19 @@ Class ReadWriteGate
             WaitForRead()
         End If
     End Sub
+
+    Friend Function TryEnterRead() As Boolean
+        ' Unlike EnterRead, this never waits and never counts itself while a writer holds the
+        ' gate. It returns False instead.
+        Dim current As Integer = _state
+        Do
+            If current < 0 Then Return False
+            Dim found As Integer = Interlocked.CompareExchange(_state, current + 1, current)
+            If current = found Then Exit Do
+            current = found
+        Loop
+        Return True
+    End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
     Private Sub WaitForRead()

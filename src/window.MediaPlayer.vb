@@ -87,9 +87,9 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
             Case 128   ' WM_SETICON
                 Dim w As IntPtr = m.WParam
                 If w = AppConfig.ProcAddress3 Then   ' Big
-                    m.LParam = Icon.l
+                    m.LParam = Icon.LargeHandle
                 ElseIf w = IntPtr.Zero Then   ' Small
-                    m.LParam = Icon.s
+                    m.LParam = Icon.SmallHandle
                 End If
             Case 275   ' WM_TIMER
                 Dim t As IntPtr = m.WParam
@@ -271,7 +271,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
                         AssignWindow()   ' Re-Assign window
                         UpdateSize()
                         UpdateVideoBounds()
-                        If pp() Then
+                        If player.PlayNotify(_handle) <> 0 Then
                             seekTo = -1
                             StartTimer()
                             Exit Sub
@@ -319,7 +319,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         If Not mmz OrElse WindowState = FormWindowState.Normal Then   ' Update size
             hp4 += vpb
             wh += vph
-            tdm = player.Listener.gcs()  ' Current visible
+            tdm = player.Listener.GetSourceInfo()  ' Current visible
             ' The window counts as big when it exceeds the work area, or when both sides reach it,
             ' since x<<3\W >= 8 holds exactly when x >= W.
             If hp4 > tdm.WorkWidth OrElse wh > tdm.WorkHeight OrElse (hp4 << 3) \ tdm.WorkWidth >= 8 AndAlso (wh << 3) \ tdm.WorkHeight >= 8 Then
@@ -401,7 +401,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         If player.TryAttach(Me) Then
             UpdateVideoBounds()
             loaded = True
-            If pp() Then   ' Start timer
+            If player.PlayNotify(_handle) <> 0 Then   ' Start timer
                 StartTimer()
                 Exit Sub
             End If

@@ -48,13 +48,13 @@ Partial Friend NotInheritable Class windowSettings
     Protected Overrides Sub WndProc(ByRef m As Message)
         Select Case m.Msg
             Case &H20 ' WM_SETCURSOR
-                API.SetCursor(sys.ArrowCursor)
+                API.SetCursor(SystemMonitor.ArrowCursor)
             ' On OsVersionIndex 6 with composition on, WM_NCCALCSIZE is swallowed. This is the
             ' same condition under which PositionWindow extends the frame, so the two checks must
             ' stay in step.
             Case &H83 ' WM_NCCALCSIZE
-                If sys.OsVersionIndex = 6 Then
-                    If sys.CompositionOn Then
+                If SystemMonitor.OsVersionIndex = 6 Then
+                    If SystemMonitor.CompositionOn Then
                         Exit Sub
                     End If
                 End If
@@ -81,7 +81,7 @@ Partial Friend NotInheritable Class windowSettings
     End Property
 
     ''' <summary>
-    ''' Marks a place as scheduled or unscheduled from the display-time dialog. Yes sets C52 to 4,
+    ''' Marks a place as scheduled or unscheduled from the display-time dialog. Yes sets Kind to 4,
     ''' the value AddPlaceItem gives scheduled places. No clears it to 0, but only if it was 4. Any
     ''' other result changes nothing. Errors are swallowed.
     ''' </summary>
@@ -89,23 +89,23 @@ Partial Friend NotInheritable Class windowSettings
         _dialogOpen = True
         Try
             ' Works only when the list reports a selection. The selected item is assumed to be a
-            ' place, because its C5V is read as the place id string.
-            If ItemList.CA3() Then
-                Dim det As Controls.CategorizedListview.ListItem = ItemList.CE4
-                Using dlo As New dialogPlaceTime(CStr(det.C5V))
-                    dlo.Text = TextTruncator.TruncateText(det.AK, 100) + " " + Localizer.Translate("Display Properties")
+            ' place, because its Tag is read as the place id string.
+            If ItemList.HasSelection() Then
+                Dim det As Controls.CategorizedListview.ListItem = ItemList.SelectedItem
+                Using dlo As New dialogPlaceTime(CStr(det.Tag))
+                    dlo.Text = TextTruncator.TruncateText(det.Title, 100) + " " + Localizer.Translate("Display Properties")
                     Select Case dlo.ShowDialog(Me)
                         Case Windows.Forms.DialogResult.Yes
                             _placesChanged = True
-                            If det.C52 <> 4 Then
-                                det.C52 = 4
-                                ItemList.ZJ()
+                            If det.Kind <> 4 Then
+                                det.Kind = 4
+                                ItemList.RedrawSelected()
                             End If
                         Case Windows.Forms.DialogResult.No
-                            If det.C52 = 4 Then
-                                det.C52 = 0
+                            If det.Kind = 4 Then
+                                det.Kind = 0
                                 _placesChanged = True
-                                ItemList.ZJ()
+                                ItemList.RedrawSelected()
                             End If
                     End Select
                 End Using
@@ -121,12 +121,12 @@ Partial Friend NotInheritable Class windowSettings
     End Sub
 
     ''' <summary>
-    ''' The comparison is an exact, case-sensitive String.Equals on C5W. Callers must first convert
+    ''' The comparison is an exact, case-sensitive String.Equals on Info. Callers must first convert
     ''' the path to the same form (Z5a when relative paths are on), or duplicates slip through.
     ''' </summary>
     Private Function IsPlaceListed(ByVal location As String) As Boolean
-        For Each ct As Controls.CategorizedListview.ListItem In ItemList.CER("Places").Values
-            If ct.C5W.Equals(location) Then
+        For Each ct As Controls.CategorizedListview.ListItem In ItemList.Categories("Places").Values
+            If ct.Info.Equals(location) Then
                 Return True
             End If
         Next
@@ -185,26 +185,26 @@ Partial Friend NotInheritable Class windowSettings
     Private Sub AddPlaceItem(ByVal id As String, ByVal location As String, ByVal scheduled As Boolean, Optional ByVal kind As Byte = 0, Optional ByVal store As Boolean = False)
         Dim det As New Controls.CategorizedListview.ListItem(Nothing, Nothing, Nothing, 0, Nothing, Nothing)
         If AppConfig.IsLoaded Then
-            det.C5W = NameHelper.Z5a(location)
-            det.FE = API.LTR(det.C5W)
+            det.Info = NameHelper.Z5a(location)
+            det.Subtitle = API.LTR(det.Info)
         Else
-            det.C5W = location
-            det.FE = API.LTR(location)
+            det.Info = location
+            det.Subtitle = API.LTR(location)
         End If
-        det.C5V = id
+        det.Tag = id
         If scheduled Then
-            det.C52 = 4
+            det.Kind = 4
         End If
         With AppConfig.Database
             ' A saved "name_" + id entry overrides the name derived from the location.
-            If Not .TryGetValue(Of String)("name_" & id, det.AK) Then
-                det.AK = PlaceSorter.zqr(location)
+            If Not .TryGetValue(Of String)("name_" & id, det.Title) Then
+                det.Title = PlaceSorter.zqr(location)
             End If
             ' _nextItemId is shared by the Places and Rules categories. Every row therefore gets
             ' an id that is unique across both, and the icon loader relies on that id to find the
             ' row again.
-            ItemList.CER("Places").Add(_nextItemId, det)
-            ' The queue receives the location as passed in, not the converted C5W form.
+            ItemList.Categories("Places").Add(_nextItemId, det)
+            ' The queue receives the location as passed in, not the converted Info form.
             _iconQueue.Add(_nextItemId, "Places", location)
             _nextItemId += 1
             If store Then
@@ -232,15 +232,15 @@ Partial Friend NotInheritable Class windowSettings
                 If _iconQueue.Pop(id, category, location) Then
                     Monitor.Exit(_iconQueue)
                     ' If the row was removed while its thumbnail was being built, TryGetValue
-                    ' fails and the image is not attached. ItemList.CER is locked because the UI
+                    ' fails and the image is not attached. ItemList.Categories is locked because the UI
                     ' thread reads the same rows.
                     If ThumbnailCache.TryCreateMosaic(location, mDPI.Px32, icn) Then
-                        Monitor.Enter(ItemList.CER)
-                        If ItemList.CER(category).TryGetValue(id, ct) Then
+                        Monitor.Enter(ItemList.Categories)
+                        If ItemList.Categories(category).TryGetValue(id, ct) Then
                             ct.icon = icn
                             loaded = True
                         End If
-                        Monitor.Exit(ItemList.CER)
+                        Monitor.Exit(ItemList.Categories)
                     End If
                     Monitor.Enter(_iconQueue)
                 ElseIf loaded Then
@@ -278,15 +278,15 @@ Partial Friend NotInheritable Class windowSettings
     ''' window on the primary monitor beside the taskbar or next to the active window's rectangle.
     ''' </summary>
     Private Sub PositionWindow()
-        If sys.OsVersionIndex = 6 Then
-            If sys.CompositionOn Then
+        If SystemMonitor.OsVersionIndex = 6 Then
+            If SystemMonitor.CompositionOn Then
                 API.Sl32(_handle, -16, &H80C40000)
                 If DesktopWindowManager.ExtendFrame(_handle, 1, 0, 0, 0) Then
                     GoTo Placement
                 End If
             End If
-        ElseIf sys.CompositionSupported Then
-            If sys.CompositionOn OrElse sys.OsVersionIndex = 1 Then
+        ElseIf SystemMonitor.CompositionSupported Then
+            If SystemMonitor.CompositionOn OrElse SystemMonitor.OsVersionIndex = 1 Then
                 API.Sl32(_handle, -16, &H80840000)
                 GoTo Placement
             End If
@@ -301,7 +301,7 @@ Placement:
         Dim hgt As Integer = wndSize.Height
         Dim workLeft, workTop, workWidth, workHeight, workRight, workBottom As Integer
         Dim scrLeft, scrTop, scrRight, scrBottom, scrWidth, scrHeight As Integer
-        With sys.CurrentLayout.PrimaryMonitor
+        With SystemMonitor.CurrentLayout.PrimaryMonitor
             workLeft = .WorkLeft
             workTop = .WorkTop
             workWidth = .WorkWidth
@@ -338,7 +338,7 @@ Placement:
         Dim ix, iy As Integer
         ' On OsVersionIndex 1 the window is placed against the cursor, with its bottom-right
         ' corner at the cursor where possible, and is then positioned directly.
-        If sys.OsVersionIndex = 1 Then
+        If SystemMonitor.OsVersionIndex = 1 Then
             Dim cursorPos As API.NativePoint
             If API.GetCursorPos(cursorPos) Then
                 GoTo DefaultPlacement
@@ -379,7 +379,7 @@ Placement:
         End If
         ' With composition on before OsVersionIndex 6, the work area is shrunk by 8 scaled pixels
         ' on every side, so later clamping keeps that margin from the edges.
-        If sys.CompositionOn AndAlso sys.OsVersionIndex < 6 Then
+        If SystemMonitor.CompositionOn AndAlso SystemMonitor.OsVersionIndex < 6 Then
             workLeft += mDPI.Px8
             workTop += mDPI.Px8
             workRight -= mDPI.Px8
@@ -536,8 +536,8 @@ SetPosition:
     ''' </summary>
     Protected Overrides Sub OnLoadCore(ByVal e As EventArgs)
         PositionWindow()
-        If sys.OsVersionIndex >= 2 Then
-            AddHandler sys.AeroStateChanged, AddressOf RefreshWindow
+        If SystemMonitor.OsVersionIndex >= 2 Then
+            AddHandler SystemMonitor.AeroStateChanged, AddressOf RefreshWindow
         End If
         MyBase.OnLoadCore(e)
     End Sub
@@ -557,7 +557,7 @@ SetPosition:
     End Function
 
     ''' <summary>
-    ''' Stored in C5V of every rule row. Key is the hash used in the "rule_" + Key database entry,
+    ''' Stored in Tag of every rule row. Key is the hash used in the "rule_" + Key database entry,
     ''' and Rule is the rule shown in that row.
     ''' </summary>
     Private Structure RuleEntry
@@ -570,85 +570,85 @@ SetPosition:
     End Structure
 
     Private Shared Sub SetRuleItem(ByVal k As String, ByVal rule As MatchRule, ByVal mi As Controls.CategorizedListview.ListItem)
-        mi.C5V = New RuleEntry(k, rule)
+        mi.Tag = New RuleEntry(k, rule)
         DescribeRule(rule, mi)
     End Sub
 
     ''' <summary>
-    ''' Sets the row's caption (AK), icon index (C52) and subtitle (FE) from the rule. Modes other
-    ''' than 0 to 2 leave AK and C52 as they were, so the placeholder replacement then works on the
+    ''' Sets the row's caption (Title), icon index (Kind) and subtitle (Subtitle) from the rule. Modes other
+    ''' than 0 to 2 leave Title and Kind as they were, so the placeholder replacement then works on the
     ''' previous caption.
     ''' </summary>
     Private Shared Sub DescribeRule(ByVal rule As MatchRule, ByVal mi As Controls.CategorizedListview.ListItem)
         ' The icon index follows the mode: move 1, link 2, copy 3.
         Select Case rule.Mode
             Case 0
-                mi.AK = Localizer.Translate("Move from ~f to ~t")
-                mi.C52 = 1
+                mi.Title = Localizer.Translate("Move from ~f to ~t")
+                mi.Kind = 1
             Case 1
-                mi.AK = Localizer.Translate("Copy from ~f to ~t")
-                mi.C52 = 3
+                mi.Title = Localizer.Translate("Copy from ~f to ~t")
+                mi.Kind = 3
             Case 2
-                mi.AK = Localizer.Translate("Link from ~f to ~t")
-                mi.C52 = 2
+                mi.Title = Localizer.Translate("Link from ~f to ~t")
+                mi.Kind = 2
         End Select
         ' Both paths are cut to 15 characters so the caption fits the row.
-        mi.AK = mi.AK.Replace("~f", TextTruncator.TruncateText(NameHelper.ZGM(rule.Primary), 15)).Replace("~t", TextTruncator.TruncateText(NameHelper.ZGM(rule.Secondary), 15))
+        mi.Title = mi.Title.Replace("~f", TextTruncator.TruncateText(NameHelper.ZGM(rule.Primary), 15)).Replace("~t", TextTruncator.TruncateText(NameHelper.ZGM(rule.Secondary), 15))
         Select Case rule.Kind
             Case 0
                 ' For a time rule, IsSwapped turns "between" into "not between" the two times.
                 If Not rule.IsSwapped Then
-                    mi.FE = Localizer.Translate("From ~s to ~e")
+                    mi.Subtitle = Localizer.Translate("From ~s to ~e")
                 Else
-                    mi.FE = Localizer.Translate("Not between ~s and ~e")
+                    mi.Subtitle = Localizer.Translate("Not between ~s and ~e")
                 End If
-                mi.FE = mi.FE.Replace("~s", FormatTime(rule.MinValue)).Replace("~e", FormatTime(rule.MaxValue))
+                mi.Subtitle = mi.Subtitle.Replace("~s", FormatTime(rule.MinValue)).Replace("~e", FormatTime(rule.MaxValue))
             Case 1
-                mi.FE = Localizer.Translate("When name matches ~p").Replace("~p", rule.Pattern.ToString)
+                mi.Subtitle = Localizer.Translate("When name matches ~p").Replace("~p", rule.Pattern.ToString)
             Case 2
                 ' Going by the texts, the Checksum bits are home 2, work 4, on the move 8 and
                 ' remote session 16. A value of 31 shows "Always". When neither the home bit nor
                 ' the move bit is set, "work" is shown whether or not bit 4 is set.
                 If (rule.Checksum And 31) = 31 Then
-                    mi.FE = Localizer.Translate("Always")
+                    mi.Subtitle = Localizer.Translate("Always")
                 ElseIf (rule.Checksum And 16) = 16 Then
                     If (rule.Checksum And 2) = 2 Then
                         If (rule.Checksum And 8) = 8 Then
-                            mi.FE = Localizer.Translate("While at home, on the move or remote session")
+                            mi.Subtitle = Localizer.Translate("While at home, on the move or remote session")
                         ElseIf (rule.Checksum And 4) = 4 Then
-                            mi.FE = Localizer.Translate("While at home, work or remote session")
+                            mi.Subtitle = Localizer.Translate("While at home, work or remote session")
                         Else
-                            mi.FE = Localizer.Translate("While at home or remote session")
+                            mi.Subtitle = Localizer.Translate("While at home or remote session")
                         End If
                     ElseIf (rule.Checksum And 8) = 8 Then
                         If (rule.Checksum And 4) = 4 Then
-                            mi.FE = Localizer.Translate("While at work, on the move or remote session")
+                            mi.Subtitle = Localizer.Translate("While at work, on the move or remote session")
                         Else
-                            mi.FE = Localizer.Translate("While on the move or remote session")
+                            mi.Subtitle = Localizer.Translate("While on the move or remote session")
                         End If
                     Else
-                        mi.FE = Localizer.Translate("While at work or remote session")
+                        mi.Subtitle = Localizer.Translate("While at work or remote session")
                     End If
                 ElseIf (rule.Checksum And 2) = 2 Then
                     If (rule.Checksum And 8) = 8 Then
                         If (rule.Checksum And 4) = 4 Then
-                            mi.FE = Localizer.Translate("While at home, work or on the move")
+                            mi.Subtitle = Localizer.Translate("While at home, work or on the move")
                         Else
-                            mi.FE = Localizer.Translate("While at home or on the move")
+                            mi.Subtitle = Localizer.Translate("While at home or on the move")
                         End If
                     ElseIf (rule.Checksum And 4) = 4 Then
-                        mi.FE = Localizer.Translate("While at home or work")
+                        mi.Subtitle = Localizer.Translate("While at home or work")
                     Else
-                        mi.FE = Localizer.Translate("While at home")
+                        mi.Subtitle = Localizer.Translate("While at home")
                     End If
                 ElseIf (rule.Checksum And 8) = 8 Then
                     If (rule.Checksum And 4) = 4 Then
-                        mi.FE = Localizer.Translate("While at work or on the move")
+                        mi.Subtitle = Localizer.Translate("While at work or on the move")
                     Else
-                        mi.FE = Localizer.Translate("While on the move")
+                        mi.Subtitle = Localizer.Translate("While on the move")
                     End If
                 Else
-                    mi.FE = Localizer.Translate("While at work")
+                    mi.Subtitle = Localizer.Translate("While at work")
                 End If
         End Select
     End Sub
@@ -660,7 +660,7 @@ SetPosition:
     Private Sub AddRuleItem(ByVal i As String, ByVal rule As MatchRule)
         Dim mi As New Controls.CategorizedListview.ListItem(Nothing, Nothing, Nothing, 0, Nothing, Nothing)
         SetRuleItem(i, rule, mi)
-        ItemList.CER("Rules").Add(_nextItemId, mi)
+        ItemList.Categories("Rules").Add(_nextItemId, mi)
         _iconQueue.Add(_nextItemId, "Rules", rule.PrimaryKey)
         _nextItemId += 1
     End Sub
@@ -672,9 +672,9 @@ SetPosition:
     Private Sub EditRule() Handles FilterButton.Click
         _dialogOpen = True
         Try
-            ' The selected item is assumed to be a rule, because its C5V is cast to RuleEntry.
-            If ItemList.CA3() Then
-                Dim entry As RuleEntry = CType(ItemList.CE4.C5V, RuleEntry)
+            ' The selected item is assumed to be a rule, because its Tag is cast to RuleEntry.
+            If ItemList.HasSelection() Then
+                Dim entry As RuleEntry = CType(ItemList.SelectedItem.Tag, RuleEntry)
                 Dim mo As MatchRule
                 Using wo As New dialogFileFolderRule(entry.Rule)
                     Select Case wo.ShowDialog(Me)
@@ -692,29 +692,29 @@ SetPosition:
                     Dim ar As String = mo.ComputeHash()
                     .SetValue(Of MatchRule)("rule_" & ar, mo)
                     _rulesChanged = True
-                    SetRuleItem(ar, mo, ItemList.CE4)
+                    SetRuleItem(ar, mo, ItemList.SelectedItem)
                     ' The icon is reloaded only when the primary location changed. Otherwise a
                     ' redraw is enough.
                     If mo.PrimaryKey.Equals(entry.Rule.PrimaryKey) Then
-                        ItemList.ZJ()
+                        ItemList.RedrawSelected()
                         Exit Sub
                     End If
                     Monitor.Enter(_iconQueue)
                     ' When the row's load was no longer pending, its old icon is disposed and the
                     ' row is queued again under the same list id for the new primary.
-                    If Not _iconQueue.remove(ItemList.CEP) Then
-                        With ItemList.CE4
+                    If Not _iconQueue.remove(ItemList.SelectedId) Then
+                        With ItemList.SelectedItem
                             If .icon IsNot Nothing Then
                                 .icon.Dispose()
                                 .icon = Nothing
                             End If
                         End With
-                        _iconQueue.Add(ItemList.CEP, "Rules", mo.Primary)
+                        _iconQueue.Add(ItemList.SelectedId, "Rules", mo.Primary)
                         Monitor.PulseAll(_iconQueue)
                     End If
                     Monitor.Exit(_iconQueue)
                 End With
-                ItemList.ZJ()
+                ItemList.RedrawSelected()
             End If
         Finally
             _dialogOpen = False
@@ -820,8 +820,8 @@ SetPosition:
         Dim places As SortedArrayMap(Of String, PlaceRecord) = AppConfig.ImageInfoCache
         Monitor.Enter(places)
         Try
-            For Each item As Controls.CategorizedListview.ListItem In ItemList.CER("Places").Values
-                Dim key As String = CStr(item.C5V)
+            For Each item As Controls.CategorizedListview.ListItem In ItemList.Categories("Places").Values
+                Dim key As String = CStr(item.Tag)
                 Dim bx As PlaceRecord
                 If places.TryGetValue(key, bx) Then
                     Dim location As String
@@ -833,20 +833,20 @@ SetPosition:
                     ' Places are compared against the stored form in UY, not the displayed text.
                     If Not location.Equals(bx.UY) Then
                         bx.UY = location
-                        item.FE = API.LTR(location)
+                        item.Subtitle = API.LTR(location)
                         AppConfig.Database.SetValue(Of String)("fld_" & bx.id, location)
                         wv = True
                     End If
                 Else
                     Dim location As String
                     If AppConfig.IsLoaded Then
-                        location = NameHelper.Z5a(item.C5W)
+                        location = NameHelper.Z5a(item.Info)
                     Else
-                        location = item.C5W
+                        location = item.Info
                     End If
-                    If Object.Equals(item.FE, False) Then
-                        item.FE = API.LTR(location)
-                        AppConfig.Database.SetValue(Of String)("fld_" & CStr(item.C5V), location)
+                    If Object.Equals(item.Subtitle, False) Then
+                        item.Subtitle = API.LTR(location)
+                        AppConfig.Database.SetValue(Of String)("fld_" & CStr(item.Tag), location)
                         wv = True
                     End If
                 End If
@@ -854,8 +854,8 @@ SetPosition:
         Finally
             Monitor.Exit(places)
         End Try
-        For Each item As Controls.CategorizedListview.ListItem In ItemList.CER("Rules").Values
-            Dim entry As RuleEntry = CType(item.C5V, RuleEntry)
+        For Each item As Controls.CategorizedListview.ListItem In ItemList.Categories("Rules").Values
+            Dim entry As RuleEntry = CType(item.Tag, RuleEntry)
             With entry.Rule
                 Dim newPrimary As String
                 Dim newSecondary As String
@@ -916,18 +916,18 @@ SetPosition:
 
     ''' <summary>
     ''' Deleting a place removes its own key, every "*_" + key and key + "_*" entry, and its ".dat"
-    ''' file under NameHelper.F5. Deleting a rule removes only its "rule_" entry. CA4 is called even
+    ''' file under NameHelper.F5. Deleting a rule removes only its "rule_" entry. RemoveSelected is called even
     ''' when nothing is selected.
     ''' </summary>
-    Private Sub RemoveSelected() Handles ItemList.ZDL
-        If ItemList.CA3() Then
+    Private Sub RemoveSelected() Handles ItemList.DeleteRequested
+        If ItemList.HasSelection() Then
             With AppConfig.Database
                 If _ruleSelected Then
-                    Dim entry As RuleEntry = CType(ItemList.CE4.C5V, RuleEntry)
+                    Dim entry As RuleEntry = CType(ItemList.SelectedItem.Tag, RuleEntry)
                     .Remove("rule_" & entry.Key)
                     _rulesChanged = True
                 ElseIf _placeSelected Then
-                    Dim key As String = CStr(ItemList.CE4.C5V)
+                    Dim key As String = CStr(ItemList.SelectedItem.Tag)
                     .Remove(key)
                     .RemoveBySuffix("_" & key)
                     .RemoveByPrefix(key & "_")
@@ -936,7 +936,7 @@ SetPosition:
                 End If
             End With
         End If
-        ItemList.CA4()
+        ItemList.RemoveSelected()
     End Sub
 
     Private Sub RemoveMenuItem_Click(ByVal s As Object, ByVal e As EventArgs) Handles RemovePlaceMenuItem.Click, RemoveRuleMenuItem.Click
@@ -1395,8 +1395,8 @@ CheckFolder:
     End Sub
 
     Protected Overrides Sub OnShutdown()
-        If sys.OsVersionIndex >= 2 Then
-            RemoveHandler sys.AeroStateChanged, AddressOf RefreshWindow
+        If SystemMonitor.OsVersionIndex >= 2 Then
+            RemoveHandler SystemMonitor.AeroStateChanged, AddressOf RefreshWindow
         End If
         Dim loader As InvokerThread = _iconLoader
         ' The loader thread is not stopped from its own thread, since it cannot wait for itself to
@@ -1430,7 +1430,7 @@ CheckFolder:
     ''' a place. The properties button is shown for places and the filter (edit rule) button for
     ''' rules.
     ''' </summary>
-    Private Sub ItemList_CategorySelected(ByVal category As String, ByVal id As Integer) Handles ItemList.I5
+    Private Sub ItemList_CategorySelected(ByVal category As String, ByVal id As Integer) Handles ItemList.ItemSelected
         Select Case category
             Case "Rules"
                 If Not _ruleSelected Then
@@ -1456,7 +1456,7 @@ CheckFolder:
     ''' <summary>
     ''' The menu matches the current selection. With nothing selected, the add menu is shown.
     ''' </summary>
-    Private Sub ShowItemMenu(ByVal x As Integer, ByVal y As Integer) Handles ItemList.R7
+    Private Sub ShowItemMenu(ByVal x As Integer, ByVal y As Integer) Handles ItemList.ContextMenuRequested
         Dim popup As Controls.ContextMenu
         If _placeSelected Then
             popup = _placeMenu
@@ -1472,7 +1472,7 @@ CheckFolder:
     ''' At most one of the two flags is set, so the method returns after clearing the first one
     ''' found.
     ''' </summary>
-    Private Sub ItemList_SelectionCleared() Handles ItemList.CN1
+    Private Sub ItemList_SelectionCleared() Handles ItemList.SelectionCleared
         If _placeSelected Then
             _placeSelected = False
             PropertiesButton.Visible = False

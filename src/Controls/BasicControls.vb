@@ -132,7 +132,7 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
   Private _buffer As Image
 
   Private _hasText As Boolean
-  Private _compositionHandler As SystemMonitor.USEventHandler = AddressOf Me.OptimizeAppearance
+  Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler = AddressOf Me.OptimizeAppearance
   Private _refreshInvoker As MethodInvoker = AddressOf Me.Refresh
 
   Private Sub OptimizeAppearance(ByVal composition As Boolean)

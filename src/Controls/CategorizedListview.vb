@@ -508,6 +508,140 @@ Namespace Controls
             End If
         End Sub
 
+        ''' <summary>
+        ''' Lays the rows out again and redraws the whole canvas: a category header band of
+        ''' MarginPlusOne, then one LayoutSpan row for every item that is not hidden. Brushes and
+        ''' the row backgrounds are made on the first call and again after a composition change
+        ''' (paintState 0 or 2); afterwards paintState is 1, so OnPaint only copies the canvas.
+        ''' </summary>
+        Friend Sub D7()
+            If paintState < 0 OrElse Categories Is Nothing Then Exit Sub
+            Dim clientWidth As Int32 = MyBase.ClientSize.Width, clientHeight As Int32 = MyBase.ClientSize.Height
+            If clientWidth <= 0 OrElse clientHeight <= 0 Then Exit Sub
+            SyncLock Categories
+                ' Content height: one header band per category and one row per shown item.
+                Dim height As Int32 = 0
+                For Each category In Categories
+                    height += mDPI.MarginPlusOne
+                    For Each entry In category.Value
+                        If Not entry.Value.Hidden Then height += mDPI.LayoutSpan
+                    Next
+                Next
+                contentHeight = height
+                viewHeight = clientHeight
+                canScroll = height > clientHeight
+                VerticalBar.Visible = canScroll
+                If canScroll Then itemWidth = clientWidth - VerticalBar.Width Else itemWidth = clientWidth
+                If itemWidth < 1 Then itemWidth = 1
+                maxOffset = Math.Max(0, height - clientHeight)
+                If scrollOffset > maxOffset Then scrollOffset = maxOffset
+                If targetOffset > maxOffset Then targetOffset = maxOffset
+                visibleTop = (scrollOffset - mDPI.LayoutSpan) + 1
+                visibleBottom = (scrollOffset + viewHeight) - 1
+                ' In right-to-left layouts the bar is docked left, so the view starts after it.
+                If Localizer.RTL AndAlso canScroll Then contentTop = VerticalBar.Width Else contentTop = 0
+                viewRect = New Rectangle(contentTop, 0, itemWidth, viewHeight)
+
+                ' Row geometry: the 32 px icon sits GapPx from the near edge, the texts start after
+                ' it, and an item with a Kind keeps a 16 px badge at the far edge.
+                Dim textWidth As Int32 = itemWidth - mDPI.GapPlus32 - mDPI.GapPx
+                Dim kindWidth As Int32 = mDPI.Px16 + mDPI.GapPx
+                If Localizer.RTL Then
+                    iconX = itemWidth - mDPI.GapPx - mDPI.Px32
+                    kindImageX = mDPI.GapPx
+                    titleRect = New Rectangle(mDPI.GapPx, mDPI.HalfLayoutOffset, textWidth, mDPI.Px18)
+                    titleRectWithKind = New Rectangle(mDPI.GapPx + kindWidth, mDPI.HalfLayoutOffset, textWidth - kindWidth, mDPI.Px18)
+                Else
+                    iconX = mDPI.GapPx
+                    kindImageX = itemWidth - kindWidth
+                    titleRect = New Rectangle(mDPI.GapPlus32, mDPI.HalfLayoutOffset, textWidth, mDPI.Px18)
+                    titleRectWithKind = New Rectangle(mDPI.GapPlus32, mDPI.HalfLayoutOffset, textWidth - kindWidth, mDPI.Px18)
+                End If
+                subtitleRect = New Rectangle(titleRect.X, mDPI.HalfLayoutOffset + mDPI.Px18, titleRect.Width, mDPI.Px14)
+                subtitleRectWithKind = New Rectangle(titleRectWithKind.X, mDPI.HalfLayoutOffset + mDPI.Px18, titleRectWithKind.Width, mDPI.Px14)
+
+                If canvasLock.WaitOne Then
+                    Try
+                        If backgroundBrush Is Nothing OrElse Not paintState = 1 Then CreateBackgrounds()
+                        Dim canvasHeight As Int32 = Math.Max(height, clientHeight)
+                        If canvasImage Is Nothing OrElse Not canvasImage.Width = itemWidth OrElse Not canvasImage.Height = canvasHeight Then
+                            If Not canvas Is Nothing Then canvas.Dispose()
+                            If Not canvasImage Is Nothing Then canvasImage.Dispose()
+                            canvasImage = New Bitmap(itemWidth, canvasHeight, Imaging.PixelFormat.Format32bppPArgb)
+                            canvas = Graphics.FromImage(canvasImage)
+                            canvas.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
+                            canvas.InterpolationMode = InterpolationMode.HighQualityBicubic
+                        End If
+                        With canvas
+                            .ResetTransform()
+                            .CompositingMode = CompositingMode.SourceCopy
+                            .FillRectangle(backgroundBrush, 0, 0, itemWidth, canvasHeight)
+                            Dim top As Int32 = 0
+                            For Each category In Categories
+                                .TranslateTransform(0.0F, CSng(top), MatrixOrder.Prepend)
+                                ' An empty category shows its header faded.
+                                DrawCategoryHeader(Localizer.Translate(category.Key), GraphicsResources.CenteredEllipsisFormat, category.Value.Count = 0)
+                                .ResetTransform()
+                                top += mDPI.MarginPlusOne
+                                For Each entry In category.Value
+                                    Dim item As ListItem = entry.Value
+                                    If Not item.Hidden Then
+                                        If item Is SelectedItem Then selectedTop = top
+                                        If item Is hoverItem Then hoverTop = top
+                                        .TranslateTransform(0.0F, CSng(top), MatrixOrder.Prepend)
+                                        DrawItem(item, item Is hoverItem)
+                                        .ResetTransform()
+                                        top += mDPI.LayoutSpan
+                                    End If
+                                Next
+                            Next
+                        End With
+                    Finally
+                        canvasLock.Set()
+                    End Try
+                End If
+                ' Rows moved, so the last hit no longer describes them.
+                hitTop = -1
+                hitBottom = -1
+            End SyncLock
+            If maxOffset > 0 Then VerticalBar.Value = (scrollOffset * 100) \ maxOffset Else VerticalBar.Value = 0
+            paintState = 1
+            MyBase.Invalidate()
+        End Sub
+
+        ''' <summary>
+        ''' Brushes, and with composition the three row backgrounds (selected, hovered, selected and
+        ''' hovered): a tint of the highlight colour framed by it.
+        ''' </summary>
+        Private Sub CreateBackgrounds()
+            CreateBrushes()
+            If Not selectedBackground Is Nothing Then selectedBackground.Dispose()
+            If Not hoverBackground Is Nothing Then hoverBackground.Dispose()
+            If Not selectedHoverBackground Is Nothing Then selectedHoverBackground.Dispose()
+            selectedBackground = Nothing
+            hoverBackground = Nothing
+            selectedHoverBackground = Nothing
+            If SystemMonitor.CompositionSupported Then
+                selectedBackground = CreateRowBackground(GraphicsResources.HighlightShadeColor, GraphicsResources.HighlightColor)
+                hoverBackground = CreateRowBackground(GraphicsResources.AccentShadeColor, GraphicsResources.AccentTintColor)
+                selectedHoverBackground = CreateRowBackground(GraphicsResources.HighlightTintColor, GraphicsResources.HighlightColor)
+            End If
+        End Sub
+
+        Private Function CreateRowBackground(fill As Color, frame As Color) As Image
+            Dim b As New Bitmap(Math.Max(itemWidth, 1), mDPI.LayoutSpan, Imaging.PixelFormat.Format32bppPArgb)
+            Using g As Graphics = Graphics.FromImage(b)
+                g.Clear(backgroundColor)
+                Using fillBrush As New SolidBrush(fill)
+                    g.FillRectangle(fillBrush, 0, 0, b.Width, b.Height)
+                End Using
+                Using framePen As New Pen(frame, mDPI.BasePx)
+                    g.DrawRectangle(framePen, mDPI.HalfBasePx, mDPI.HalfBasePx, b.Width - mDPI.BasePx, b.Height - mDPI.BasePx)
+                End Using
+            End Using
+            Return b
+        End Function
+
         Friend Function HasSelection() As Boolean
             If SelectedId = -1 OrElse SelectedItem Is Nothing Then Return False
             Return True

@@ -78,7 +78,9 @@ Friend NotInheritable Class ContextMenu
   ' &H8000 is TPM_LAYOUTRTL, which mirrors the menu for right-to-left languages.
   If Localizer.RTL Then flags = &H8000UI
   ' TrackPopupMenuEx returns only after the menu closes, so IsShowing stays True the whole time.
-  TrackPopupMenuEx(New HandleRef(Me, hMenu), flags, x, y, New HandleRef(CT, CT.Handle), IntPtr.Zero)
+  ' Mended: under Mono Menu.Handle is 0 and TrackPopupMenuEx shows nothing; the framework's own
+  ' Show (which also returns after the menu closes) takes the point in the control's coordinates.
+  If IntPtr.Zero = hMenu Then MyBase.Show(CT, CT.PointToClient(New Point(x, y))) Else TrackPopupMenuEx(New HandleRef(Me, hMenu), flags, x, y, New HandleRef(CT, CT.Handle), IntPtr.Zero)
  End Sub
 
  Friend Overloads Sub Show(ByVal C As Control, ByVal x As Int32, ByVal y As Int32)

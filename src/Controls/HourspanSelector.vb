@@ -241,7 +241,7 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
 
   Private _notDisposed As Integer = 1
 
-  Private _compositionHandler As SystemMonitor.USEventHandler = AddressOf Me.OptimizeAppearance
+  Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler = AddressOf Me.OptimizeAppearance
 
   Private _refreshInvoker As MethodInvoker = AddressOf Me.Refresh
 
@@ -625,6 +625,35 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
     g.ResetTransform()
   End Sub
 
+  ''' <summary>
+  ''' Sizes the bar for the control: 24 columns across the width less one pixel for the frame, and
+  ''' the full height less that pixel. The label rectangle is one column wide, so each label sits
+  ''' at the top left of its column. The bitmap is made again only when the size changed.
+  ''' </summary>
+  Private Sub CreateBuffer()
+    Dim w As Int32 = Math.Max(MyBase.Width, 1)
+    Dim h As Int32 = Math.Max(MyBase.Height, 1)
+
+    If Me._buffer Is Nothing OrElse Me._cachedWidth <> w OrElse Me._cachedHeight <> h Then
+      If Me._buffer IsNot Nothing Then
+        Me._buffer.Dispose()
+      End If
+
+      Me._buffer = New Bitmap(w, h, Imaging.PixelFormat.Format32bppPArgb)
+      Me._cachedWidth = w
+      Me._cachedHeight = h
+    End If
+
+    Me._frameSize = w - mDPI.BasePx
+    Me._barHeight = h - mDPI.BasePx
+    Me._hourWidth = Me._frameSize / 24.0F
+    Me._labelRect = New RectangleF(mDPI.BasePx, mDPI.BasePx, Me._hourWidth, Me._barHeight)
+
+    Me.RedrawBuffer()
+
+    Me._bufferValid = True
+  End Sub
+
   Private Sub RedrawBuffer()
     Dim g As Graphics = Graphics.FromImage(Me._buffer)
 
@@ -642,8 +671,9 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
 
       Me._borderPen.Alignment = PenAlignment.Center
 
-      ' The border is drawn last so it lies over the hour fills.
-      g.DrawRectangle(Me._borderPen, mDPI.HalfBasePx, mDPI.HalfBasePx, Me._barHeight, Me._frameSize)
+      ' The border is drawn last so it lies over the hour fills. Mended: width and height were
+      ' passed the other way round, which drew a square of the bar's height.
+      g.DrawRectangle(Me._borderPen, mDPI.HalfBasePx, mDPI.HalfBasePx, Me._frameSize, Me._barHeight)
     Finally
       g.Dispose()
     End Try

@@ -23,6 +23,13 @@ Partial Friend NotInheritable Class Icon
   _i = TrayIconFactory.RenderKindBitmap(mDPI.Px16, _style, True)
  End Sub
 
+ ''' <summary>
+ ''' Centres the mDPI.Px16 image area in the control. A 20 x 20 control gives _rc (2, 2, 16, 16).
+ ''' </summary>
+ Private Sub GetSize()
+  _rc = New Rectangle((Width - mDPI.Px16) >> 1, (Height - mDPI.Px16) >> 1, mDPI.Px16, mDPI.Px16)
+ End Sub
+
  Protected Overrides Sub OnSizeChanged(e As EventArgs)
   GetSize()
   MyBase.OnSizeChanged(e)

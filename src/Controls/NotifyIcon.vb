@@ -4,7 +4,7 @@ Imports System.Security
 Namespace Controls
   ''' <summary>
   ''' Wraps one tray icon addressed by the window handle CT and the fixed id uid, plus UE when
-  ''' sys.zO &gt; 2. Every call repeats these so the shell finds the same icon.
+  ''' SystemMonitor.OsVersionIndex &gt; 2. Every call repeats these so the shell finds the same icon.
   ''' </summary>
   Friend NotInheritable Class NotifyIcon : Implements IDisposable
     Private Const uid As UInt32 = 4902
@@ -19,7 +19,7 @@ Namespace Controls
     ''' Kept in a field so GB can remove the same delegate. Setting it to Nothing also marks the
     ''' instance as disposed.
     ''' </summary>
-    Private FS As New shll.DDTEventHandler(AddressOf DAE)
+    Private FS As New ShellLauncher.DDTEventHandler(AddressOf DAE)
 
     <StructLayout(LayoutKind.Sequential)>
     Private NotInheritable Class NY
@@ -66,7 +66,7 @@ Namespace Controls
      SuppressUnmanagedCodeSecurity>
     Private Shared Function NG(
                        <[In]> ByVal m As NY,
-                       <Out> ByRef d As API.C3D
+                       <Out> ByRef d As API.NativeRect
                       ) As Int32
     End Function
 
@@ -201,12 +201,12 @@ Namespace Controls
     ''' </summary>
     Private Sub zxi()
       Try
-        If sys.zO >= 2 Then
+        If SystemMonitor.OsVersionIndex >= 2 Then
           Dim a As New C95()
           With a
             .id = uid
             .hnd = CT 'Shell_NotifyIcon 2
-            If sys.zO > 2 Then
+            If SystemMonitor.OsVersionIndex > 2 Then
               .UE = UE : .UK = &H20%
             End If
             .A7 = Marshal.SizeOf(a)
@@ -230,27 +230,27 @@ Namespace Controls
     ''' calls do nothing.
     ''' </summary>
     Friend Sub GB() Implements IDisposable.Dispose
-      Dim zc As shll.DDTEventHandler =
+      Dim zc As ShellLauncher.DDTEventHandler =
         Threading.Interlocked.Exchange(FS, Nothing)
       If zc IsNot Nothing Then
-        RemoveHandler shll.DDT, zc
-        ' The icon is deleted only when AP.zhe is 4 or less.
-        If AP.zhe <= 4 Then zxi()
+        RemoveHandler ShellLauncher.DDT, zc
+        ' The icon is deleted only when Startup.CrashState is 4 or less.
+        If Startup.CrashState <= 4 Then zxi()
         GC.SuppressFinalize(Me)
       End If
     End Sub
 
     ''' <summary>
-    ''' Also wired to shll.DDT, so the icon is added again, with the current text in UG, each time
+    ''' Also wired to ShellLauncher.DDT, so the icon is added again, with the current text in UG, each time
     ''' that event fires.
     ''' </summary>
     Friend Sub DAE()
-      If sys.zO >= 2 Then
+      If SystemMonitor.OsVersionIndex >= 2 Then
         Dim a As New C95()
         With a
           .icon = i : .flg = 7 : .hnd = CT : .UQ = F8
           .KM = UG : .id = uid
-          If sys.zO > 2 Then
+          If SystemMonitor.OsVersionIndex > 2 Then
             .UE = UE : .UK = &H20%
           End If
           .DAO = 4
@@ -266,7 +266,7 @@ Namespace Controls
           .id = uid
           .hnd = CT
           .DAO = 4 'Version 4
-          If sys.zO > 2 Then
+          If SystemMonitor.OsVersionIndex > 2 Then
             .UE = UE : .UK = &H20%
           End If
           .A7 = Marshal.SizeOf(a)
@@ -283,27 +283,27 @@ Namespace Controls
       End If
     End Sub
 
-    Public Sub New(<[In]> ByVal k As core,
+    Public Sub New(<[In]> ByVal k As AppCore,
                    <[In]> ByVal m As IntPtr, <[In]> ByVal Uq As String,
                           ByVal F9 As Int32)
       MyBase.New()
       CT = k.Handle : i = m : UG = Uq : F8 = F9
-      ' Each instance gets its own UE when sys.zO > 2.
-      If sys.zO > 2 Then UE = Guid.NewGuid
+      ' Each instance gets its own UE when SystemMonitor.OsVersionIndex > 2.
+      If SystemMonitor.OsVersionIndex > 2 Then UE = Guid.NewGuid
       ' The icon is added before the handler is attached. FS is already set by its field
       ' initializer.
       DAE()
-      AddHandler shll.DDT, FS
+      AddHandler ShellLauncher.DDT, FS
     End Sub
 
     Public Sub UM(ByVal AG As String)
       ' Stored first so a later re-add through DAE shows the new text.
       UG = AG
-      If sys.zO >= 2 Then
+      If SystemMonitor.OsVersionIndex >= 2 Then
         Dim a As New C95()
         With a
           .flg = 5 : .hnd = CT : .KM = UG : .UQ = F8 : .id = uid
-          If sys.zO > 2 Then
+          If SystemMonitor.OsVersionIndex > 2 Then
             .UE = UE
           End If
           .DAO = 4
@@ -317,7 +317,7 @@ Namespace Controls
           .id = uid
           .hnd = CT
           .DAO = 4 'Version 4
-          If sys.zO > 2 Then
+          If SystemMonitor.OsVersionIndex > 2 Then
             .UE = UE
           End If
           .A7 = Marshal.SizeOf(a)
@@ -335,10 +335,10 @@ Namespace Controls
     End Sub
 
     ''' <summary>
-    ''' True only when sys.zO &gt; 2 and the call returns 0. Any exception gives False.
+    ''' True only when SystemMonitor.OsVersionIndex &gt; 2 and the call returns 0. Any exception gives False.
     ''' </summary>
-    Friend Function ZL(ByRef z As API.C3D) As Boolean
-      If sys.zO > 2 Then
+    Friend Function ZL(ByRef z As API.NativeRect) As Boolean
+      If SystemMonitor.OsVersionIndex > 2 Then
         Try
           Return NG(New NY(CT, uid), z) = 0
         Catch
@@ -351,14 +351,14 @@ Namespace Controls
 
     Friend Sub Show(ByVal CL As String, ByVal FE As String, ByRef icon As Icon,
                   ByVal id As Int32)
-      If sys.zO >= 2 Then
+      If SystemMonitor.OsVersionIndex >= 2 Then
         Dim a As New C95()
         With a
           Try
             ' Remembered so a later C72 reports which balloon this was.
             aid = id
             .CL = CL : .hnd = CT : .UQ = F8 : .id = uid
-            If sys.zO > 2 Then
+            If SystemMonitor.OsVersionIndex > 2 Then
               .UE = UE : .UK = &H34%
             Else
               .UK = &H14%
@@ -387,13 +387,13 @@ Namespace Controls
     End Sub
 
     Friend Sub Show(ByVal CL As String, ByVal FE As String, ByVal id As Int32)
-      If sys.zO >= 2 Then
+      If SystemMonitor.OsVersionIndex >= 2 Then
         Dim a As New C95()
         With a
           Try
             aid = id
             .CL = CL : .hnd = CT : .UQ = F8 : .id = uid
-            If sys.zO > 2 Then
+            If SystemMonitor.OsVersionIndex > 2 Then
               .UE = UE : .UK = &H30%
             Else
               .UK = &H10%

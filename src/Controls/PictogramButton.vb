@@ -21,7 +21,7 @@ Partial Friend NotInheritable Class PictogramButton : Inherits Control
 
   Private _pictoLayout As System.Drawing.Rectangle
 
-  Private _compositionHandler As SystemMonitor.USEventHandler = AddressOf Me.OptimizeAppearance
+  Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler = AddressOf Me.OptimizeAppearance
 
   Private _refreshInvoker As MethodInvoker = AddressOf Me.Refresh
 
@@ -99,6 +99,47 @@ Partial Friend NotInheritable Class PictogramButton : Inherits Control
 
     ' Invoke runs Refresh on the control's thread, so the bitmaps are rebuilt during that paint.
     MyBase.Invoke(Me._refreshInvoker)
+  End Sub
+
+  ''' <summary>
+  ''' Renders the pictogram twice, plain and hovered, through TrayIconFactory.RenderScaledKindBitmap.
+  ''' Its longer side is Px16 and the other keeps the glyph's proportions, so _pictoLayout gets its
+  ''' size here and is centred again as in OnSizeChanged.
+  ''' </summary>
+  Private Sub OptimizeAppearance()
+    Me.ReleaseBitmaps()
+
+    ' The glyph sizes are the units RenderScaledKindBitmap lays each kind out in.
+    Dim uw, uh As Int32
+    Select Case Me._pictogramIndex
+      Case 13 : uw = 28 : uh = 16
+      Case 5 : uw = 18 : uh = 16
+      Case 2 : uw = 12 : uh = 14
+      Case 4 : uw = 16 : uh = 17
+      Case 7 : uw = 7 : uh = 15
+      Case 1 : uw = 21 : uh = 5
+      Case 12 : uw = 20 : uh = 22
+      Case Else : uw = 1 : uh = 1
+    End Select
+    Dim m As Int32 = Math.Max(uw, uh)
+    Me._pictoLayout.Width = Math.Max(1, uw * mDPI.Px16 \ m)
+    Me._pictoLayout.Height = Math.Max(1, uh * mDPI.Px16 \ m)
+    Me._pictoLayout.X = ((MyBase.Width - Me._pictoLayout.Width) >> 1)
+    Me._pictoLayout.Y = ((MyBase.Height - Me._pictoLayout.Height) >> 1)
+
+    Dim hoverColor As System.Drawing.Color
+    If SystemMonitor.CompositionSupported Then
+      hoverColor = GraphicsResources.HighlightColor
+    Else
+      hoverColor = System.Drawing.SystemColors.Highlight
+    End If
+
+    Using normalBrush As New System.Drawing.SolidBrush(System.Drawing.SystemColors.ControlDarkDark)
+      Me._normalBitmap = TrayIconFactory.RenderScaledKindBitmap(Me._pictoLayout.Width, Me._pictoLayout.Height, Me._pictogramIndex, normalBrush)
+    End Using
+    Using hoverBrush As New System.Drawing.SolidBrush(hoverColor)
+      Me._hoverBitmap = TrayIconFactory.RenderScaledKindBitmap(Me._pictoLayout.Width, Me._pictoLayout.Height, Me._pictogramIndex, hoverBrush)
+    End Using
   End Sub
 
   Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)

@@ -31,7 +31,7 @@ Friend NotInheritable Class SurfacePanel : Inherits Panel
 
   Private _optimizeInvoker As MethodInvoker = AddressOf Me.OptimizeBackColor
 
-  Private _compositionHandler As SystemMonitor.USEventHandler
+  Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler
 
   Public Sub New()
     MyBase.New()
@@ -44,7 +44,7 @@ Friend NotInheritable Class SurfacePanel : Inherits Panel
         Me.BackColor = System.Drawing.SystemColors.Window
       End If
 
-      Me._compositionHandler = New SystemMonitor.USEventHandler(AddressOf Me.OptimizeBackColor)
+      Me._compositionHandler = New SystemMonitor.CompositionChangedEventHandler(AddressOf Me.OptimizeBackColor)
       AddHandler SystemMonitor.CompositionChanged, Me._compositionHandler
     Else
       Me.BackColor = System.Drawing.SystemColors.Control
