@@ -16,6 +16,7 @@ Xvfb :97 -screen 0 1280x1024x24 >/dev/null 2>&1 &
 xvfb=$!
 trap 'kill $xvfb 2>/dev/null' EXIT
 sleep 1
+runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 export HOME=$(mktemp -d)
 DISPLAY=:97 MONO_IOMAP=all LD_LIBRARY_PATH=$PWD/src/bin/Debug/net48 \
-    mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe "$out/AldaRix.Tests.dll" -noshadow -parallel none
+    mono "$runner" "$out/AldaRix.Tests.dll" -noshadow -parallel none

@@ -202,7 +202,7 @@ Friend Module API
     Friend Declare Function UpdateLayeredWindow Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal hdcDst As IntPtr, ByVal pptDst As IntPtr, ByVal psize As IntPtr, ByVal hdcSrc As IntPtr, ByVal pptSrc As IntPtr, ByVal crKey As Integer, ByVal pblend As IntPtr, ByVal flags As UInteger) As Boolean
     Friend Declare Unicode Function Sl32 Lib "user32.dll" Alias "SetWindowLongW" (ByVal hWnd As IntPtr, ByVal index As Integer, ByVal value As Integer) As Integer
     Friend Declare Unicode Function PostMessage Lib "user32.dll" Alias "PostMessageW" (ByVal hWnd As IntPtr, ByVal msg As UInteger, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Boolean
-    Friend Declare Unicode Function PostMessage Lib "user32.dll" Alias "PostMessageW" (ByVal hWnd As IntPtr, ByVal msg As UInteger, ByVal wParam As IntPtr, ByVal lParam As String) As Boolean
+    Friend Declare Unicode Function PostMessage Lib "user32.dll" Alias "PostMessageW" (ByVal hWnd As IntPtr, ByVal msg As UInteger, ByVal wParam As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal lParam As String) As Boolean
     Friend Declare Unicode Function SendMessage Lib "user32.dll" Alias "SendMessageW" (ByVal hWnd As IntPtr, ByVal msg As UInteger, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
     Private Declare Function SetTimerW Lib "user32.dll" Alias "SetTimer" (ByVal hWnd As IntPtr, ByVal id As IntPtr, ByVal elapse As UInteger, ByVal timerProc As IntPtr) As IntPtr
     Friend Declare Function KillTimer Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal id As IntPtr) As Boolean
@@ -219,8 +219,8 @@ Friend Module API
     Friend Declare Function DrawIconEx Lib "user32.dll" (ByVal hdc As IntPtr, ByVal x As Integer, ByVal y As Integer, ByVal icon As IntPtr, ByVal cx As Integer, ByVal cy As Integer, ByVal stepIndex As UInteger, ByVal flickerBrush As IntPtr, ByVal flags As UInteger) As Boolean
     Friend Declare Function CreateIconFromResourceEx Lib "user32.dll" (ByVal bits As IntPtr, ByVal size As Integer, ByVal icon As Boolean, ByVal version As UInteger, ByVal cx As Integer, ByVal cy As Integer, ByVal flags As UInteger) As IntPtr
     Friend Declare Unicode Function EnumDisplayDevices Lib "user32.dll" Alias "EnumDisplayDevicesW" (ByVal device As IntPtr, ByVal index As UInteger, ByRef info As DisplayDevice, ByVal flags As UInteger) As Boolean
-    Friend Declare Unicode Function EnumDisplayDevices Lib "user32.dll" Alias "EnumDisplayDevicesW" (ByVal device As String, ByVal index As UInteger, ByRef info As DisplayDevice, ByVal flags As UInteger) As Boolean
-    Friend Declare Unicode Function EnumDisplaySettings Lib "user32.dll" Alias "EnumDisplaySettingsW" (ByVal device As String, ByVal mode As Integer, ByRef info As DeviceMode) As Boolean
+    Friend Declare Unicode Function EnumDisplayDevices Lib "user32.dll" Alias "EnumDisplayDevicesW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal device As String, ByVal index As UInteger, ByRef info As DisplayDevice, ByVal flags As UInteger) As Boolean
+    Friend Declare Unicode Function EnumDisplaySettings Lib "user32.dll" Alias "EnumDisplaySettingsW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal device As String, ByVal mode As Integer, ByRef info As DeviceMode) As Boolean
     Friend Declare Function MonitorFromPoint Lib "user32.dll" (ByVal point As NativePoint, ByVal flags As UInteger) As IntPtr
     Friend Declare Unicode Function GetMonitorInfoW Lib "user32.dll" (ByVal monitor As IntPtr, <[In], Out> ByVal info As MonitorInfoBlock) As Boolean
     Friend Declare Function GetWindowThreadProcessId Lib "user32.dll" (ByVal hWnd As IntPtr, ByRef processId As Integer) As Integer
@@ -230,7 +230,7 @@ Friend Module API
     Private Declare Unicode Function GetWindowTextW Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal text As Text.StringBuilder, ByVal count As Integer) As Integer
     Friend Declare Function SetProcessDPIAware Lib "user32.dll" () As Boolean
     Friend Declare Function SetProcessDefaultLayout Lib "user32.dll" (ByVal layout As UInteger) As Boolean
-    Friend Declare Unicode Function ShutdownBlockReasonCreate Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal reason As String) As Boolean
+    Friend Declare Unicode Function ShutdownBlockReasonCreate Lib "user32.dll" (ByVal hWnd As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal reason As String) As Boolean
     Friend Declare Function ShutdownBlockReasonDestroy Lib "user32.dll" (ByVal hWnd As IntPtr) As Boolean
 #End Region
 
@@ -240,13 +240,13 @@ Friend Module API
     Friend Declare Function WaitForSingleObject Lib "kernel32.dll" (ByVal handle As IntPtr, ByVal milliseconds As Integer) As Integer
     Private Declare Function SetEvent Lib "kernel32.dll" (ByVal handle As IntPtr) As Boolean
     Friend Declare Unicode Function cE Lib "kernel32.dll" Alias "CreateEventW" (ByVal attributes As IntPtr, ByVal manualReset As Boolean, ByVal initialState As Boolean, ByVal name As IntPtr) As IntPtr
-    Friend Declare Unicode Function fFCN Lib "kernel32.dll" Alias "FindFirstChangeNotificationW" (ByVal path As String, ByVal watchSubtree As Boolean, ByVal filter As Integer) As IntPtr
+    Friend Declare Unicode Function fFCN Lib "kernel32.dll" Alias "FindFirstChangeNotificationW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal path As String, ByVal watchSubtree As Boolean, ByVal filter As Integer) As IntPtr
     Friend Declare Function fCN Lib "kernel32.dll" Alias "FindNextChangeNotification" (ByVal handle As IntPtr) As Boolean
     Friend Declare Function rd Lib "kernel32.dll" Alias "ReadDirectoryChangesW" (ByVal directory As IntPtr, ByVal buffer As IntPtr, ByVal length As Integer, ByVal watchSubtree As Boolean, ByVal filter As Integer, ByVal bytesReturned As IntPtr, ByVal overlapped As IntPtr, ByVal completion As IntPtr) As Boolean
     Friend Declare Function GlobalAlloc Lib "kernel32.dll" (ByVal flags As UInteger, ByVal bytes As IntPtr) As IntPtr
     Friend Declare Function GlobalFree Lib "kernel32.dll" (ByVal memory As IntPtr) As IntPtr
-    Friend Declare Unicode Function CreateFileMapping Lib "kernel32.dll" Alias "CreateFileMappingW" (ByVal file As IntPtr, ByVal attributes As IntPtr, ByVal protect As UInteger, ByVal sizeHigh As UInteger, ByVal sizeLow As UInteger, ByVal name As String) As IntPtr
-    Friend Declare Unicode Function OpenFileMapping Lib "kernel32.dll" Alias "OpenFileMappingW" (ByVal access As UInteger, ByVal inherit As Boolean, ByVal name As String) As IntPtr
+    Friend Declare Unicode Function CreateFileMapping Lib "kernel32.dll" Alias "CreateFileMappingW" (ByVal file As IntPtr, ByVal attributes As IntPtr, ByVal protect As UInteger, ByVal sizeHigh As UInteger, ByVal sizeLow As UInteger, <MarshalAs(UnmanagedType.LPWStr)> ByVal name As String) As IntPtr
+    Friend Declare Unicode Function OpenFileMapping Lib "kernel32.dll" Alias "OpenFileMappingW" (ByVal access As UInteger, ByVal inherit As Boolean, <MarshalAs(UnmanagedType.LPWStr)> ByVal name As String) As IntPtr
     Friend Declare Function MapViewOfFile Lib "kernel32.dll" (ByVal mapping As IntPtr, ByVal access As UInteger, ByVal offsetHigh As UInteger, ByVal offsetLow As UInteger, ByVal bytes As UIntPtr) As IntPtr
     Friend Declare Function UnmapViewOfFile Lib "kernel32.dll" (ByVal address As IntPtr) As Boolean
     Friend Declare Function OpenProcess Lib "kernel32.dll" (ByVal access As UInteger, ByVal inherit As Boolean, ByVal processId As Integer) As IntPtr
@@ -255,7 +255,7 @@ Friend Module API
     Friend Declare Function DuplicateHandle Lib "kernel32.dll" (ByVal sourceProcess As IntPtr, ByVal source As IntPtr, ByVal targetProcess As IntPtr, ByRef target As IntPtr, ByVal access As UInteger, ByVal inherit As Boolean, ByVal options As UInteger) As Boolean
     Friend Declare Function CreateTimerQueueTimer Lib "kernel32.dll" (ByRef timer As IntPtr, ByVal queue As IntPtr, ByVal callback As AppConfig.IndexedCallback, ByVal parameter As IntPtr, ByVal dueTime As UInteger, ByVal period As UInteger, ByVal flags As UInteger) As Boolean
     Friend Declare Function DeleteTimerQueueTimer Lib "kernel32.dll" (ByVal queue As IntPtr, ByVal timer As IntPtr, ByVal completionEvent As IntPtr) As Boolean
-    Friend Declare Unicode Function LoadLibraryEx Lib "kernel32.dll" Alias "LoadLibraryExW" (ByVal path As String, ByVal file As IntPtr, ByVal flags As UInteger) As IntPtr
+    Friend Declare Unicode Function LoadLibraryEx Lib "kernel32.dll" Alias "LoadLibraryExW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal path As String, ByVal file As IntPtr, ByVal flags As UInteger) As IntPtr
     Friend Declare Function FreeLibrary Lib "kernel32.dll" (ByVal library As IntPtr) As Boolean
 #End Region
 
@@ -270,9 +270,9 @@ Friend Module API
 #End Region
 
 #Region "shell32, shlwapi, shcore, msimg32, wtsapi32, uxtheme, winmm, ntdll"
-    Friend Declare Unicode Function SHParseDisplayName Lib "shell32.dll" (ByVal name As String, ByVal bindContext As IntPtr, ByRef idList As IntPtr, ByVal attributesIn As UInteger, ByVal attributesOut As IntPtr) As Integer
+    Friend Declare Unicode Function SHParseDisplayName Lib "shell32.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal name As String, ByVal bindContext As IntPtr, ByRef idList As IntPtr, ByVal attributesIn As UInteger, ByVal attributesOut As IntPtr) As Integer
     Friend Declare Sub ILFree Lib "shell32.dll" (ByVal idList As IntPtr)
-    Friend Declare Unicode Function lOc Lib "shlwapi.dll" Alias "StrCmpLogicalW" (ByVal x As String, ByVal y As String) As Integer
+    Friend Declare Unicode Function lOc Lib "shlwapi.dll" Alias "StrCmpLogicalW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal x As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal y As String) As Integer
     Friend Declare Function IsOS Lib "shlwapi.dll" (ByVal os As UInteger) As Boolean
     Friend Declare Function SetProcessDpiAwareness Lib "shcore.dll" (ByVal value As Integer) As Integer
     Private Declare Function AlphaBlend Lib "msimg32.dll" (ByVal hdcDest As IntPtr, ByVal xDest As Integer, ByVal yDest As Integer, ByVal wDest As Integer, ByVal hDest As Integer, ByVal hdcSrc As IntPtr, ByVal xSrc As Integer, ByVal ySrc As Integer, ByVal wSrc As Integer, ByVal hSrc As Integer, ByVal blend As Integer) As Boolean
@@ -280,8 +280,8 @@ Friend Module API
     Friend Declare Function zrSUr Lib "wtsapi32.dll" Alias "WTSUnRegisterSessionNotification" (ByVal hWnd As IntPtr) As Boolean
     Friend Declare Function tta Lib "uxtheme.dll" Alias "IsThemeActive" () As Boolean
     Private Declare Function SetWindowThemeAttribute Lib "uxtheme.dll" (ByVal hWnd As IntPtr, ByVal kind As Integer, ByRef options As Node, ByVal size As UInteger) As Integer
-    Friend Declare Unicode Function mciSendString Lib "winmm.dll" Alias "mciSendStringW" (ByVal command As String, ByVal returnString As IntPtr, ByVal returnLength As UInteger, ByVal callback As IntPtr) As Integer
-    Friend Declare Unicode Function mciGetDeviceID Lib "winmm.dll" Alias "mciGetDeviceIDW" (ByVal device As String) As Integer
+    Friend Declare Unicode Function mciSendString Lib "winmm.dll" Alias "mciSendStringW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal command As String, ByVal returnString As IntPtr, ByVal returnLength As UInteger, ByVal callback As IntPtr) As Integer
+    Friend Declare Unicode Function mciGetDeviceID Lib "winmm.dll" Alias "mciGetDeviceIDW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal device As String) As Integer
     Private Declare Function RtlGetVersion Lib "ntdll.dll" (ByRef info As VersionInfo) As Integer
 #End Region
 

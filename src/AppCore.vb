@@ -25,7 +25,7 @@ Friend NotInheritable Class AppCore : Inherits FormBase
     Private Const LocationHome As Byte = 2, LocationWork As Byte = 4, LocationMoving As Byte = 8, LocationRemote As Byte = 16
     Private Const RunKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Run"
 
-    Private Declare Unicode Function RegisterWindowMessageW Lib "user32.dll" (ByVal name As String) As Integer
+    Private Declare Unicode Function RegisterWindowMessageW Lib "user32.dll" (<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal name As String) As Integer
     ''' <summary>The shell's "TaskbarCreated" message: the shell started again.</summary>
     Private Shared _taskbarCreated As Integer
 

@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Friend NotInheritable Class FileHelper
 
-    Private Declare Unicode Function CreateFile Lib "kernel32.dll" Alias "CreateFileW" (ByVal name As String, ByVal access As UInteger, ByVal share As UInteger, ByVal security As IntPtr, ByVal disposition As UInteger, ByVal flags As UInteger, ByVal template As IntPtr) As IntPtr
+    Private Declare Unicode Function CreateFile Lib "kernel32.dll" Alias "CreateFileW" (<MarshalAs(UnmanagedType.LPWStr)> ByVal name As String, ByVal access As UInteger, ByVal share As UInteger, ByVal security As IntPtr, ByVal disposition As UInteger, ByVal flags As UInteger, ByVal template As IntPtr) As IntPtr
 
     ''' <summary>
     ''' A growable in-memory stream; KW writes its Length bytes to a file.

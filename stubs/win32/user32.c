@@ -29,6 +29,15 @@ EXPORT intptr_t SendMessageW(uintptr_t hwnd, uint32_t msg, uintptr_t wp, uintptr
     return 0;
 }
 
+/* The same name gives the same message (0xC000-0xFFFF) in every process, as on Windows. */
+EXPORT uint32_t RegisterWindowMessageW(const WCHAR *name)
+{
+    if (!name || !*name) { SET_ERR(ERROR_INVALID_PARAMETER); return 0; }
+    uint32_t h = 2166136261u;
+    for (; *name; name++) h = (h ^ fold(*name)) * 16777619u;
+    return 0xC000 + h % 0x3FFF;
+}
+
 /* ---------------------------------------------------------------- timers */
 typedef struct tmr {
     uintptr_t hwnd, id;
