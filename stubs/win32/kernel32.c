@@ -846,8 +846,10 @@ static char *map_path(const WCHAR *wname)
 {
     char *n = w_to_utf8(wname);
     for (char *c = n; *c; c++) if (*c == '/' || *c == '\\') *c = '_';
-    char *p = malloc(strlen(n) + 64);
-    sprintf(p, "/dev/shm/w32map.%u.%s", (unsigned)getuid(), n);
+    /* Named objects live per session, as on Windows: here a session is the user and the X display. */
+    const char *d = getenv("DISPLAY");
+    char *p = malloc(strlen(n) + (d ? strlen(d) : 0) + 64);
+    sprintf(p, "/dev/shm/w32map.%u.%s.%s", (unsigned)getuid(), d ? d : "", n);
     free(n);
     return p;
 }
