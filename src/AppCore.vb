@@ -61,10 +61,9 @@ Friend NotInheritable Class AppCore : Inherits FormBase
         MyBase.OnLoadCore(e)
         fh = Handle
 
-        ' The stored settings the program reads.
+        ' The stored settings the program reads (relative paths "urp" are read by NameHelper.F2).
         With AppConfig.Database
             AppConfig.RetryAttempts = .GetOrDefault(Of Integer)("lock", 0)
-            AppConfig.IsLoaded = .GetOrDefault(Of Boolean)("urp", False)
             AppConfig.IsDirty = .GetOrDefault(Of Boolean)("ifs", False)
             AppConfig.IsLocked = .GetOrDefault(Of Boolean)("eds", True)
             AppConfig.IsFullScreen = .GetOrDefault(Of Boolean)("tvi", False)
@@ -247,7 +246,7 @@ Friend NotInheritable Class AppCore : Inherits FormBase
     Private Shared Sub CloseWindow(ByVal record As PlaceRecord)
         Dim window As PlaceSorter = record.ZC
         If window Is Nothing Then Return
-        record.ZC = Nothing
+        ' The window clears record.ZC itself when it has shut down (PlaceSorter.OnShutdown).
         Try
             window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
         Catch ex As InvalidOperationException

@@ -60,6 +60,7 @@ Partial Friend NotInheritable Class PlaceSorter
 		SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
 		BackColor = Color.FromArgb(40, 40, 40)
 		ForeColor = Color.White
+		Icon = Startup.Icon
 		Text = PlaceName()
 		dcs = AppConfig.Database.GetOrDefault(Of Integer)("sort_" & _placeId, 0)
 		If dcs < 0 Then dcs = -dcs : _descending = True

@@ -136,8 +136,10 @@ newSu:                  Next
                     End Try
                 End With
                 Startup.ActiveWindow.CN6()
-                DialogResult = DialogResult.Yes
-            Else : DialogResult = DialogResult.No
+                ' Mended: Mono raises FormClosing (UserClosing) inside the DialogResult setter, so the
+                ' flag is set first, or a finished set up would ask "Skip set up?".
+                _closeAllowed = True : DialogResult = DialogResult.Yes
+            Else : _closeAllowed = True : DialogResult = DialogResult.No
             End If
         Finally : _closeAllowed = True
         End Try : Close()
