@@ -98,6 +98,9 @@ Friend MustInherit Class CacheBase(Of type)
                                     End Try
                                 End If
                                 If full Then
+                                    ' Mended: changes already in a whole write stayed pending and were
+                                    ' appended again at the next save, after newer records of their keys.
+                                    changesIDS = Nothing : changesP = Nothing
                                     save(g, _entries, lists)
                                     FileHelper.KW(NameHelper.F5 & FileBaseName & ".dat", ga)
                                     savedLength = ga.Length
@@ -207,8 +210,10 @@ Friend MustInherit Class CacheBase(Of type)
                         map.Add(key, z)
                         If savedLength <> 0 Then
                             pending = changesP
+                            ' Mended: a key already on disk was appended as a second record, and after a
+                            ' restart the older one could be found; as in Put, the file is written whole.
                             If pending Is Nothing Then
-                                pending = New SortedArrayMap(Of String, Slot)(GraphicsResources.OrdinalStringSorter) : pending.Add(key, z) : changesP = pending
+                                savedLength = 0
                             Else
                                 x = pending.IndexOf(key)
                                 If x >= 0 Then pending.Values(x) = z Else savedLength = 0 : changesP = Nothing
@@ -216,20 +221,26 @@ Friend MustInherit Class CacheBase(Of type)
                         End If
                     End SyncLock
                 Else
-                    map.Add(key, z)
-                    If savedLength <> 0 Then
-                        pending = changesP
-                        If pending Is Nothing Then
-                            pending = New SortedArrayMap(Of String, Slot)(GraphicsResources.OrdinalStringSorter) : changesP = pending
+                    ' Mended: this Add ran without the lock the other paths take, so threads adding or
+                    ' sorting at once could lose or mismatch entries.
+                    SyncLock map
+                        map.Add(key, z)
+                        If savedLength <> 0 Then
+                            pending = changesP
+                            If pending Is Nothing Then
+                                pending = New SortedArrayMap(Of String, Slot)(GraphicsResources.OrdinalStringSorter) : changesP = pending
+                            End If
+                            pending.Add(key, z)
                         End If
-                        pending.Add(key, z)
-                    End If
+                    End SyncLock
                 End If
             Else
                 Dim now As UInt64 = API.gT()
                 iz = lists
                 SyncLock iz
                     iz(key) = now
+                    ' Mended: a key found before is on disk; appending left its old record in force.
+                    If x >= 0 Then savedLength = 0
                     If savedLength <> 0 Then
                         Dim pendingIds As SortedArrayMap(Of String, UInt64) = changesIDS
                         If pendingIds Is Nothing Then

@@ -305,24 +305,25 @@ Friend NotInheritable Class lib_database
     End Function
 
     ''' <summary>
-    ''' Header layout as written. Counts up to 255 are one count byte followed by the type code.
-    ''' Larger counts are a zero byte, a 16- or 32-bit width marker, the type code, then the count,
-    ''' so 300 items are written as 0, DDM_LENGTH16, the code and UInt16 300.
+    ''' Header layout as written. Counts 1 to 255 are one count byte followed by the type code.
+    ''' Larger counts and 0 are a zero byte, a 16- or 32-bit width marker, the count, then the type
+    ''' code, so 300 items are written as 0, DDM_LENGTH16, UInt16 300 and the code. Mended: the code
+    ''' came before the count, unlike the reader, and an empty array's header read as a scalar's.
     ''' </summary>
     Private Shared Sub WriteArrayHeader(writer As BinaryDataWriter, length As Integer, typeCode As Byte)
-        If length <= 255 Then
+        If length <= 255 AndAlso length > 0 Then
             writer.wByte(CByte(length))
             writer.wByte(typeCode)
         Else
             writer.wByte(0)
             If length > 65535 Then
                 writer.wByte(DDM_LENGTH32)
-                writer.wByte(typeCode)
                 writer.WriteInt32(length)
+                writer.wByte(typeCode)
             Else
                 writer.wByte(DDM_LENGTH16)
-                writer.wByte(typeCode)
                 writer.WriteUInt16(CUShort(length))
+                writer.wByte(typeCode)
             End If
         End If
     End Sub
@@ -358,7 +359,7 @@ Friend NotInheritable Class lib_database
                         typeCodes(itemCount) = DDM_SHIFTLIST
                     ElseIf TypeOf value Is Boolean OrElse TypeOf value Is Boolean() Then
                         typeCodes(itemCount) = DDM_BOOL
-                    ElseIf TypeOf value Is Rectangle Then
+                    ElseIf TypeOf value Is Rectangle OrElse TypeOf value Is Rectangle() Then
                         typeCodes(itemCount) = DDM_RECT
                     ElseIf TypeOf value Is Regex Then
                         typeCodes(itemCount) = DDM_REGEX
@@ -474,7 +475,8 @@ Friend NotInheritable Class lib_database
                                         length = DirectCast(value, ShiftList(Of String)).Count
                                         WriteArrayHeader(writer, length, DDM_SHIFTLIST)
                                         For pos = 0 To length - 1
-                                            writer.wStr32(strings(pos))
+                                            ' Mended: this wrote strings(pos), which is Nothing here, so the save failed.
+                                            writer.wStr32(DirectCast(value, ShiftList(Of String))._items(pos))
                                         Next
                                     ElseIf TypeOf value Is Boolean() Then
                                         Dim bools As Boolean() = DirectCast(value, Boolean())
@@ -501,26 +503,58 @@ Friend NotInheritable Class lib_database
                                         For pos = 0 To length - 1
                                             writer.WriteDouble(doubles(pos))
                                         Next
-                                    ElseIf TypeOf value Is Integer() Then
+                                    ElseIf value.GetType() Is GetType(Integer()) Then
+                                        ' Mended: TypeOf also takes a UInteger() as an Integer() (and the like for
+                                        ' Long and Short), so unsigned arrays came back signed.
                                         Dim ints As Integer() = DirectCast(value, Integer())
                                         length = ints.Length
                                         WriteArrayHeader(writer, length, DDM_INT32)
                                         For pos = 0 To length - 1
                                             writer.WriteInt32(ints(pos))
                                         Next
-                                    ElseIf TypeOf value Is Long() Then
+                                    ElseIf value.GetType() Is GetType(Long()) Then
                                         Dim longs As Long() = DirectCast(value, Long())
                                         length = longs.Length
                                         WriteArrayHeader(writer, length, DDM_INT64)
                                         For pos = 0 To length - 1
                                             writer.WriteInt64(longs(pos))
                                         Next
-                                    ElseIf TypeOf value Is UInteger() Then
+                                    ElseIf value.GetType() Is GetType(UInteger()) Then
                                         Dim uints As UInteger() = DirectCast(value, UInteger())
                                         length = uints.Length
                                         WriteArrayHeader(writer, length, DDM_UINT32)
                                         For pos = 0 To length - 1
                                             writer.WriteUInt32(uints(pos))
+                                        Next
+                                    ElseIf value.GetType() Is GetType(Short()) Then
+                                        ' Mended: Short, UShort, ULong and Rectangle arrays, which the reader
+                                        ' takes, had no writer and failed or left the save.
+                                        Dim shorts As Short() = DirectCast(value, Short())
+                                        length = shorts.Length
+                                        WriteArrayHeader(writer, length, DDM_INT16)
+                                        For pos = 0 To length - 1
+                                            writer.WriteInt16(shorts(pos))
+                                        Next
+                                    ElseIf value.GetType() Is GetType(UShort()) Then
+                                        Dim ushorts As UShort() = DirectCast(value, UShort())
+                                        length = ushorts.Length
+                                        WriteArrayHeader(writer, length, DDM_UINT16)
+                                        For pos = 0 To length - 1
+                                            writer.WriteUInt16(ushorts(pos))
+                                        Next
+                                    ElseIf value.GetType() Is GetType(ULong()) Then
+                                        Dim ulongs As ULong() = DirectCast(value, ULong())
+                                        length = ulongs.Length
+                                        WriteArrayHeader(writer, length, DDM_UINT64)
+                                        For pos = 0 To length - 1
+                                            writer.WriteUInt64(ulongs(pos))
+                                        Next
+                                    ElseIf TypeOf value Is Rectangle() Then
+                                        Dim rects As Rectangle() = DirectCast(value, Rectangle())
+                                        length = rects.Length
+                                        WriteArrayHeader(writer, length, DDM_RECT)
+                                        For pos = 0 To length - 1
+                                            writer.wRect(rects(pos))
                                         Next
                                     ElseIf TypeOf value Is Byte() Then
                                         Dim bytes As Byte() = DirectCast(value, Byte())
@@ -593,13 +627,14 @@ Friend NotInheritable Class lib_database
                     Else
                         value = number
                     End If
-                End If
-            Else
-                upper = GraphicsResources.InvariantTextInfo.ToUpper(text)
-                If upper.Equals("TRUE") Then
-                    value = True
-                ElseIf upper.Equals("FALSE") Then
-                    value = False
+                Else
+                    ' Mended: this test sat in the branch for text with a comma, so it never matched.
+                    upper = GraphicsResources.InvariantTextInfo.ToUpper(text)
+                    If upper.Equals("TRUE") Then
+                        value = True
+                    ElseIf upper.Equals("FALSE") Then
+                        value = False
+                    End If
                 End If
             End If
         Else
@@ -682,7 +717,9 @@ Friend NotInheritable Class lib_database
                             If status <> 1 Then
                                 Exit Do
                             End If
-                            If ch <> ControlChars.Lf AndAlso ch <> ControlChars.Cr Then
+                            ' Mended: the test was inverted, so the value loop stopped at its first
+                            ' character and kept only line breaks.
+                            If ch = ControlChars.Lf OrElse ch = ControlChars.Cr Then
                                 Exit Do
                             End If
                             buffer.Append(ch)
@@ -860,8 +897,8 @@ Friend NotInheritable Class lib_database
                                                     Case Else
                                                         Throw New IO.InvalidDataException()
                                                 End Select
-                                                ' An extended count must be positive.
-                                                If Not (number > 0 AndAlso reader.rByte(typeCode) = 1) Then
+                                                ' An extended count of 0 is an empty array.
+                                                If Not (number >= 0 AndAlso reader.rByte(typeCode) = 1) Then
                                                     Throw New IO.InvalidDataException()
                                                 End If
                                             Else
@@ -871,104 +908,80 @@ Friend NotInheritable Class lib_database
                                             Select Case typeCode
                                                 Case DDM_BOOL
                                                     Dim bools(bound) As Boolean
-                                                    Do
-                                                        number -= 1
-                                                        ' bound is reused as the read status. The loop stops
-                                                        ' at the first failed read, which then throws.
-                                                        bound = reader.rBool(bools(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    ' Mended: elements were read from the last index down, so arrays came back reversed
+                                                    ' and an empty one read before its start. The first failed read throws.
+                                                    For number = 0 To bound
+                                                        If reader.rBool(bools(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, bools)
                                                 Case DDM_BYTE
                                                     If 1 <> reader.ReadBytesOfLength(number, byteArray) Then Throw New IO.InvalidDataException()
                                                     Add(key, byteArray)
                                                 Case DDM_SINGLE
                                                     Dim singles(bound) As Single
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadSingle(singles(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadSingle(singles(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, singles)
                                                 Case DDM_DOUBLE
                                                     Dim doubles(bound) As Double
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadDouble(doubles(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadDouble(doubles(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, doubles)
                                                 Case DDM_INT16
                                                     Dim shorts(bound) As Short
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadInt16(shorts(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadInt16(shorts(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, shorts)
                                                 Case DDM_INT32
                                                     Dim ints(bound) As Integer
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadInt32(ints(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadInt32(ints(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, ints)
                                                 Case DDM_INT64
                                                     Dim longs(bound) As Long
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadInt64(longs(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadInt64(longs(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, longs)
                                                 Case DDM_UINT16
                                                     Dim ushorts(bound) As UShort
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadUInt16(ushorts(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadUInt16(ushorts(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, ushorts)
                                                 Case DDM_UINT32
                                                     Dim uints(bound) As UInteger
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadUInt32(uints(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadUInt32(uints(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, uints)
                                                 Case DDM_UINT64
                                                     Dim ulongs(bound) As ULong
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.ReadUInt64(ulongs(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.ReadUInt64(ulongs(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, ulongs)
                                                 Case DDM_STRING
                                                     Dim strings(bound) As String
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.rStr32(strings(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.rStr32(strings(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, strings)
                                                 Case DDM_SHIFTLIST
                                                     Dim listItems(bound) As String
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.rStr32(listItems(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.rStr32(listItems(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, New ShiftList(Of String)(listItems))
                                                 Case DDM_RECT
                                                     Dim rects(bound) As Rectangle
-                                                    Do
-                                                        number -= 1
-                                                        bound = reader.rRect(rects(number))
-                                                    Loop While number > 0 AndAlso bound = 1
-                                                    If bound <> 1 Then Throw New IO.InvalidDataException()
+                                                    For number = 0 To bound
+                                                        If reader.rRect(rects(number)) <> 1 Then Throw New IO.InvalidDataException()
+                                                    Next
                                                     Add(key, rects)
                                                 Case Else
                                                     Throw New IO.InvalidDataException()

@@ -213,9 +213,9 @@ Friend NotInheritable Class BinaryDataReader
   If fs.Read(d, 0, 2) = 2 Then
    Dim s As Integer
    s = BitConverter.ToUInt16(d, 0)
-   ' A zero length, which the writers emit for Nothing or empty strings, returns -1 and leaves o
-   ' unchanged.
-   If s > 0 Then
+   ' A zero length, which the writers emit for Nothing or empty strings, reads as an empty string.
+   ' Mended: it gave -1, so a record holding an empty string failed.
+   If s >= 0 Then
     Return rStr(s, o)
    Else
     Return -1
@@ -228,8 +228,8 @@ Friend NotInheritable Class BinaryDataReader
   If fs.Read(d, 0, 4) = 4 Then
    Dim s As Integer
    s = BitConverter.ToInt32(d, 0)
-   ' Lengths of 0 or below give -1.
-   If s > 0 Then
+   ' Lengths below 0 give -1; 0 is an empty string (mended: it gave -1, as in rStr16).
+   If s >= 0 Then
     Return rStr(s, o)
    Else
     Return -1
@@ -240,8 +240,8 @@ Friend NotInheritable Class BinaryDataReader
  End Function
  Friend Function rArrStr16(ByRef o() As String) As Integer
   If fs.Read(d, 0, 2) = 2 Then
-   ' A count of 0 gives -1. Any element that reads as empty or short fails the whole array and
-   ' sets o to Nothing.
+   ' A count of 0 gives -1. Any element that reads short fails the whole array and sets o to
+   ' Nothing.
    Dim l As Integer = BitConverter.ToUInt16(d, 0)
    If l > 0 Then
     l -= 1
@@ -469,7 +469,8 @@ Friend NotInheritable Class BinaryDataWriter
    Case 1
     WriteRegex(o.Pattern)
    Case 0
-    WriteInt32(o.MinValue) : WriteInt32(o.MaxValue)
+    ' Mended: written in the order given, so a swapped range comes back with IsSwapped.
+    WriteInt32(If(o.IsSwapped, o.MaxValue, o.MinValue)) : WriteInt32(If(o.IsSwapped, o.MinValue, o.MaxValue))
    Case 2
     wByte(o.Checksum)
   End Select
