@@ -131,8 +131,8 @@ i:
     chroma = maxm - minm
     Hue = If(r = maxm, _
     ((g - b) * 15300) \ chroma, _
-    If(g = maxm, (30600 + (b - r) * 15300) \ chroma, _
-    (61200 + (r - g) * 15300) \ chroma))
+    If(g = maxm, 30600 + ((b - r) * 15300) \ chroma, _
+    61200 + ((r - g) * 15300) \ chroma))
     If Hue < 0 Then
      Hue += 91800
     End If
@@ -177,12 +177,12 @@ ArgbZero:
    n = Hue * 6
    p = n >> 8
    n = ((n - (p << 8)) * (i - j)) >> 8
-   ' The thresholds 42, 85, 127, 170 and 212 split 0 to 255 into the six sectors.
-   Return If(Hue < 42, (CInt(Alpha << 24) Or CInt(i << 16) Or CInt(j + n << 8) Or CInt(j)) And &HFFFFFFFF, _
-      If(Hue < 85, (CInt(Alpha << 24) Or CInt(i - n << 16) Or CInt(i << 8) Or CInt(j)) And &HFFFFFFFF, _
-      If(Hue < 127, (CInt(Alpha << 24) Or CInt(j) << 16 Or CInt(i) << 8 Or CInt(j + n)) And &HFFFFFFFF, _
-      If(Hue < 170, (CInt(Alpha << 24) Or CInt(j) << 16 Or CInt(i - n) << 8 Or CInt(i)) And &HFFFFFFFF, _
-      If(Hue < 212, (CInt(Alpha << 24) Or CInt(j + n) << 16 Or CInt(j) << 8 Or CInt(i)) And &HFFFFFFFF, _
+   ' The thresholds 43, 86, 128, 171 and 214 (where p steps) split 0 to 255 into the six sectors.
+   Return If(Hue < 43, (CInt(Alpha << 24) Or CInt(i << 16) Or CInt(j + n << 8) Or CInt(j)) And &HFFFFFFFF, _
+      If(Hue < 86, (CInt(Alpha << 24) Or CInt(i - n << 16) Or CInt(i << 8) Or CInt(j)) And &HFFFFFFFF, _
+      If(Hue < 128, (CInt(Alpha << 24) Or CInt(j) << 16 Or CInt(i) << 8 Or CInt(j + n)) And &HFFFFFFFF, _
+      If(Hue < 171, (CInt(Alpha << 24) Or CInt(j) << 16 Or CInt(i - n) << 8 Or CInt(i)) And &HFFFFFFFF, _
+      If(Hue < 214, (CInt(Alpha << 24) Or CInt(j + n) << 16 Or CInt(j) << 8 Or CInt(i)) And &HFFFFFFFF, _
       (CInt(Alpha << 24) Or CInt(i) << 16 Or CInt(j) << 8 Or CInt(i - n)) And &HFFFFFFFF)))))
   End Function
  End Structure

@@ -88,10 +88,9 @@ NextByte:
 
                                         If HasPrimary AndAlso EntryPattern.IsMatch(Name) Then GoTo Extract
 
-                                        ' AndAlso binds tighter than OrElse, so the lOc test alone
-                                        ' can replace the best candidate even without a fallback
-                                        ' match.
-                                        If HasFallback AndAlso FallbackPattern.IsMatch(Name) AndAlso BestPos = 0 OrElse API.lOc(Name, BestName) = -1 Then
+                                        ' Of the fallback matches, the first in logical name order is
+                                        ' kept.
+                                        If HasFallback AndAlso FallbackPattern.IsMatch(Name) AndAlso (BestPos = 0 OrElse API.lOc(Name, BestName) = -1) Then
                                             BestName = Name
                                             BestPos = Pos
                                             BestSize = Size
@@ -184,10 +183,8 @@ EndOfData:
                         End Try
                     Else
                         Result.Write(Buffer, 0, Count)
-                        ' Only this branch rewinds Result. A decompressed Result is returned
-                        ' positioned at its end.
-                        Result.Position = 0
                     End If
+                    Result.Position = 0
 
                     Return Result
                 End If

@@ -52,15 +52,17 @@ Friend NotInheritable Class lib_tags_music
     Private Const dt_g As Integer = 64
     Private Shared Function ReadFrameHeaderV2(ByVal AI As Stream, ByVal AL() As Byte, ByRef l As Integer) As Boolean
         If AI.Read(AL, 0, 6) = 6 Then
-            l = (CInt(AL(3)) << 6) Or (CInt(AL(4)) << 7) Or AL(5)
+            l = (CInt(AL(3)) << 16) Or (CInt(AL(4)) << 8) Or AL(5)
             Return l > 0
         End If
     End Function
-    Private Shared Function ReadFrameHeaderV3(ByVal AI As Stream, ByVal AL() As Byte, ByRef l As Integer, ByRef f As Short) As Boolean
+    Private Shared Function ReadFrameHeaderV3(ByVal AI As Stream, ByVal AL() As Byte, ByRef l As Integer, ByRef f As Short, ByVal v As Byte) As Boolean
         If AI.Read(AL, 0, 10) = 10 Then
-            l = (CInt(AL(4)) << 5) Or (CInt(AL(4)) << 6) Or (CInt(AL(6)) << 7) Or AL(7)
+            ' v2.4 sizes are synchsafe (7 bits a byte), v2.3 sizes plain big-endian.
+            l = If(v = 4, (CInt(AL(4)) << 21) Or (CInt(AL(5)) << 14) Or (CInt(AL(6)) << 7), (CInt(AL(4)) << 24) Or (CInt(AL(5)) << 16) Or (CInt(AL(6)) << 8)) Or AL(7)
             If l > 0 Then
-                f = BitConverter.ToInt16(AL, 8)
+                ' The format flags byte: data length indicator dt_a, unsynchronisation dt_b, compression dt_d.
+                f = AL(9)
                 Return True
             End If
         End If
@@ -72,16 +74,15 @@ Friend NotInheritable Class lib_tags_music
                 ReDim AL(l - 1)
             End If
             If AI.Read(AL, 0, l) = l Then
-                If (f And dt_g) = dt_g Then
+                If (f And &H80) = &H80 Then  ' the tag is unsynchronised
                     Dim D7(l - 1) As Byte, p As Integer, zu As Integer
                     Do
                         If AL(p) = &HFFUI Then
                             If p < l - 1 Then
                                 p += 1
-                                If AL(p) Then
-                                    D7(zu) = &HFFUI : zu += 1
-                                    D7(zu) = AL(p) : zu += 1
-                                End If
+                                ' FF 00 stands for FF.
+                                D7(zu) = &HFFUI : zu += 1
+                                If AL(p) Then D7(zu) = AL(p) : zu += 1
                             Else
                                 Exit Do
                             End If
@@ -102,7 +103,7 @@ Friend NotInheritable Class lib_tags_music
     Private Shared Function ReadFrameDataV3(ByVal AI As Stream, ByRef AL() As Byte, ByVal f As Short, ByVal l As Integer, ByRef bl As Integer, ByRef k As Integer) As Boolean
         If f And dt_a Then
             If AI.Read(AL, 0, 4) <> 4 Then Return False
-            k = (AL(0) << 5) Or (AL(0) << 6) Or (AL(2) << 7) Or AL(3)
+            k = (CInt(AL(0)) << 21) Or (CInt(AL(1)) << 14) Or (CInt(AL(2)) << 7) Or AL(3) : l -= 4
         End If
         If l > 0 Then
             If bl < l Then
@@ -110,16 +111,15 @@ Friend NotInheritable Class lib_tags_music
                 ReDim AL(l - 1)
             End If
             If AI.Read(AL, 0, l) = l Then
-                If (f And dt_d) = dt_d Then
+                If (f And dt_b) = dt_b Then
                     Dim D7(l - 1) As Byte, p As Integer, zu As Integer
                     Do
                         If AL(p) = &HFFUI Then
                             If p < l - 1 Then
                                 p += 1
-                                If AL(p) Then
-                                    D7(zu) = &HFFUI : zu += 1
-                                    D7(zu) = AL(p) : zu += 1
-                                End If
+                                ' FF 00 stands for FF.
+                                D7(zu) = &HFFUI : zu += 1
+                                If AL(p) Then D7(zu) = AL(p) : zu += 1
                             Else
                                 Exit Do
                             End If
@@ -132,9 +132,17 @@ Friend NotInheritable Class lib_tags_music
                     l = zu
                 End If
                 If f And dt_d Then
-                    If k <= 0 OrElse k > AL.Length Then Return False
-                    Using v As New IO.Compression.DeflateStream(AI, IO.Compression.CompressionMode.Decompress)
-                        l = AI.Read(AL, 0, k)
+                    ' The frame's zlib data (2-byte header skipped) inflates to the k bytes of the data length indicator.
+                    If k <= 0 OrElse l < 2 Then Return False
+                    Dim packed(l - 1) As Byte : Array.Copy(AL, packed, l)
+                    If bl < k Then bl = k : ReDim AL(k - 1)
+                    Using v As New IO.Compression.DeflateStream(New MemoryStream(packed, 2, l - 2), IO.Compression.CompressionMode.Decompress)
+                        l = 0
+                        Do
+                            Dim n As Integer = v.Read(AL, l, k - l)
+                            If n <= 0 Then Exit Do
+                            l += n
+                        Loop While l < k
                     End Using
                     Return k = l
                 Else
@@ -147,18 +155,18 @@ Friend NotInheritable Class lib_tags_music
     Private Shared Function DecodeText(ByVal AL() As Byte, ByVal k As Integer, ByVal tx As Boolean, ByRef z As String) As Boolean
         If tx Then
             Select Case AL(0)
-                Case 0 : z = TextEncodings.AsciiEncoding.GetString(AL, 1, k - 1)
+                Case 0 : z = Encoding.GetEncoding(28591).GetString(AL, 1, k - 1)  ' ISO-8859-1
                 Case 1
                     If k > 2 Then
                         If AL(1) = &HFFUI AndAlso AL(2) = &HFEUI Then
-                            z = TextEncodings.UnicodeEncoding.GetString(AL, 1, k - 1)
+                            z = TextEncodings.UnicodeEncoding.GetString(AL, 3, k - 3)
                         Else
-                            z = TextEncodings.BigEndianUnicodeEncoding.GetString(AL, 1, k - 1)
+                            z = TextEncodings.BigEndianUnicodeEncoding.GetString(AL, 3, k - 3)
                         End If
                     Else
                         Return False
                     End If
-                Case 2 : z = TextEncodings.UnicodeEncoding.GetString(AL, 1, k - 1)
+                Case 2 : z = TextEncodings.BigEndianUnicodeEncoding.GetString(AL, 1, k - 1)  ' UTF-16BE without BOM
                 Case 3 : z = TextEncodings.Utf8Encoding.GetString(AL, 1, k - 1)
                 Case Else : Return False
             End Select
@@ -191,29 +199,29 @@ Friend NotInheritable Class lib_tags_music
             Dim bl As Integer = 128, tagged As Boolean
             zt = New MusicTag
             If ti(0) = 73 AndAlso ti(1) = 68 AndAlso ti(2) = 51 Then
-                Dim f As Short, l As Integer, fg As UInteger, gz As String = Nothing
+                Dim f As Short, l As Integer, fg As UInteger, gz As String = Nothing, v As Byte = ti(3)
                 Select Case ti(3)
                     Case 2
-                        f = BitConverter.ToInt16(ti, 8)
+                        f = ti(5)  ' the tag's flags
                         Do While ReadFrameHeaderV2(AI, ti, l)
                             fg = BitConverter.ToUInt32(ti, 0) << 8
                             If fg = &H32545400UI Then               'TT2
                                 If Not ReadTextV2(AI, ti, f, l, bl, zt.Title) Then zt = Nothing : Return False
-                            ElseIf fg = &H414F5400UI Then           'TOA
+                            ElseIf fg = &H31505400UI OrElse fg = &H32505400UI Then  'TP1/TP2
                                 If Not ReadTextV2(AI, ti, f, l, bl, zt.Artist) Then zt = Nothing : Return False
                             ElseIf fg = &H4C415400UI Then           'TAL
                                 If Not ReadTextV2(AI, ti, f, l, bl, zt.Album) Then zt = Nothing : Return False
                             ElseIf fg = &H45595400UI Then           'TYE
-                                If ReadTextV2(AI, ti, f, l, bl, gz) AndAlso gz.Length = 4 Then zt.ParseYear(gz) Else zt = Nothing : Return False
+                                If Not ReadTextV2(AI, ti, f, l, bl, gz) Then zt = Nothing : Return False Else If gz.Length = 4 Then zt.ParseYear(gz)
                             ElseIf fg = &H4B525400UI Then           'TRK
-                                If ReadTextV2(AI, ti, f, l, bl, gz) AndAlso gz.Length > 2 Then zt.ParseTrack(gz) Else zt = Nothing : Return False
+                                If Not ReadTextV2(AI, ti, f, l, bl, gz) Then zt = Nothing : Return False Else If gz.Length > 2 Then zt.ParseTrack(gz)
                             Else
                                 AI.Position += l
                             End If
                         Loop
                         tagged = True
                     Case 3, 4
-                        Do While ReadFrameHeaderV3(AI, ti, l, f)
+                        Do While ReadFrameHeaderV3(AI, ti, l, f, v)
                             fg = BitConverter.ToUInt32(ti, 0)
                             If fg = &H32544954UI Then               'TIT2
                                 If Not ReadTextV3(AI, ti, f, l, bl, zt.Title) Then zt = Nothing : Return False
@@ -222,9 +230,9 @@ Friend NotInheritable Class lib_tags_music
                             ElseIf fg = &H424C4154UI Then           'TALB
                                 If Not ReadTextV3(AI, ti, f, l, bl, zt.Album) Then zt = Nothing : Return False
                             ElseIf fg = &H52455954UI Then           'TYER
-                                If ReadTextV3(AI, ti, f, l, bl, gz) AndAlso gz.Length = 4 Then zt.ParseYear(gz) Else zt = Nothing : Return False
+                                If Not ReadTextV3(AI, ti, f, l, bl, gz) Then zt = Nothing : Return False Else If gz.Length = 4 Then zt.ParseYear(gz)
                             ElseIf fg = &H4B435254UI Then           'TRCK
-                                If ReadTextV3(AI, ti, f, l, bl, gz) AndAlso gz.Length > 2 Then zt.ParseTrack(gz) Else zt = Nothing : Return False
+                                If Not ReadTextV3(AI, ti, f, l, bl, gz) Then zt = Nothing : Return False Else If gz.Length > 2 Then zt.ParseTrack(gz)
                             Else
                                 AI.Position += l
                             End If
@@ -234,9 +242,9 @@ Friend NotInheritable Class lib_tags_music
             End If
             If Not tagged Then
                 If AI.Seek(-128, IO.SeekOrigin.End) > 128 AndAlso AI.Read(ti, 0, 127) = 127 AndAlso String.Equals(TextEncodings.AsciiEncoding.GetString(ti, 0, 3), "TAG") Then
-                    zt.Title = TextEncodings.AsciiEncoding.GetString(ti, 3, 30)
-                    zt.Artist = TextEncodings.AsciiEncoding.GetString(ti, 33, 30)
-                    zt.Album = TextEncodings.AsciiEncoding.GetString(ti, 63, 30)
+                    zt.Title = TextEncodings.AsciiEncoding.GetString(ti, 3, 30).TrimEnd(ChrW(0), " "c)
+                    zt.Artist = TextEncodings.AsciiEncoding.GetString(ti, 33, 30).TrimEnd(ChrW(0), " "c)
+                    zt.Album = TextEncodings.AsciiEncoding.GetString(ti, 63, 30).TrimEnd(ChrW(0), " "c)
                     If ti(125) = 0 Then zt.TrackNumber = ti(126)
                 Else
                     zt = Nothing : Return False

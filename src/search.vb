@@ -400,9 +400,10 @@ NotInheritable Class SimilaritySorter
                 stride -= lastColumn << 2
 
                 While True
-                    r = bu(i)
+                    ' Format32bppArgb lies in memory as B, G, R, A.
+                    r = bu(i + 2)
                     g = bu(i + 1)
-                    b = bu(i + 2)
+                    b = bu(i)
                     If bu(i + 3) = 0 Then transparent += 1
                     cr += r : cg += g : cb += b
                     sumAlpha += bu(i + 3)
@@ -702,11 +703,10 @@ NotInheritable Class SimilaritySorter
                             ' te runs parallel to kk1 and gives the handling for the matched
                             ' entry.
                             Select Case te(slot)
-                                Case 9
-                                    GoTo AddImage
-                                Case 8
-                                    ' This takes the image path only when both conditions hold;
-                                    ' otherwise it stays a kind 3 item without colour data.
+                                Case 8, 9
+                                    ' This takes the image path only when both conditions hold (a
+                                    ' picture of its own, sized); otherwise it stays a kind 3 item
+                                    ' without colour data.
                                     If Not entry.FG AndAlso entry.iM > 1 Then GoTo AddImage
                                     items.Add(New SortItem(entry.key, entry.E0, entry.CHJ, entry.J2, 3))
                                 Case 7
