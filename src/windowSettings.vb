@@ -108,6 +108,8 @@ Partial Friend NotInheritable Class windowSettings
                                 ItemList.RedrawSelected()
                             End If
                     End Select
+                    ' A change shows at once: the main window tests the places' conditions again.
+                    If dlo.DialogResult <> Windows.Forms.DialogResult.Cancel Then Startup.ActiveWindow.CN6()
                 End Using
             End If
         Catch
@@ -166,6 +168,8 @@ Partial Friend NotInheritable Class windowSettings
                             Finally
                                 Monitor.Exit(_iconQueue)
                             End Try
+                            ' The new place shows on the desktop at once.
+                            Startup.ActiveWindow.CN6()
                             Exit Sub
                         End If
                     Case Else
@@ -340,7 +344,8 @@ Placement:
         ' corner at the cursor where possible, and is then positioned directly.
         If SystemMonitor.OsVersionIndex = 1 Then
             Dim cursorPos As API.NativePoint
-            If API.GetCursorPos(cursorPos) Then
+            ' Mended: the default placement is for a failed GetCursorPos (the test was inverted).
+            If Not API.GetCursorPos(cursorPos) Then
                 GoTo DefaultPlacement
             End If
             Select Case taskbarSide
@@ -353,7 +358,8 @@ Placement:
                     If iy >= scrTop Then
                         Exit Select
                     End If
-                    iy = scrTop + hgt
+                    ' Mended: clamped to the top edge (was scrTop + hgt).
+                    iy = scrTop
                 Case AnchorStyles.Top
                     ix = cursorPos.a - wd
                     If ix < scrLeft Then
@@ -372,7 +378,7 @@ Placement:
                         ix = cursorPos.a
                     End If
                     If iy < scrTop Then
-                        iy = scrTop + hgt
+                        iy = scrTop ' Mended: was scrTop + hgt.
                     End If
             End Select
             GoTo SetPosition
@@ -388,9 +394,10 @@ Placement:
             workHeight -= mDPI.Px16
         End If
         Dim rc As API.NativeRect
-        ' Placement next to rc is used only when ZL returns False and rc lies strictly inside the
-        ' primary screen bounds. Otherwise the default corner placement is used.
-        If Not Startup.ActiveWindow.ZL(rc) AndAlso rc.Left > scrLeft AndAlso rc.Right < scrRight AndAlso rc.Top > scrTop AndAlso rc.Bottom < scrBottom Then
+        ' Placement next to rc is used only when ZL returns True (it found the tray icon) and rc
+        ' lies strictly inside the primary screen bounds. Otherwise the default corner placement is
+        ' used. Mended: the ZL test was inverted.
+        If Startup.ActiveWindow.ZL(rc) AndAlso rc.Left > scrLeft AndAlso rc.Right < scrRight AndAlso rc.Top > scrTop AndAlso rc.Bottom < scrBottom Then
             GoTo NearRect
         End If
 ' The default placement is the work-area corner next to the taskbar. With no taskbar edge it is
@@ -446,6 +453,8 @@ NearRect:
             iy = workTop
         End If
 SetPosition:
+        ' Mended: under Mono SetWindowPos does not move a form; its own Location does.
+        Location = New Point(ix, iy)
         API.SetWindowPos(_handle, IntPtr.Zero, ix, iy, 0, 0, 9317UI)
     End Sub
 
@@ -692,6 +701,7 @@ SetPosition:
                     Dim ar As String = mo.ComputeHash()
                     .SetValue(Of MatchRule)("rule_" & ar, mo)
                     _rulesChanged = True
+                    Startup.ActiveWindow.LoadRules() ' The edited rule runs at once.
                     SetRuleItem(ar, mo, ItemList.SelectedItem)
                     ' The icon is reloaded only when the primary location changed. Otherwise a
                     ' redraw is enough.
@@ -740,6 +750,7 @@ SetPosition:
             Dim id As String = mo.ComputeHash()
             AppConfig.Database.SetValue(Of MatchRule)("rule_" & id, mo)
             _rulesChanged = True
+            Startup.ActiveWindow.LoadRules() ' The new rule runs at once.
             Monitor.Enter(_iconQueue)
             Try
                 AddRuleItem(id, mo)
@@ -833,6 +844,7 @@ SetPosition:
                     ' Places are compared against the stored form in UY, not the displayed text.
                     If Not location.Equals(bx.UY) Then
                         bx.UY = location
+                        item.Info = location ' Mended: Info was left in the old form.
                         item.Subtitle = API.LTR(location)
                         AppConfig.Database.SetValue(Of String)("fld_" & bx.id, location)
                         wv = True
@@ -842,9 +854,12 @@ SetPosition:
                     If AppConfig.IsLoaded Then
                         location = NameHelper.Z5a(item.Info)
                     Else
-                        location = item.Info
+                        location = FileHelper.EM(item.Info)
                     End If
-                    If Object.Equals(item.Subtitle, False) Then
+                    ' Mended: the test compared Subtitle with False, so these places were skipped;
+                    ' and the absolute form is EM of the stored one.
+                    If Not location.Equals(item.Info) Then
+                        item.Info = location
                         item.Subtitle = API.LTR(location)
                         AppConfig.Database.SetValue(Of String)("fld_" & CStr(item.Tag), location)
                         wv = True
@@ -926,6 +941,7 @@ SetPosition:
                     Dim entry As RuleEntry = CType(ItemList.SelectedItem.Tag, RuleEntry)
                     .Remove("rule_" & entry.Key)
                     _rulesChanged = True
+                    Startup.ActiveWindow.LoadRules()
                 ElseIf _placeSelected Then
                     Dim key As String = CStr(ItemList.SelectedItem.Tag)
                     .Remove(key)
@@ -933,6 +949,7 @@ SetPosition:
                     .RemoveByPrefix(key & "_")
                     ShellFileOps.Delete(NameHelper.F5 & key & ".dat", True, True)
                     _placesChanged = True
+                    Startup.ActiveWindow.CN6() ' The removed place leaves the desktop at once.
                 End If
             End With
         End If
@@ -1024,6 +1041,7 @@ CheckFolder:
             ' The required tags are name, author and margins. The other tags are checked and
             ' copied only when present.
             Dim tags As SortedArrayMap(Of String, String) = HtmlText.ExtractTags(value)
+            ' Mended: font sizes are parsed in the invariant culture (a theme's "7.5"), not the user's.
             Dim fontSize As Single
             Dim parsedSize As Integer
             Dim buffer As New CharBuffer(4096)
@@ -1124,7 +1142,7 @@ CheckFolder:
                 buffer.Append("</backgroundDrawingMode>")
             End If
             If tags.TryGetValue("itemFontSize", value) Then
-                If Not Single.TryParse(value, fontSize) Then
+                If Not Single.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, fontSize) Then
                     If MsgBox(Localizer.Translate("Invalid item font size value."), Localizer.LayoutStyle Or MsgBoxStyle.RetryCancel Or MsgBoxStyle.Critical, Localizer.Translate("Packing Failure")) = MsgBoxResult.Retry Then
                         GoTo CheckFolder
                     Else
@@ -1172,7 +1190,7 @@ CheckFolder:
                 buffer.Append("</headerSize>")
             End If
             If tags.TryGetValue("headerFontSize", value) Then
-                If Not Single.TryParse(value, fontSize) Then
+                If Not Single.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, fontSize) Then
                     If MsgBox(Localizer.Translate("Invalid header font size value."), Localizer.LayoutStyle Or MsgBoxStyle.RetryCancel Or MsgBoxStyle.Critical, Localizer.Translate("Packing Failure")) = MsgBoxResult.Retry Then
                         GoTo CheckFolder
                     Else
@@ -1266,7 +1284,7 @@ CheckFolder:
                                 End If
                             End If
                             If tags.TryGetValue("counterFontSize", value) Then
-                                If Not Single.TryParse(value, fontSize) Then
+                                If Not Single.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, fontSize) Then
                                     If MsgBox(Localizer.Translate("Invalid counter font size value."), Localizer.LayoutStyle Or MsgBoxStyle.RetryCancel Or MsgBoxStyle.Critical, Localizer.Translate("Packing Failure")) = MsgBoxResult.Retry Then
                                         GoTo CheckFolder
                                     Else

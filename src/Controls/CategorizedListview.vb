@@ -450,11 +450,13 @@ Namespace Controls
 
 
         ''' <summary>
-        ''' Acts only when the last hit is the selected item. Categories are searched in enumeration
+        ''' Acts when an item is selected. Categories are searched in enumeration
         ''' order and the first category holding that id wins.
         ''' </summary>
         Friend Sub RemoveSelected()
-            If Not hitId = -1 AndAlso SelectedId = hitId Then
+            ' Mended: the selected row goes whatever row the pointer last hit; the old test on
+            ' hitId left the row after its data was deleted.
+            If Not SelectedId = -1 Then
                 Try
                     Dim categoryName As String, found As Boolean
                     For Each category In Categories
@@ -520,7 +522,7 @@ Namespace Controls
             If clientWidth <= 0 OrElse clientHeight <= 0 Then Exit Sub
             SyncLock Categories
                 ' Content height: one header band per category and one row per shown item.
-                Dim height As Int32 = 0
+                Dim height As Int32 = 0, hoverShown As Boolean
                 For Each category In Categories
                     height += mDPI.MarginPlusOne
                     For Each entry In category.Value
@@ -557,8 +559,9 @@ Namespace Controls
                     titleRect = New Rectangle(mDPI.GapPlus32, mDPI.HalfLayoutOffset, textWidth, mDPI.Px18)
                     titleRectWithKind = New Rectangle(mDPI.GapPlus32, mDPI.HalfLayoutOffset, textWidth - kindWidth, mDPI.Px18)
                 End If
-                subtitleRect = New Rectangle(titleRect.X, mDPI.HalfLayoutOffset + mDPI.Px18, titleRect.Width, mDPI.Px14)
-                subtitleRectWithKind = New Rectangle(titleRectWithKind.X, mDPI.HalfLayoutOffset + mDPI.Px18, titleRectWithKind.Width, mDPI.Px14)
+                ' The subtitle's line (about 14 px for the 12 px font) must fit whole, or LineLimit drops it.
+                subtitleRect = New Rectangle(titleRect.X, mDPI.HalfLayoutOffset + mDPI.Px18, titleRect.Width, mDPI.Px16)
+                subtitleRectWithKind = New Rectangle(titleRectWithKind.X, mDPI.HalfLayoutOffset + mDPI.Px18, titleRectWithKind.Width, mDPI.Px16)
 
                 If canvasLock.WaitOne Then
                     Try
@@ -587,7 +590,7 @@ Namespace Controls
                                     Dim item As ListItem = entry.Value
                                     If Not item.Hidden Then
                                         If item Is SelectedItem Then selectedTop = top
-                                        If item Is hoverItem Then hoverTop = top
+                                        If item Is hoverItem Then hoverTop = top : hoverShown = True
                                         .TranslateTransform(0.0F, CSng(top), MatrixOrder.Prepend)
                                         DrawItem(item, item Is hoverItem)
                                         .ResetTransform()
@@ -603,6 +606,8 @@ Namespace Controls
                 ' Rows moved, so the last hit no longer describes them.
                 hitTop = -1
                 hitBottom = -1
+                ' A hovered row that is gone, or none yet (hoverId starts at 0), is no hover.
+                If Not hoverShown Then hoverId = -1 : hoverItem = Nothing
             End SyncLock
             If maxOffset > 0 Then VerticalBar.Value = (scrollOffset * 100) \ maxOffset Else VerticalBar.Value = 0
             paintState = 1
@@ -783,6 +788,12 @@ Namespace Controls
         Private Sub DrawItem(item As ListItem, Optional hovered As Boolean = False)
             With canvas
 
+                ' Text antialiasing and icon alpha need blending. The rest of the canvas drawing
+                ' runs in SourceCopy, which is restored at the end. Mended: set before the row
+                ' background too (it is opaque, so the result is the same), since under Mono an
+                ' image drawn in SourceCopy clears the whole canvas outside it.
+                .CompositingMode = CompositingMode.SourceOver
+
                 If SystemMonitor.CompositionSupported Then
                     If item.Selected Then
                         If hovered Then
@@ -802,10 +813,6 @@ Namespace Controls
                         .FillRectangle(backgroundBrush, 0, 0, itemWidth, mDPI.LayoutSpan)
                     End If
                 End If
-
-                ' Text antialiasing and icon alpha need blending. The rest of the canvas drawing
-                ' runs in SourceCopy, which is restored at the end.
-                .CompositingMode = CompositingMode.SourceOver
 
                 If item.Kind = Nothing Then
                     If SystemMonitor.CompositionSupported OrElse (Not item.Selected AndAlso Not hovered) Then

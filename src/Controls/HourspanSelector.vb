@@ -496,7 +496,8 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
   ''' Takes internal column hours without mirroring, so inverting behaves the same in both layouts.
   ''' </summary>
   Private Sub ApplyRange(ByVal startHour As Int32, ByVal endHour As Int32)
-    Me._start = startHour
+    ' Mended: an inverted range that ended at 24 started at 24, past the last label.
+    Me._start = startHour Mod 24
     Me._end = endHour
 
     If Me._end = 0 Then
