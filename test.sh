@@ -12,11 +12,11 @@ if [ -n "$need" ]; then
 fi
 dotnet build -nologo -v q tests/AldaRix.Tests.vbproj
 out=tests/bin/Debug/net48
-Xvfb :97 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+Xvfb :${TEST_DISPLAY:-97} -screen 0 1280x1024x24 >/dev/null 2>&1 &
 xvfb=$!
 trap 'kill $xvfb 2>/dev/null' EXIT
 sleep 1
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 export HOME=$(mktemp -d)
-DISPLAY=:97 MONO_IOMAP=all LD_LIBRARY_PATH=$PWD/src/bin/Debug/net48 \
+DISPLAY=:${TEST_DISPLAY:-97} MONO_IOMAP=all LD_LIBRARY_PATH=$PWD/src/bin/Debug/net48 \
     mono "$runner" "$out/AldaRix.Tests.dll" -noshadow -parallel none
