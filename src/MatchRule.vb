@@ -58,13 +58,15 @@ Friend NotInheritable Class MatchRule
         Return TryCast(o, MatchRule) = Me
     End Function
     Friend Function ComputeHash() As String
+        ' Mended: Mode was left out and each kind hashed another kind's fields (hours for a
+        ' pattern, the place byte for hours, nothing for places), so different rules shared a key.
         Select Case Kind
             Case 0
-                Return HashUtil.CompactHash((If(IsSwapped, "01", "00") & Primary & Secondary & Checksum.ToString(Nothing, Nothing)))
+                Return HashUtil.CompactHash((If(IsSwapped, "01", "00") & Mode & Primary & Secondary & MinValue & "-" & MaxValue))
             Case 1
-                Return HashUtil.CompactHash(String.Concat("1", IsSwapped.ToString(), Primary, Secondary, MinValue, MaxValue))
+                Return HashUtil.CompactHash(String.Concat("1", Mode, Primary, Secondary, Pattern.ToString()))
             Case Else
-                Return HashUtil.CompactHash("2" & Primary & Secondary)
+                Return HashUtil.CompactHash("2" & Mode & Primary & Secondary & Checksum)
         End Select
     End Function
     Friend IsSwapped As Boolean, Checksum As Byte, MinValue As Integer, MaxValue As Integer, Mode As Byte, Kind As Integer, Secondary As String, SecondaryKey As String, Primary As String, PrimaryKey As String, Pattern As RegularExpressions.Regex

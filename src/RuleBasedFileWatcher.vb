@@ -54,6 +54,9 @@ Friend NotInheritable Class RuleBasedFileWatcher : Inherits FileWatcherBase
         Dim L As Integer
         Dim _4 As String()
 
+        ' A batch can end with nothing queued (a delete, also of a file a rule just moved away);
+        ' an empty list made JoinPaths throw. Mended: nothing to do then.
+        If ProcFifo.Count = 0 Then Return
         With Rules
             N = .Count
             FA = .Values
@@ -112,7 +115,8 @@ Friend NotInheritable Class RuleBasedFileWatcher : Inherits FileWatcherBase
                                 ' With IsSwapped set, the rule fires only when T is at or below
                                 ' MinValue or at or above MaxValue.
                                 If Not (T <= R.MinValue OrElse T >= R.MaxValue) Then Continue While
-                            ElseIf Not (T > R.MinValue OrElse T >= R.MaxValue) Then
+                            ElseIf Not (T >= R.MinValue AndAlso T < R.MaxValue) Then
+                                ' Mended: the test was "T > Min OrElse T >= Max", true for any T past Min.
                                 Continue While
                             End If
                         Case 2
@@ -178,7 +182,8 @@ Friend NotInheritable Class RuleBasedFileWatcher : Inherits FileWatcherBase
                     Case 0
                         If R.IsSwapped Then
                             If Not (T <= R.MinValue OrElse T >= R.MaxValue) Then Continue While
-                        ElseIf Not (T > R.MinValue OrElse T >= R.MaxValue) Then
+                        ElseIf Not (T >= R.MinValue AndAlso T < R.MaxValue) Then
+                            ' Mended as above: within the hours means Min <= T < Max.
                             Continue While
                         End If
                     Case 2

@@ -519,7 +519,8 @@ Partial Friend NotInheritable Class dialogFileFolderRule : Inherits ThemedForm
             Me.SourceBox.ShowBalloon(Localizer.Translate("Empty source path"), Localizer.Translate("Source path must not be empty."), 3)
             Exit Sub
         Else
-            sourcePath = Me.SourceBox.Text
+            ' Mended: the raw text was tested while BuildRule saves it expanded (FileHelper.EM).
+            sourcePath = FileHelper.EM(Me.SourceBox.Text)
             If Not FileHelper.K5(sourcePath) Then
                 Me.SourceBox.ShowBalloon(Localizer.Translate("Source path does not exist"), Localizer.Translate("Source path must point to existing location."), 3)
                 Exit Sub
@@ -530,7 +531,7 @@ Partial Friend NotInheritable Class dialogFileFolderRule : Inherits ThemedForm
             Me.DestinationBox.ShowBalloon(Localizer.Translate("Empty destination path"), Localizer.Translate("Destination path must not be empty."), 3)
             Exit Sub
         Else
-            destinationPath = Me.DestinationBox.Text
+            destinationPath = FileHelper.EM(Me.DestinationBox.Text)
             If Not FileHelper.K5(destinationPath) Then
                 Me.DestinationBox.ShowBalloon(Localizer.Translate("Destination path does not exist"), Localizer.Translate("Destination path must point to existing location."), 3)
                 Exit Sub
