@@ -24,9 +24,9 @@ Friend Module FontMetricsHelper
         Dim d, e As Single
 
         Try
-            If IntPtr.Zero = c Then Throw New Exception()
-
-            Using g As Graphics = Graphics.FromHdcInternal(c)
+            ' Mended: under Mono GetDC gives no device context; a Graphics of a bitmap (96 DPI, as the
+            ' screen here) measures the same.
+            Using b1 As New Bitmap(1, 1), g As Graphics = Graphics.FromImage(b1)
                 g.PageUnit = GraphicsUnit.Pixel
                 a = g.MeasureString("MWQypq" & vbCrLf & "MWQypq", f, b, Nothing)
                 b = g.MeasureString("MWQypq" & vbCrLf & "MWQypq" & vbCrLf & "MWQypq", f, b, Nothing)
