@@ -607,7 +607,8 @@ Partial Friend NotInheritable Class PlaceSorter
 		reverse.Checked = _descending
 		_menu.MenuItems.Add(Localizer.Translate("&Rename container..."), Sub() RenamePlace())
 		_menu.MenuItems.Add(Localizer.Translate("Open &folder"), Sub() ShellLauncher.OpenFile(_folder, Nothing))
-		_menu.Show(Me, at)
+		' The menu takes a point on the screen, as TrackPopupMenuEx does.
+		_menu.Show(Me, PointToScreen(at))
 	End Sub
 #End Region
 

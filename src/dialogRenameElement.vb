@@ -71,6 +71,8 @@ Friend NotInheritable Class dialogRenameElement
 			With Me
 				.SuspendLayout()
 				.StartPosition = FormStartPosition.Manual
+				' Mono draws a caption for the tool window style unless the form has no border.
+				.FormBorderStyle = FormBorderStyle.None
 				.SizeGripStyle = SizeGripStyle.Hide
 				.Icon = TrayIconFactory.RefreshIcon
 				.Controls.Add(nameBox)
@@ -83,7 +85,8 @@ Friend NotInheritable Class dialogRenameElement
 			With _owner
 				' The caller's rectangle is applied as soon as the handle exists, before the
 				' form is shown. Manual start position keeps it there.
-				API.SetWindowPos(_handle, IntPtr.Zero, ._bounds.Left, ._bounds.Top, ._bounds.Width, ._bounds.Height, &H661CUI)
+				' Mended: API.SetWindowPos moves nothing under Mono; the framework's Bounds does.
+				Bounds = ._bounds
 			End With
 		End Sub
 		Protected Overrides Sub OnDeactivate(ByVal e As EventArgs)

@@ -212,8 +212,9 @@ _changed:
        Else
         rRW() : If (dlm()) Then Return False
        End If
-       ' Only the count text changed here, so rrz is needed only when dcs is 6.
-       If (.dcs <> 6) Then Return False
+       ' Only the count text changed here, so rrz is needed only when dcs is 6. (Mended: returned
+       ' False, which ended the watching whenever the sort was not by count.)
+       If (.dcs <> 6) Then Return True
        .rrz()
        Return True
       End If
@@ -228,7 +229,8 @@ _changed:
     End If
 
     ' Count unchanged: only a size change needs work, and it affects only dcs 7.
-    If (totalSize = J2) Then Return True
+    ' (Mended: returned holding the write lock and the use, which froze the window.)
+    If (totalSize = J2) Then rRW() : Return Not dlm()
     J2 = totalSize
     If (ReloadThumbnail() AndAlso Not CFP) Then
      rRW() : If (dlm()) Then Return False
@@ -691,7 +693,7 @@ _next:
   CFK = Me.CT.CB0
   ' The mosaic is composed at mDPI.Height96Alt; a scaled copy is rendered only when the tile side
   ' differs.
-  If (CFK <> mDPI.Height96Alt) Then RenderScaled() Else iM = 1
+  If (CFK <> mDPI.Height96Alt) Then RenderScaled() Else iM = 2 ' Mended: was 1, so the mosaic was never drawn.
  End Sub
  Private Function ClearThumbnail() As Boolean
   CFQ = False
@@ -827,6 +829,9 @@ _other:
   If (ilm()) Then
    Dim worker As ParameterizedWorker(Of API.CountedSlot(Of String, WorkerThreadBase)) = New ParameterizedWorker(Of API.CountedSlot(Of String, WorkerThreadBase))(AddressOf StartWatch)
    worker.Start(New API.CountedSlot(Of String, WorkerThreadBase)(path, worker), ThreadPriority.Lowest)
+   ' Mended: the use taken above was never given back, so a closed window's folder tiles were
+   ' never reset and kept watching.
+   dln()
 
    _fileCount = NativeFileEnumerator.MA(path, _files) : If (_fileCount > 0) Then AnalyzeContents() : Return True
   End If
@@ -992,6 +997,8 @@ _other:
   ' Exchanged out, so this reset shuts a given controller down at most once.
   player = Interlocked.Exchange(Of MediaUtil.PlaybackController)(_player, Nothing)
   If (player IsNot Nothing) Then player.Shutdown()
+  ' Mended: the badge and the mosaic were never released, the base reset was skipped.
+  MyBase.ResetState()
  End Sub
  ' -------------------------------------------------------
 End Class

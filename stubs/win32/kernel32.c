@@ -448,18 +448,22 @@ EXPORT BOOL GetFileAttributesExW(const WCHAR *wpath, int level, ATTR_DATA *data)
 static int find_fill(obj *o, FIND_DATA *d)
 {
     struct dirent *e;
-    while ((e = readdir(o->dir))) {
-        if (!wild_match(o->pattern, e->d_name)) continue;
-        size_t L = strlen(o->path) + strlen(e->d_name) + 2;
+    const char *n;
+    /* "." and ".." come first, as Windows lists them: the enumerators skip them only there. */
+    while (o->first_done < 2 || (e = readdir(o->dir))) {
+        if (o->first_done < 2) n = o->first_done++ ? ".." : ".";
+        else if (!strcmp(n = e->d_name, ".") || !strcmp(n, "..")) continue;
+        if (!wild_match(o->pattern, n)) continue;
+        size_t L = strlen(o->path) + strlen(n) + 2;
         char *full = malloc(L);
-        snprintf(full, L, "%s%s%s", o->path, o->path[strlen(o->path) - 1] == '/' ? "" : "/", e->d_name);
+        snprintf(full, L, "%s%s%s", o->path, o->path[strlen(o->path) - 1] == '/' ? "" : "/", n);
         ATTR_DATA a;
-        int ok = stat_attr(full, e->d_name, &a);
+        int ok = stat_attr(full, n, &a);
         free(full);
         if (!ok) continue;
         memset(d, 0, sizeof *d);
         memcpy(d, &a, sizeof a);
-        utf8_to_w(e->d_name, d->name, 260);
+        utf8_to_w(n, d->name, 260);
         return 1;
     }
     return 0;

@@ -218,7 +218,7 @@ static int to_trash(const char *p)
     char files[4200], info[4200];
     snprintf(files, sizeof files, "%s/files", root);
     snprintf(info, sizeof info, "%s/info", root);
-    char *r0 = dir_of(root); mkdir(r0, 0700); free(r0);
+    char *r0 = dir_of(root), *r1 = dir_of(r0); mkdir(r1, 0700); mkdir(r0, 0700); free(r1); free(r0);   /* ~/.local, ~/.local/share */
     mkdir(root, 0700); mkdir(files, 0700); mkdir(info, 0700);
     char *abs = realpath(p, NULL);
     if (!abs) return ERROR_FILE_NOT_FOUND;
@@ -471,7 +471,7 @@ static void *tray_thread(void *arg)
                 a.override_redirect = True;
                 a.background_pixel = fill.pixel;
                 a.border_pixel = edge.pixel;
-                a.event_mask = ButtonPressMask | ButtonReleaseMask | ExposureMask;
+                a.event_mask = ButtonPressMask | ButtonReleaseMask | ExposureMask | VisibilityChangeMask;
                 int x = g_tray_w - (ic->slot + 1) * (ICON + 4) - 2;
                 ic->win = XCreateWindow(d, root, x, 2, ICON, ICON, 1, CopyFromParent, InputOutput, CopyFromParent,
                                         CWOverrideRedirect | CWBackPixel | CWBorderPixel | CWEventMask, &a);
@@ -524,7 +524,9 @@ static void *tray_thread(void *arg)
             for (ticon *ic = g_icons; ic; ic = ic->next) {
                 if (ic->dead) continue;
                 if (ev.xany.window == ic->win) {
-                    if (ev.type == Expose) {
+                    if (ev.type == VisibilityNotify && ev.xvisibility.state != VisibilityUnobscured) {
+                        XRaiseWindow(d, ic->win);            /* a shell's tray stays above other windows */
+                    } else if (ev.type == Expose) {
                         XSetForeground(d, gc, edge.pixel);
                         XDrawRectangle(d, ic->win, gc, 4, 4, ICON - 9, ICON - 9);
                     } else if (ev.type == ButtonPress || ev.type == ButtonRelease) {

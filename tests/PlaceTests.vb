@@ -1,0 +1,196 @@
+Imports System.Reflection
+Imports System.Threading
+
+' J5, J6, J8: the place window as the main window opens it (PlaceSorter.Open on a PlaceRecord), its
+' tiles following the folder (FileChangeTracker → CreateShortcut), and the rules the tiles rest on:
+' the sort keys, the default name and the folder tile's count and mosaic.
+Public Class PlaceTests
+
+    Private Shared _ready As Boolean
+
+    ' What Startup.Run and AppCore's start set up before a place window opens.
+    Private Shared Sub Init()
+        If _ready Then Return
+        _ready = True
+        GraphicsResources.InitializeCultureInfo()
+        DynamicMemoryCopy.BuildCopyDelegates()
+        SystemMonitor.DetectOsVersion()
+        NameHelper.F1()
+        If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
+        Localizer.LoadLanguage()
+        SystemMonitor.InitializeDisplay()
+        mDPI.ComputeScales()
+        GraphicsResources.InitializeSolidBrushes()
+        GraphicsResources.InitializeGraphicsResources()
+        FontMetricsHelper.Initialize()
+        SystemMonitor.InitializeSystemState()
+        ThumbnailCache.InitializeCaches()
+        TrayIconFactory.InitializePaths()
+        If AppConfig.DH8 Is Nothing Then AppConfig.DH8 = New lib_shortcut()
+        If AppConfig.SH Is Nothing Then AppConfig.SH = New lib_shell_queries()
+        If AppConfig.ImageInfoCache Is Nothing Then AppConfig.ImageInfoCache = New SortedArrayMap(Of String, PlaceRecord)(GraphicsResources.OrdinalStringSorter)
+    End Sub
+
+    Private Shared Function NewFolder() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "place" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    Private Shared Sub SaveImage(ByVal file As String, ByVal w As Integer, ByVal h As Integer)
+        Using picture As New Drawing.Bitmap(w, h)
+            Using gr As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+                gr.Clear(Drawing.Color.SteelBlue)
+            End Using
+            Using stream As New FileStream(file, FileMode.Create)
+                picture.Save(stream, Drawing.Imaging.ImageFormat.Png)
+            End Using
+        End Using
+    End Sub
+
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 10000) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do
+            If condition() Then Return True
+            Thread.Sleep(50)
+        Loop While watch.ElapsedMilliseconds < ms
+        Return condition()
+    End Function
+
+    ' The names of the tiles in the window's display order.
+    Private Shared Function Shown(ByVal window As PlaceSorter) As String()
+        Dim order As Object = GetType(PlaceSorter).GetField("_order", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)
+        Dim keys() As Integer = DirectCast(order.GetType().GetField("_items", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(order), Integer())
+        Dim count As Integer = window.Items.Count
+        Return keys.Take(count).Select(Function(k) window.Items.KeyIndex(k).CHJ).ToArray()
+    End Function
+
+    Private Shared Function Tile(ByVal window As PlaceSorter, ByVal name As String) As Record
+        Return window.Items.Values.Take(window.Items.Count).FirstOrDefault(Function(r) r IsNot Nothing AndAlso r.CHJ = name)
+    End Function
+
+    ' J5/J6: a place opens its window on its own thread, one tile a file or folder in the stored
+    ' order (here by name, descending), the folder tile with its count and mosaic; a file made,
+    ' renamed and deleted from outside is followed within seconds.
+    <Fact>
+    Public Sub PlaceWindowShowsItsFolderAndFollowsChangesFromOutside()
+        Init()
+        Dim folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
+        SaveImage(Path.Combine(folder, "b.png"), 40, 30)
+        Directory.CreateDirectory(Path.Combine(folder, "Sub"))
+        SaveImage(Path.Combine(folder, "Sub", "p1.png"), 200, 100)
+        File.WriteAllText(Path.Combine(folder, "Sub", "n.txt"), "n")
+        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
+        AppConfig.Database.SetValue(Of Integer)("sort_" & record.id, -1)
+        SyncLock AppConfig.ImageInfoCache
+            AppConfig.ImageInfoCache.Add(record.id, record)
+        End SyncLock
+        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
+        PlaceSorter.Open(record)
+        Dim window As PlaceSorter = record.ZC
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Items.Count = 3), "tiles")
+            Assert.Equal(New String() {"Sub", "b.png", "a.txt"}, Shown(window))
+            Dim folderTile As Record = Tile(window, "Sub")
+            Assert.True(WaitFor(Function() folderTile.J1 = 2UI AndAlso folderTile.iM >= 2), "count and mosaic")
+
+            File.WriteAllText(Path.Combine(folder, "c.txt"), "c")
+            File.Move(Path.Combine(folder, "a.txt"), Path.Combine(folder, "z.txt"))
+            File.Delete(Path.Combine(folder, "b.png"))
+            Assert.True(WaitFor(Function() String.Join("|", Shown(window)) = "z.txt|Sub|c.txt"), String.Join("|", Shown(window)))
+        Finally
+            window.BeginInvoke(New System.Windows.Forms.MethodInvoker(AddressOf window.Close))
+            WaitFor(Function() record.ZC Is Nothing, 5000)
+            SyncLock AppConfig.ImageInfoCache
+                AppConfig.ImageInfoCache.Remove(record.id)
+            End SyncLock
+        End Try
+    End Sub
+
+    ' The sort keys (dcs 1 to 9) each order by their own value and fall back to the name, which
+    ' compares numbers by value and ignores case.
+    <Fact>
+    Public Sub TileKeysOrderByTheirValueThenByName()
+        Init()
+        Dim folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "File10.txt"), "1234567890")
+        File.WriteAllText(Path.Combine(folder, "file2.txt"), "12")
+        File.WriteAllText(Path.Combine(folder, "b.doc"), "12")
+        Directory.CreateDirectory(Path.Combine(folder, "z"))
+        Dim make As Func(Of String, Record) = Function(name)
+                                                  Dim isFolder As Boolean = Directory.Exists(Path.Combine(folder, name))
+                                                  Dim r As Record = If(isFolder, New fini_directory(), New Record(0UI, 0))
+                                                  r.SetPath(folder & "\" & name, isFolder)
+                                                  Return r
+                                              End Function
+        Dim ten As Record = make("File10.txt"), two As Record = make("file2.txt"), doc As Record = make("b.doc"), sub1 As Record = make("z")
+        Assert.True(two.szN(ten) < 0 AndAlso ten.szN(two) > 0)       ' 2 before 10, case aside
+        Assert.True(doc.szS(two) < 0 AndAlso two.szS(ten) < 0)       ' same size: by name
+        Assert.True(doc.szE(ten) < 0 AndAlso two.szE(ten) < 0)       ' DOC before TXT, then by name
+        Assert.True(sub1.szF(doc) < 0 AndAlso doc.szF(sub1) > 0)     ' folders first
+        Assert.True(ten.szR(two) < 0)                                ' as written: "F" before "f"
+        two.mmm()
+        Assert.True(ten.szU(two) < 0)                                ' opened last sorts last
+    End Sub
+
+    ' zqr: a place's default name is the last part of its folder.
+    <Fact>
+    Public Sub DefaultPlaceNameIsTheFoldersLastPart()
+        Assert.Equal("Games", PlaceSorter.zqr("C:\Users\Ann\Games"))
+        Assert.Equal("Games", PlaceSorter.zqr("C:\Users\Ann\Games\"))
+        Assert.Equal("D:", PlaceSorter.zqr("D:\"))
+        Assert.Equal("place", PlaceSorter.zqr("/tmp/x/place"))
+        Assert.Equal(String.Empty, PlaceSorter.zqr(Nothing))
+    End Sub
+
+    ' The folder tile: the recursive count takes in subfolders; an empty folder has no mosaic; one
+    ' with files gets its mosaic drawn as made (state 2). With plain watching (not "eds") a file
+    ' that leaves count and size alike, an empty file and a file with content are all followed,
+    ' and the tile stays readable.
+    <Fact>
+    Public Sub FolderTileCountsAndMosaicFollowTheFolder()
+        Init()
+        Dim folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "f1.txt"), "1")
+        SaveImage(Path.Combine(folder, "f2.png"), 30, 30)
+        Directory.CreateDirectory(Path.Combine(folder, "deeper"))
+        File.WriteAllText(Path.Combine(folder, "deeper", "g1.txt"), "g")
+        Dim count As UInteger, size As ULong
+        Assert.False(NativeFileEnumerator.CountFilesRecursive(folder, count, size))
+        Assert.Equal(3UI, count)
+
+        Dim owner As New PlaceSorter(New PlaceRecord(HashUtil.CompactHash(folder), folder))
+        Dim empty As New fini_directory() With {.CT = owner}
+        Directory.CreateDirectory(Path.Combine(folder, "empty"))
+        empty.SetPath(folder & "\empty", True)
+        Assert.False(empty.LoadFromPath())
+        Assert.Equal(0, empty.iM)
+
+        Dim locked As Boolean = AppConfig.IsLocked
+        AppConfig.IsLocked = False
+        Dim tile As New fini_directory() With {.CT = owner}
+        Try
+            tile.SetPath(folder & "\deeper", True)
+            Assert.True(tile.LoadFromPath())
+            Assert.Equal(2, tile.iM)
+            Assert.True(WaitFor(Function() tile.J1 = 1UI), "first count")
+            Thread.Sleep(300)
+            File.SetLastWriteTimeUtc(Path.Combine(folder, "deeper", "g1.txt"), DateTime.UtcNow.AddMinutes(-5))
+            Thread.Sleep(2600)
+            File.WriteAllText(Path.Combine(folder, "deeper", "empty.txt"), "")
+            Assert.True(WaitFor(Function() tile.J1 = 2UI), "empty file")
+            File.WriteAllText(Path.Combine(folder, "deeper", "g2.txt"), "gg")
+            Assert.True(WaitFor(Function() tile.J1 = 3UI), "file with content")
+            Dim reader As Task = Task.Run(Sub()
+                                              tile.aR() : tile.rR()
+                                          End Sub)
+            Assert.True(reader.Wait(2000), "readable")
+            tile.Dispose()
+            Assert.True(WaitFor(Function() tile.iM = 0 AndAlso tile.CFW Is Nothing), "released")
+        Finally
+            AppConfig.IsLocked = locked
+            tile.Dispose() : empty.Dispose()
+        End Try
+    End Sub
+End Class
