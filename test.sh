@@ -1,10 +1,10 @@
 #!/usr/bin/env bash
-# Installs what AldaRix needs (Debian's Mono, Xvfb, the C compiler and X11 headers for the stand-in),
+# Installs what AldaRix needs (Debian's Mono, Xvfb, xdg-utils, the C compiler and X11 headers for the stand-in),
 # builds the program, the stand-in and the tests, and runs the tests under Mono on an Xvfb display.
 set -euo pipefail
 cd "$(dirname "$0")"
 need=""
-for p in mono-complete xvfb xdotool imagemagick gcc make libx11-dev; do
+for p in mono-complete xvfb xdotool imagemagick xdg-utils gcc make libx11-dev; do
     dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then

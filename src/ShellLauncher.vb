@@ -176,6 +176,8 @@ Friend Module ShellLauncher
         Dim info As New ProcessStartInfo(path)
         If credentials Is Nothing Then
             info.UseShellExecute = True
+            ' Mono's shell execution runs an existing file itself: off Windows the desktop's opener does the shell's part.
+            If IO.Path.DirectorySeparatorChar <> "\"c Then info = New ProcessStartInfo("xdg-open", """" & path & """") With {.UseShellExecute = False}
         Else
             info.UseShellExecute = False
             info.UserName = credentials.UserName
