@@ -61,13 +61,14 @@ Friend NotInheritable Class AppCore : Inherits FormBase
         MyBase.OnLoadCore(e)
         fh = Handle
 
-        ' The stored settings the program reads (relative paths "urp" are read by NameHelper.F2).
+        ' The stored settings the program reads.
         With AppConfig.Database
             AppConfig.RetryAttempts = .GetOrDefault(Of Integer)("lock", 0)
             AppConfig.IsDirty = .GetOrDefault(Of Boolean)("ifs", False)
             AppConfig.IsLocked = .GetOrDefault(Of Boolean)("eds", True)
             AppConfig.IsFullScreen = .GetOrDefault(Of Boolean)("tvi", False)
             AppConfig.IsDebugMode = .GetOrDefault(Of Boolean)("chb", True)
+            AppConfig.IsLoaded = .GetOrDefault(Of Boolean)("urp", False)
             _location = .GetOrDefault(Of Byte)("plc", LocationHome)
         End With
 
@@ -96,6 +97,7 @@ Friend NotInheritable Class AppCore : Inherits FormBase
 
         LoadRules()
         LoadPlaces()
+        UpdateCheck.Start()
 
         ' Hours of places are tested once a minute.
         _clock = New Windows.Forms.Timer()
@@ -173,7 +175,7 @@ Friend NotInheritable Class AppCore : Inherits FormBase
     ''' Every "rule_" entry joins the watcher of its source folder; the watchers are made anew and
     ''' started.
     ''' </summary>
-    Private Sub LoadRules()
+    Friend Sub LoadRules()
         Dim stored As SortedArrayMap(Of String, MatchRule) = AppConfig.Database.GetByPrefix(Of MatchRule)("rule_")
         Dim watchers As SortedArrayMap(Of String, RuleBasedFileWatcher) = AppConfig.CacheEntries
         Dim watcher As RuleBasedFileWatcher = Nothing, rule As MatchRule
@@ -206,7 +208,7 @@ Friend NotInheritable Class AppCore : Inherits FormBase
     ''' A place shows at the current location (AppConfig.ActiveFlags), within its hours, and while
     ''' the foreground window's title matches its pattern.
     ''' </summary>
-    Private Shared Function ShouldShow(ByVal record As PlaceRecord, ByVal hour As Integer, ByVal title As String) As Boolean
+    Friend Shared Function ShouldShow(ByVal record As PlaceRecord, ByVal hour As Integer, ByVal title As String) As Boolean
         Dim flags As Byte = AppConfig.ActiveFlags
         If (record.EP And flags) <> flags Then Return False
         If Not record.InHours(hour) Then Return False

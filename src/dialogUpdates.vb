@@ -72,8 +72,10 @@ loadAddresses:
         Else
             savedIntervalIndex = 3
         End If
-        ticks = db.GetOrDefault("ucu", 3600000000UL)
-        If ticks <= 3600000000UL Then
+        ' Mended: the retry delays were 6 and 12 minutes (3600000000 and 7200000000 ticks), not the
+        ' 6 and 12 hours the list offers.
+        ticks = db.GetOrDefault("ucu", 216000000000UL)
+        If ticks <= 216000000000UL Then
             savedRetryIndex = 0
         Else
             savedRetryIndex = 1
@@ -295,8 +297,8 @@ saveSchedule:
         If retryChanged Then
             Dim retryDelay As ULong
             Select Case selectedRetryIndex
-                Case 0 : retryDelay = 3600000000UL
-                Case Else : retryDelay = 7200000000UL
+                Case 0 : retryDelay = 216000000000UL
+                Case Else : retryDelay = 432000000000UL
             End Select
             db.SetValue(Of ULong)("ucu", retryDelay)
         End If
