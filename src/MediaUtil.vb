@@ -404,7 +404,7 @@ q:          Status = 0
         ''' <summary>
         ''' A String source goes through FormatResolver, and its sorted queue is popped one entry at
         ''' a time. Any other source is one entry played once. If CollectScores gives Nothing or
-        ''' SortByKey returns True, no listener callback is made.
+        ''' SortByKey returns False, no listener callback is made.
         ''' </summary>
         Private Sub Run()
             Dim A As SortedArrayMap(Of String, Byte) = Nothing
@@ -427,7 +427,9 @@ q:          Status = 0
 
                         If A Is Nothing Then Return
 
-                        If A.SortByKey(New GraphicsResources.ReverseNativeStringComparer) Then Return
+                        ' Mended: SortByKey is True when it sorted, so the test was inverted and a
+                        ' folder never played.
+                        If Not A.SortByKey(New GraphicsResources.ReverseNativeStringComparer) Then Return
 
                         ' TryGetMedia pops from this same map, so an entry taken there is not
                         ' played here.
@@ -435,7 +437,8 @@ q:          Status = 0
                         GoTo pd
                     Else
                         z = CType(U, API.CountedSlot(Of String, String)).a
-                        a2 = ClassifyCode(z)
+                        ' Mended: the extension is classified, not the whole path.
+                        a2 = ClassifyCode(NameHelper.C1K(z, ""))
                         GoTo pr
                     End If
 

@@ -34,7 +34,8 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
             barTop = vpy
             ' Maps the position to pixels: position 30000 of duration 60000 on an 800 px client
             ' gives 400.
-            barX = (position * vpw) \ duration
+            ' Mended: taken in Int64, as position * width overflows Int32 past about 18 minutes.
+            barX = CInt((CLng(position) * vpw) \ duration)
         End With
         ' { Set video }
         With player
@@ -66,7 +67,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         If q.b >= barTop Then
             mouseIsDown = True
             ' With x 400 of 800 and a duration of 60000, this gives 30000.
-            seekTo = (duration * q.a) \ clientWidth
+            seekTo = CInt((CLng(duration) * q.a) \ clientWidth)   ' Mended: in Int64, as above
         End If
     End Sub   ' OnBarMouseDown
     ' [ Mouse drag ]
@@ -74,7 +75,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         Dim q As API.ClientPoint = Nothing
         q.v = lParam
         If q.b >= barTop Then
-            seekTo = (duration * q.a) \ clientWidth
+            seekTo = CInt((CLng(duration) * q.a) \ clientWidth)   ' Mended: in Int64, as above
         End If
     End Sub   ' OnBarMouseMove
     Protected Overrides Sub WndProc(ByRef m As Message)
@@ -197,7 +198,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         End If
         position = mcp
         ' Update bar
-        mcp = (mcp * clientWidth) \ tmd
+        mcp = CInt((CLng(mcp) * clientWidth) \ tmd)   ' Mended: in Int64, as in UpdateVideoBounds
         tmd = barX
         If tmd <> mcp Then
             barX = mcp
@@ -214,8 +215,9 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         Dim f As Integer
         Dim bd As Integer
         ' The reply is written into the pinned 24-byte buffer. Characters are read every 2 bytes,
-        ' and parsing stops at the first byte below '0'.
-        If API.mciSendString("status npv position", bufferPtr, 24UI, IntPtr.Zero) = 0 Then
+        ' and parsing stops at the first byte below '0'. Mended: the length is in characters, so
+        ' 12 (it said 24, letting a long reply run past the buffer).
+        If API.mciSendString("status npv position", bufferPtr, 12UI, IntPtr.Zero) = 0 Then
             Dim b As Byte() = buffer
             Do
                 Dim bg As Byte = b(bd)
@@ -397,6 +399,9 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
     End Sub   ' CreateHandle
     Protected Overrides Sub OnLoadCore(ByVal e As EventArgs)
         MyBase.OnLoadCore(e)
+        ' Mended: under Mono the load runs inside CreateHandle, before StatefulForm stores the
+        ' handle, so the timer and the notification would go to window 0.
+        _handle = Handle
         ' If attaching or starting fails, the window closes.
         If player.TryAttach(Me) Then
             UpdateVideoBounds()
