@@ -73,13 +73,17 @@ Friend Module NameHelper
     Friend Function F2() As Boolean
         With AppConfig.Database
             If .GetOrDefault(Of Boolean)("mgc", False) Then
+                ' The dialog draws with what the main window sets up on load, which comes later.
+                GraphicsResources.InitializeGraphicsResources() : FontMetricsHelper.Initialize() : SystemMonitor.InitializeSystemState() : TrayIconFactory.InitializePaths()
                 Dim dialog As New dialogPortabilityPortable()
                 Try
                     dialog.ShowDialog(Nothing)
                     Select Case dialog._state3
                         Case 6
                             ' The new copy waits for this process to end (the "npmem" check).
-                            ShellLauncher.OpenFile(dialog._exePath, Nothing)
+                            ' Started as a program, not through the shell (mended: under Mono the shell
+                            ' hands an .exe to a file viewer).
+                            Process.Start(New ProcessStartInfo(dialog._exePath.Replace("\"c, IO.Path.DirectorySeparatorChar)) With {.UseShellExecute = False})
                             Return False
                         Case 0, 5
                             .Remove("mgc")
@@ -251,7 +255,8 @@ Friend Module NameHelper
     ''' </summary>
     Friend Class PathProvider
         Friend Shared Function n() As PathProvider
-            Return New PathProvider()
+            ' Newer systems name more folders (ShellPathProvider), which the quick setup's Downloads tile asks for.
+            Return If(SystemMonitor.OsVersionIndex >= 2, New ShellPathProvider(), New PathProvider())
         End Function
 
         ''' <summary>

@@ -30,9 +30,13 @@ Friend NotInheritable Class dialogPortabilityLocal
 			'set vars
 			basePath = p & "Places\"
 			'write executable
-			ShellFileOps.Copy(NameHelper.CXO, p & "AldaRix.exe", True, True)
+			' Copies run on this worker and are done before np.dat is opened below (mended: they ran
+			' in the background, so the store opened here was still missing).
+			ShellFileOps.Copy(NameHelper.CXO, p & "AldaRix.exe", True, False)
+			' Under Mono the program needs its config (dll map) and the stand-ins beside it.
+			ShellFileOps.Copy(New String() {NameHelper.CXO & ".config", NameHelper.ZDN(NameHelper.CXO) & "lib*.so", NameHelper.ZDN(NameHelper.CXO) & "AldaRix.ComStubs.dll"}, p, True, False)
 			'write Themes
-			ShellFileOps.Copy(New String() {NameHelper.C1E, NameHelper.F5 & "Themes\", NameHelper.F5 & "*.dat"}, basePath, True, True)
+			ShellFileOps.Copy(New String() {NameHelper.C1E, NameHelper.F5 & "Themes\", NameHelper.F5 & "*.dat"}, basePath, True, False)
 			'write containers and setup lib_database
 			Using u_lib As New AldaRix.lib_database(basePath & "np.dat", True)
 				u_lib.SetValue("mgc", True)
@@ -44,9 +48,11 @@ Friend NotInheritable Class dialogPortabilityLocal
 				basePath = "Places\Containers\"
 				'assamble containers information
 				folderMap = u_lib.GetByPrefix(Of String)("fld_")
-				Do While folderMap.PopValue(key, value)
-					'get path
-					value = FileHelper.EM(value)
+				' GetByPrefix gives Nothing when no key matches (mended: NullReference).
+				Do While folderMap IsNot Nothing AndAlso folderMap.PopValue(key, value)
+					' With its separator, as rule keys and the "*" below take it (mended: a stored
+					' "C:\a" missed its rules and copied "C:\a*").
+					value = NameHelper.ZCb(FileHelper.EM(value))
 					' Folders failing these checks are not copied and keep their stored path.
 					If NameHelper.IST(value) = 6 Then
 						If FileHelper.K5(value) Then
@@ -73,7 +79,7 @@ Friend NotInheritable Class dialogPortabilityLocal
 				Loop
 				'write rules
 				ruleMap = u_lib.GetByPrefix(Of MatchRule)("rule_")
-				Do While ruleMap.PopValue(key, rule)
+				Do While ruleMap IsNot Nothing AndAlso ruleMap.PopValue(key, rule)
 					With rule
 						' Only rule paths that point at a copied container are rewritten to its
 						' new relative path.

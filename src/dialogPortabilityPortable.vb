@@ -24,7 +24,10 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
     Private _closeText As String = Localizer.Translate("&Close")
 
     Friend Shared Sub CopyFolder(ByVal s As String, ByVal d As String)
-        ShellLauncher.RunCommandAndWait("xcopy """ & s & """ """ & d & """ /O /X /E /H /K /Y")
+        ' The shell's copy does what xcopy did (mended: no xcopy here, so nothing was copied); d is
+        ' made first, as xcopy does for a target ending in "\".
+        FileHelper.HP(d, 8192)
+        ShellFileOps.Copy(s, d, True, False)
     End Sub
 
     Private Sub CreateLocalCopy()
@@ -44,14 +47,19 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
             If Not FileHelper.HP(s, 8192) Then Throw New Exception
             _exePath = s & "AldaRix.exe"
 
-            ShellFileOps.Copy(NameHelper.CXO, _exePath, False, True)
+            ' Copies run on this worker and are done before np.dat is opened below (mended: they
+            ' ran in the background).
+            ShellFileOps.Copy(NameHelper.CXO, _exePath, False, False)
+            ' Under Mono the program needs its config (dll map) and the stand-ins beside it.
+            ShellFileOps.Copy({NameHelper.CXO & ".config", NameHelper.ZDN(NameHelper.CXO) & "lib*.so", NameHelper.ZDN(NameHelper.CXO) & "AldaRix.ComStubs.dll"}, s, False, False)
 
             sc = NameHelper.ZRD & ".AldaRix\"
 
             If Not FileHelper.HP(sc, 8192) Then Throw New Exception
             If Not FileHelper.HP(sc & "Containers\", 8192) Then Throw New Exception
 
-            ShellFileOps.Copy({NameHelper.F5 & "Themes\", NameHelper.F5 & ".dat", NameHelper.C1E}, sc, False, True)
+            ' "*.dat" (mended: ".dat" copied no store, np.dat included).
+            ShellFileOps.Copy({NameHelper.F5 & "Themes\", NameHelper.F5 & "*.dat", NameHelper.C1E}, sc, False, False)
 
             Dim ss As String = Nothing, d As String = Nothing
             Dim n As Integer
@@ -63,7 +71,8 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
                     Dim t As SortedArrayMap(Of String, String) = .GetByPrefix(Of String)("fld_")
                     Dim w As Boolean
 
-                    While t.PopValue(ss, d)
+                    ' GetByPrefix gives Nothing when no key matches (mended: NullReference).
+                    While t IsNot Nothing AndAlso t.PopValue(ss, d)
                         ' Values under "Places\Containers\" are moved below the local root.
                         ' "Places\" is 7 characters, so "Places\Containers\abc\" becomes sc &
                         ' "Containers\abc\".
@@ -97,16 +106,18 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
 
                     Dim f As SortedArrayMap(Of String, MatchRule) = .GetByPrefix(Of MatchRule)("rule_")
 
-                    While f.PopValue(ss, vg)
+                    While f IsNot Nothing AndAlso f.PopValue(ss, vg)
                         ' Only rules whose key exactly matches an original fld_ path are
                         ' rewritten. w makes sure only changed rules are written back.
-                        If dc.TryGetValue(vg.PrimaryKey, d) Then
+                        ' Looked up by the stored path, the form the fld_ keys of dc have
+                        ' (mended: the key read back is made absolute and never matched).
+                        If dc.TryGetValue(vg.Primary, d) Then
                             vg.PrimaryKey = d
                             vg.Primary = d
                             w = True
                         End If
 
-                        If dc.TryGetValue(vg.SecondaryKey, d) Then
+                        If dc.TryGetValue(vg.Secondary, d) Then
                             vg.SecondaryKey = d
                             vg.Secondary = d
                             w = True
@@ -170,10 +181,12 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
             Try
                 ShellFileOps.Delete(s, True, True)
                 ShellFileOps.Delete(sc, True, True)
-
-                Invoke(_finish)
             Catch
             End Try
+
+            ' Outside the Try (mended: a failure before sc was set threw here and left the dialog
+            ' waiting).
+            Invoke(_finish)
         End Try
     End Sub
 
