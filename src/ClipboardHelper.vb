@@ -48,7 +48,7 @@ Module ClipboardHelper
                 g.Clear(GraphicsResources.WhiteColor)
                 g.DrawImage(img, 0, 0, bi.Width, bi.Height)
             End Using
-            d.SetData(DataFormats.Bitmap, True, DTP)
+            d.SetData(DataFormats.Bitmap, True, DTP.Clone()) ' a copy: Mono's clipboard converts when read, after DTP is disposed
             Dim ln As Integer
             Dim bys As Byte()
             Using ms As New IO.MemoryStream(54 + bi.Height * ((((bi.Width << 2) + 31) \ 32) << 2))

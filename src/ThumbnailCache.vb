@@ -667,11 +667,14 @@ Friend Module ThumbnailCache
                                     If buffer(6) = 0 Then
                                         position += 4
                                     Else
-                                        size = buffer(2)
+                                        ' The 2-byte ID, the length byte and the name, padded to an
+                                        ' even length. (Mended: the length was taken from buffer(2)
+                                        ' and the padding went to odd names instead of even ones.)
+                                        size = buffer(6)
                                         If size Mod 2 <> 0 Then
-                                            position = position + 4 + size
-                                        Else
                                             position = position + 3 + size
+                                        Else
+                                            position = position + 4 + size
                                         End If
                                     End If
                                     If position < length Then
@@ -817,8 +820,9 @@ Friend Module ThumbnailCache
         Try
             Using gr = Graphics.FromImage(mosaic)
                 ' SourceCopy writes item pixels, alpha included, without blending them over what
-                ' is already there.
-                gr.CompositingMode = CompositingMode.SourceCopy
+                ' is already there. (Mended for libgdiplus, whose SourceCopy clears the rest of the
+                ' bitmap on each draw: SourceOver on the empty bitmap gives the same cells.)
+                gr.CompositingMode = CompositingMode.SourceOver
                 gr.InterpolationMode = InterpolationMode.HighQualityBicubic
                 gr.SmoothingMode = SmoothingMode.HighQuality
                 gr.PixelOffsetMode = PixelOffsetMode.Half
@@ -1003,7 +1007,9 @@ Friend Module ThumbnailCache
                                     If size > imageWidth OrElse size > imageHeight Then
                                         imageHeight = (imageHeight * size) \ imageWidth
                                         If imageHeight > size Then
-                                            imageHeight = (imageWidth * size) \ imageHeight
+                                            ' Mended: the width was divided by the height already
+                                            ' scaled above, so a tall image came out far too narrow.
+                                            imageHeight = (imageWidth * size) \ DirectCast(thumb.Tag, ImageInfo).Height
                                             gr.DrawImage(thumb, (size - imageHeight) >> 1, 0, imageHeight, size)
                                         Else
                                             gr.DrawImage(thumb, 0, (size - imageHeight) >> 1, size, imageHeight)
@@ -1136,9 +1142,10 @@ Friend Module ThumbnailCache
                 Dim code = (AscW(extension(0)) And 255) << 16 Or (AscW(extension(1)) And 255) << 8 Or (AscW(extension(2)) And 255)
                 If folderType = 4 Then code = code << 8 Or (AscW(extension(3)) And 255)
                 Dim table = _typeCodes
-                ' Same branchless search as DetectFormat, with steps of 8, 8, 4, 2 and 1, starting
-                ' from the comparison at index 16.
-                folderType = (1 + ((code - table(16)) >> 31)) << 3
+                ' Same branchless search as DetectFormat, with steps of 8, 4, 2 and 1 from 0 or 10,
+                ' chosen by the comparison at index 16. (Mended: the first step went to 8, whose
+                ' next step compared index 16 again, so 24 and 25, MPEG and TIFF, were never reached.)
+                folderType = (1 + ((code - table(16)) >> 31)) * 10
                 folderType += (1 + ((code - table(folderType + 8)) >> 31)) << 3
                 folderType += (1 + ((code - table(folderType + 4)) >> 31)) << 2
                 folderType += (1 + ((code - table(folderType + 2)) >> 31)) << 1

@@ -80,9 +80,10 @@ Friend NotInheritable Class dialogClearCache
         Close()
     End Sub
     ''' <summary>
-    ''' For each key starting with "fld_", this removes the entries under that key plus "_". For
-    ''' example, "fld_7" removes by the prefix "fld_7_". The trailing underscore keeps it from
-    ''' matching "fld_70". Nothing happens when no keys are returned.
+    ''' For each key starting with "fld_", this removes the entries under its place id plus "_",
+    ''' where PlaceWindowBase keeps the bounds. For example, "fld_7" removes by the prefix "7_". The
+    ''' trailing underscore keeps it from matching "70". Nothing happens when no keys are returned.
+    ''' (Mended: the prefix kept "fld_", which no bounds key has, so nothing was removed.)
     ''' </summary>
     Private Shared Sub ClearRememberedBounds()
         With AppConfig.Database
@@ -91,7 +92,7 @@ Friend NotInheritable Class dialogClearCache
                 Dim s As String
                 ' Pop drains the list, so each key is handled once.
                 While keys.Pop(s)
-                    Dim ss() As String = {"_"}, g As String = s & String.Concat(ss)
+                    Dim ss() As String = {"_"}, g As String = s.Substring(4) & String.Concat(ss)
                     .RemoveByPrefix(g)
                 End While
             End If
