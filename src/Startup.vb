@@ -1004,6 +1004,10 @@ Module Startup
 
                     CrashState = StatusFatal
 
+                    ' Under Mono the report's dialogs get a thread and a message loop of their own while this
+                    ' thread waits: run from Mono's exception handler, any fault in their loop (the open forms
+                    ' paint with the fonts ReleaseAll disposed) ended the process at once.
+                    Dim reporter As New Thread(Sub()
                     If AppConfig.IsBusy AndAlso 0 = (AppConfig.RetryAttempts And 1024) Then
                         If vbYes = MsgBox(CriticalErrorText() + vbCrLf + vbCrLf + SaveReportQuestion(), Localizer.LayoutStyle Or vbYesNo Or vbCritical, CriticalErrorTitle(hResult)) Then
                             save = True
@@ -1039,6 +1043,8 @@ Module Startup
                                 MsgBox(CriticalErrorText(), Localizer.LayoutStyle Or vbCritical, CriticalErrorTitle(hResult))
                         End Select
                     End If
+                    End Sub)
+                    reporter.SetApartmentState(ApartmentState.STA) : reporter.Start() : reporter.Join()
 
                 Catch
                 Finally

@@ -59,7 +59,14 @@ Friend Module TextBoxes
                 Try
                     Marshal.WriteIntPtr(a, TextOffset, c)
                     Marshal.WriteInt32(a, IconOffset, i)
-                    API.SendMessage(hwnd, EM_SHOWBALLOONTIP, IntPtr.Zero, a)
+                    ' EM_SHOWBALLOONTIP reaches no edit control under Mono: the framework's balloon ToolTip
+                    ' (same icon numbers) shows the tip on the control itself.
+                    Dim ctl As Control = Control.FromHandle(hwnd)
+                    If ctl IsNot Nothing Then
+                        Dim tip As New ToolTip With {.IsBalloon = True, .ToolTipTitle = t, .ToolTipIcon = CType(i, ToolTipIcon)}
+                        AddHandler ctl.HandleDestroyed, Sub() tip.Dispose()
+                        tip.Show(w, ctl, 0, ctl.Height, 5000)
+                    End If
                 Finally
                     API.GlobalFree(c)
                 End Try
