@@ -533,9 +533,11 @@ SetPosition:
         Finally
             Monitor.Exit(_iconQueue)
         End Try
-        ' The folder browser for a first place opens only after the list is fully shown.
+        ' The folder browser for a first place opens only after the list is fully shown. Mended:
+        ' posted, since under Mono a dialog opened from within OnShown left the window taking no
+        ' clicks after it.
         If _openFolderOnStart Then
-            AddPlace(0)
+            BeginInvoke(New MethodInvoker(Sub() AddPlace(0)))
         End If
     End Sub
 

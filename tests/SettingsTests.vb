@@ -1,4 +1,6 @@
 Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
 
 ' J11, J12: the settings window. Its add, list and option paths are private and reached as the
 ' window's own menu handlers reach them, on a window that is made but not shown.
@@ -111,5 +113,71 @@ Public Class SettingsTests
             Assert.True(list.Categories("Places").ContainsKey(0))
             Assert.False(list.HasSelection())
         End Using
+    End Sub
+
+    ' Fills the rule dialog that the window opens (source, destination, name pattern) and presses its
+    ' OK button, as a user would, once it shows.
+    Private Shared Function FillRuleDialog(ByVal source As String, ByVal destination As String, ByVal pattern As String) As Windows.Forms.Timer
+        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim dialog As dialogFileFolderRule = Application.OpenForms.OfType(Of dialogFileFolderRule)().FirstOrDefault()
+                                   If dialog Is Nothing Then Return
+                                   timer.Stop()
+                                   For Each field As String() In {New String() {"SourceBox", source}, New String() {"DestinationBox", destination}, New String() {"PatternBox", pattern}}
+                                       DirectCast(GetType(dialogFileFolderRule).GetField("_" & field(0), Flags).GetValue(dialog), Control).Text = field(1)
+                                   Next
+                                   DirectCast(GetType(dialogFileFolderRule).GetField("_OkButton", Flags).GetValue(dialog), Button).PerformClick()
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
+
+    Private Shared Function Arrives(ByVal file As String) As Boolean
+        Dim until As DateTime = DateTime.Now.AddSeconds(10)
+        Do Until IO.File.Exists(file) OrElse DateTime.Now > until
+            Threading.Thread.Sleep(100)
+        Loop
+        Return IO.File.Exists(file)
+    End Function
+
+    ' A rule added through the window's own add path is stored as "rule_" and its key, listed, and
+    ' runs at once; edited, it moves to its new key and runs with the new pattern at once.
+    <Fact>
+    Public Sub RuleAddedOrEditedInTheWindowIsStoredAndRunsAtOnce()
+        Dim db As lib_database = OpenStore()
+        Dim source As String = Path.Combine(Path.GetTempPath(), "rs_" & Guid.NewGuid().ToString("N"))
+        Dim destination As String = source & "_to"
+        Directory.CreateDirectory(source) : Directory.CreateDirectory(destination)
+        AppConfig.CacheEntries = New SortedArrayMap(Of String, RuleBasedFileWatcher)(GraphicsResources.OrdinalStringSorter)
+        Dim main As New AppCore(), previous As AppCore = Startup.ActiveWindow
+        Startup.ActiveWindow = main
+        Try
+            Using window As New windowSettings(), fill As Windows.Forms.Timer = FillRuleDialog(source, destination, "\.txt$")
+                Invoke(window, "AddRule")
+                Dim key As String = New MatchRule(0, source, destination, New Regex("\.txt$")).ComputeHash()
+                Assert.NotNull(db.GetOrDefault(Of MatchRule)("rule_" & key, Nothing))
+                Assert.Equal(1, window.ItemList.Categories("Rules").Count)
+                Threading.Thread.Sleep(500) ' The watcher starts on its own thread.
+                File.WriteAllText(Path.Combine(source, "a.txt"), "a")
+                Assert.True(Arrives(Path.Combine(destination, "a.txt")))
+
+                window.ItemList.SelectedId = window.ItemList.Categories("Rules").Keys(0)
+                window.ItemList.SelectedItem = window.ItemList.Categories("Rules").Values(0)
+                Using edit As Windows.Forms.Timer = FillRuleDialog(source, destination, "\.dat$")
+                    Invoke(window, "EditRule")
+                End Using
+                Dim edited As String = New MatchRule(0, source, destination, New Regex("\.dat$")).ComputeHash()
+                Assert.Null(db.GetOrDefault(Of MatchRule)("rule_" & key, Nothing))
+                Assert.NotNull(db.GetOrDefault(Of MatchRule)("rule_" & edited, Nothing))
+                Threading.Thread.Sleep(500)
+                File.WriteAllText(Path.Combine(source, "b.dat"), "b")
+                Assert.True(Arrives(Path.Combine(destination, "b.dat")))
+                db.Remove("rule_" & edited)
+            End Using
+        Finally
+            Startup.ActiveWindow = previous
+            main.ncz()
+            main.Dispose()
+        End Try
     End Sub
 End Class

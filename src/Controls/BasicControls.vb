@@ -170,9 +170,8 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
     Dim r As Rectangle = e.ClipRectangle
     Dim g As Graphics = e.Graphics
 
-    ' SourceCopy writes buffer pixels without blending, which fits an opaque control whose buffer
-    ' covers the clip.
-    g.CompositingMode = CompositingMode.SourceCopy
+    ' The buffer is opaque, so plain blending gives the same pixels. (Mended: libgdiplus drew nothing
+    ' for DrawImage in SourceCopy here, so the strip stayed black and empty.)
 
     g.DrawImage(Me._buffer, r, r, GraphicsUnit.Pixel)
     g = Nothing
