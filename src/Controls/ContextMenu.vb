@@ -80,7 +80,17 @@ Friend NotInheritable Class ContextMenu
   ' TrackPopupMenuEx returns only after the menu closes, so IsShowing stays True the whole time.
   ' Mended: under Mono Menu.Handle is 0 and TrackPopupMenuEx shows nothing; the framework's own
   ' Show (which also returns after the menu closes) takes the point in the control's coordinates.
-  If IntPtr.Zero = hMenu Then MyBase.Show(CT, CT.PointToClient(New Point(x, y))) Else TrackPopupMenuEx(New HandleRef(Me, hMenu), flags, x, y, New HandleRef(CT, CT.Handle), IntPtr.Zero)
+  If IntPtr.Zero = hMenu Then
+   ' Mended: Mono's menu takes its clicks only through the window of CT's form while that window is
+   ' enabled, and Mono's modal loops (the main window's ShowDialog, any dialog) disable the windows
+   ' of all forms of all threads; on such a window the menu stayed open and took no clicks. Like
+   ' TrackPopupMenuEx on a disabled owner, the menu shows on the window enabled again.
+   Dim xp As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+   xp.GetMethod("EnableWindow", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, New Object() {CT.FindForm().Handle, True})
+   MyBase.Show(CT, CT.PointToClient(New Point(x, y)))
+  Else
+   TrackPopupMenuEx(New HandleRef(Me, hMenu), flags, x, y, New HandleRef(CT, CT.Handle), IntPtr.Zero)
+  End If
  End Sub
 
  Friend Overloads Sub Show(ByVal C As Control, ByVal x As Int32, ByVal y As Int32)
