@@ -18,5 +18,6 @@ trap 'kill $xvfb 2>/dev/null' EXIT
 sleep 1
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 export HOME=$(mktemp -d)
+# No AppDomain of its own: unloading one waits for the program's threads that sit in the stand-in's waits.
 DISPLAY=:${TEST_DISPLAY:-97} MONO_IOMAP=all LD_LIBRARY_PATH=$PWD/src/bin/Debug/net48 \
-    mono "$runner" "$out/AldaRix.Tests.dll" -noshadow -parallel none
+    mono "$runner" "$out/AldaRix.Tests.dll" -noshadow -parallel none -noappdomain
