@@ -40,19 +40,7 @@ Public Class LockTests
 
     <Fact>
     Public Sub LockAsksBeforeGuardedActionsAndUnlockClearsIt()
-        ' What the start sets up before the tray menu exists (the dialog takes its fonts and icon).
-        GraphicsResources.InitializeCultureInfo()
-        DynamicMemoryCopy.BuildCopyDelegates()
-        SystemMonitor.DetectOsVersion()
-        NameHelper.F1()
-        Localizer.LoadLanguage()
-        SystemMonitor.InitializeDisplay()
-        mDPI.ComputeScales()
-        GraphicsResources.InitializeSolidBrushes()
-        GraphicsResources.InitializeGraphicsResources()
-        FontMetricsHelper.Initialize()
-        SystemMonitor.InitializeSystemState()
-        TrayIconFactory.InitializePaths()
+        Init()
         ' A store of its own, so the lock bits and the hash touch no other test's settings.
         Dim live As lib_database = AppConfig.Database, folder As String = Path.Combine(Path.GetTempPath(), "lock" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)

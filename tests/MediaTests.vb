@@ -30,30 +30,6 @@ Public Class MediaTests
         End Sub
     End Class
 
-    Private Shared _ready As Boolean
-
-    ' What Startup.Run and AppCore's start set up before any place or player exists.
-    Private Shared Sub Init()
-        If _ready Then Return
-        _ready = True
-        GraphicsResources.InitializeCultureInfo()
-        DynamicMemoryCopy.BuildCopyDelegates()
-        SystemMonitor.DetectOsVersion()
-        NameHelper.F1()
-        If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
-        Localizer.LoadLanguage()
-        SystemMonitor.InitializeDisplay()
-        mDPI.ComputeScales()
-        GraphicsResources.InitializeSolidBrushes()
-        GraphicsResources.InitializeGraphicsResources()
-        FontMetricsHelper.Initialize()
-        SystemMonitor.InitializeSystemState()
-        ThumbnailCache.InitializeCaches()
-        TrayIconFactory.InitializePaths()
-        If AppConfig.DH8 Is Nothing Then AppConfig.DH8 = New lib_shortcut()
-        If AppConfig.SH Is Nothing Then AppConfig.SH = New lib_shell_queries()
-    End Sub
-
     Private Shared Function NewFolder() As String
         Init()
         Dim d As String = Path.Combine(Path.GetTempPath(), "media" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar

@@ -1,35 +1,12 @@
 Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
+Imports System.Text.RegularExpressions
 
 ' J5, J6, J8: the place window as the main window opens it (PlaceSorter.Open on a PlaceRecord), its
 ' tiles following the folder (FileChangeTracker → CreateShortcut), and the rules the tiles rest on:
 ' the sort keys, the default name and the folder tile's count and mosaic.
 Public Class PlaceTests
-
-    Private Shared _ready As Boolean
-
-    ' What Startup.Run and AppCore's start set up before a place window opens.
-    Private Shared Sub Init()
-        If _ready Then Return
-        _ready = True
-        GraphicsResources.InitializeCultureInfo()
-        DynamicMemoryCopy.BuildCopyDelegates()
-        SystemMonitor.DetectOsVersion()
-        NameHelper.F1()
-        If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
-        Localizer.LoadLanguage()
-        SystemMonitor.InitializeDisplay()
-        mDPI.ComputeScales()
-        GraphicsResources.InitializeSolidBrushes()
-        GraphicsResources.InitializeGraphicsResources()
-        FontMetricsHelper.Initialize()
-        SystemMonitor.InitializeSystemState()
-        ThumbnailCache.InitializeCaches()
-        TrayIconFactory.InitializePaths()
-        If AppConfig.DH8 Is Nothing Then AppConfig.DH8 = New lib_shortcut()
-        If AppConfig.SH Is Nothing Then AppConfig.SH = New lib_shell_queries()
-        If AppConfig.ImageInfoCache Is Nothing Then AppConfig.ImageInfoCache = New SortedArrayMap(Of String, PlaceRecord)(GraphicsResources.OrdinalStringSorter)
-    End Sub
 
     Private Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "place" & Guid.NewGuid().ToString("N"))
@@ -105,6 +82,71 @@ Public Class PlaceTests
             SyncLock AppConfig.ImageInfoCache
                 AppConfig.ImageInfoCache.Remove(record.id)
             End SyncLock
+        End Try
+    End Sub
+
+    ' J6: files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
+    ' delivers a drop) are copied into the place's folder, and their tile appears.
+    <Fact>
+    Public Sub FileDroppedOnTheWindowIsCopiedIn()
+        Init()
+        Dim folder As String = NewFolder(), outside As String = NewFolder()
+        Dim dropped As String = Path.Combine(outside, "dropped.txt")
+        File.WriteAllText(dropped, "d")
+        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
+        SyncLock AppConfig.ImageInfoCache
+            AppConfig.ImageInfoCache.Add(record.id, record)
+        End SyncLock
+        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
+        PlaceSorter.Open(record)
+        Dim window As PlaceSorter = record.ZC
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Bounds.Width > 0), "shown")
+            Thread.Sleep(500)   ' the folder watcher starts on a worker of its own
+            Dim target As IDropTarget = window
+            Dim data As New DataObject(DataFormats.FileDrop, New String() {dropped})
+            window.Invoke(New MethodInvoker(Sub()
+                                                Dim e As New DragEventArgs(data, 0, 10, 10, DragDropEffects.Copy Or DragDropEffects.Move, DragDropEffects.None)
+                                                target.OnDragEnter(e)
+                                                target.OnDragDrop(New DragEventArgs(data, 0, 10, 10, e.AllowedEffect, e.Effect))
+                                            End Sub))
+            Assert.True(WaitFor(Function() File.Exists(Path.Combine(folder, "dropped.txt")) AndAlso Tile(window, "dropped.txt") IsNot Nothing), "copied in")
+            Assert.True(File.Exists(dropped))
+        Finally
+            window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
+            WaitFor(Function() record.ZC Is Nothing, 5000)
+            SyncLock AppConfig.ImageInfoCache
+                AppConfig.ImageInfoCache.Remove(record.id)
+            End SyncLock
+        End Try
+    End Sub
+
+    ' J8: with a place asking for a title, SystemMonitor's foreground events follow the window of
+    ' another program that gets the focus, then that window's new title; the place's pattern is
+    ' tested against the title (AppCore.ShouldShow).
+    <Fact>
+    Public Sub ForegroundTitleOfAnotherProgramDecidesThePlace()
+        Init()
+        Dim picture As String = Path.Combine(NewFolder(), "p.png")
+        SaveImage(picture, 20, 20)
+        Dim viewer As Process = Process.Start(New ProcessStartInfo("display", "-title ""notes - Editor"" " & picture) With {.UseShellExecute = False})
+        Dim xdotool As Action(Of String) = Sub(args) Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False}).WaitForExit()
+        Dim db As New lib_database(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")), True)
+        db.SetValue(Of Regex)("matches_t", New Regex("Editor$"))
+        Dim place As PlaceRecord = PlaceRecord.Load(db, "t", "/tmp")
+        Try
+            SystemMonitor.InstallCreateHook()
+            SystemMonitor.SetForegroundHook(True)
+            xdotool("search --sync --onlyvisible --name ""notes - Editor"" windowfocus --sync")
+            Assert.True(WaitFor(Function() SystemMonitor.TrackingForeground AndAlso SystemMonitor.ActiveWindowTitle = "notes - Editor", 5000), SystemMonitor.ActiveWindowTitle)
+            Assert.True(AppCore.ShouldShow(place, 12, SystemMonitor.ActiveWindowTitle))
+            xdotool("search --name ""notes - Editor"" set_window --name ""Browser""")
+            Assert.True(WaitFor(Function() SystemMonitor.ActiveWindowTitle = "Browser", 5000), SystemMonitor.ActiveWindowTitle)
+            Assert.False(AppCore.ShouldShow(place, 12, SystemMonitor.ActiveWindowTitle))
+        Finally
+            SystemMonitor.SetForegroundHook(False)
+            viewer.Kill()
+            DirectCast(db, IDisposable).Dispose()
         End Try
     End Sub
 

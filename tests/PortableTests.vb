@@ -7,27 +7,6 @@ Public Class PortableTests
 
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
 
-    Private Shared _ready As Boolean
-
-    ' What Startup.Run sets up before a dialog of the program is made.
-    Private Shared Sub Prepare()
-        If _ready Then Return
-        _ready = True
-        GraphicsResources.InitializeCultureInfo()
-        DynamicMemoryCopy.BuildCopyDelegates()
-        SystemMonitor.DetectOsVersion()
-        NameHelper.F1()
-        If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
-        Localizer.LoadLanguage()
-        SystemMonitor.InitializeDisplay()
-        mDPI.ComputeScales()
-        GraphicsResources.InitializeSolidBrushes()
-        GraphicsResources.InitializeGraphicsResources()
-        FontMetricsHelper.Initialize()
-        SystemMonitor.InitializeSystemState()
-        TrayIconFactory.InitializePaths()
-    End Sub
-
     Private Shared Function NewFolder(ByVal name As String) As String
         Dim p As String = Path.Combine(Path.GetTempPath(), "portable_" & Guid.NewGuid().ToString("N"), name)
         Directory.CreateDirectory(p)
@@ -49,7 +28,7 @@ Public Class PortableTests
     ' rule rewritten to them.
     <Fact>
     Public Sub CopyCarriesPlacesAndRuleRewritten()
-        Prepare()
+        Init()
         Dim oldData As String = NameHelper.F5, oldLanguages As String = NameHelper.C1E
         Dim placeA As String = NewFolder("Alpha"), placeB As String = NewFolder("Beta")
         File.WriteAllText(Path.Combine(placeA, "a.txt"), "a")
@@ -102,7 +81,7 @@ Public Class PortableTests
     ' user profile and the program counts as installed (autostart offered).
     <Fact>
     Public Sub DataFolderIsPlacesBesideTheProgramOnlyWhenThere()
-        Prepare()
+        Init()
         Dim places As String = Path.Combine(Path.GetDirectoryName(GetType(AppCore).Assembly.Location), "Places")
         Try
             Directory.CreateDirectory(places)
@@ -126,7 +105,7 @@ Public Class PortableTests
     <InlineData(False)>
     <InlineData(True)>
     Public Sub FirstRunChoiceDecidesWhetherItAsksAgain(ByVal installFails As Boolean)
-        Prepare()
+        Init()
         Dim live As lib_database = AppConfig.Database
         Dim oldP6 As String = NameHelper.zP6, oldP8 As String = NameHelper.zP8
         Dim store As New lib_database(Path.Combine(NewFolder("Store"), "np.dat"), True)

@@ -131,20 +131,7 @@ Public Class RuleTests
     ' a folder: a variable, or the relative form rules are stored in with relative paths on.
     <Fact>
     Public Sub RuleDialogAcceptsAFolderGivenThroughAVariable()
-        NameHelper.F1()
-        ' What the start and the main window set up before any window opens.
-        GraphicsResources.InitializeCultureInfo()
-        DynamicMemoryCopy.BuildCopyDelegates()
-        If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
-        Localizer.LoadLanguage()
-        SystemMonitor.InitializeDisplay()
-        mDPI.ComputeScales()
-        GraphicsResources.InitializeSolidBrushes()
-        GraphicsResources.InitializeGraphicsResources()
-        FontMetricsHelper.Initialize()
-        SystemMonitor.InitializeSystemState()
-        ThumbnailCache.InitializeCaches()
-        TrayIconFactory.InitializePaths()
+        Init()
         Environment.SetEnvironmentVariable("RULETEST_SRC", NewFolder())
         Environment.SetEnvironmentVariable("RULETEST_DST", NewFolder())
         Dim dialog As New dialogFileFolderRule(New MatchRule(0, "%RULETEST_SRC%", "%RULETEST_DST%", New Regex("\.txt$")))

@@ -12,26 +12,9 @@ Public Class SettingsTests
         Return target.GetType().GetMethod(name, Flags).Invoke(target, args)
     End Function
 
-    Private Shared _ready As Boolean
-
     ' What Startup.Run and AppCore's start set up before the settings window is made.
     Private Shared Function OpenStore() As lib_database
-        If Not _ready Then
-            _ready = True
-            GraphicsResources.InitializeCultureInfo()
-            DynamicMemoryCopy.BuildCopyDelegates()
-            SystemMonitor.DetectOsVersion()
-            NameHelper.F1()
-            If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
-            Localizer.LoadLanguage()
-            SystemMonitor.InitializeDisplay()
-            mDPI.ComputeScales()
-            GraphicsResources.InitializeSolidBrushes()
-            GraphicsResources.InitializeGraphicsResources()
-            FontMetricsHelper.Initialize()
-            SystemMonitor.InitializeSystemState()
-            TrayIconFactory.InitializePaths()
-        End If
+        Init()
         AppConfig.ImageInfoCache = New SortedArrayMap(Of String, PlaceRecord)(GraphicsResources.OrdinalStringSorter)
         AppConfig.IsLoaded = False
         Return AppConfig.Database

@@ -141,26 +141,6 @@ Public Class SimilarityTests
         Return bitmap
     End Function
 
-    Private Shared _ready As Boolean
-
-    ' What Startup.Run and AppCore's start set up before a place window sorts.
-    Private Shared Sub Init()
-        If _ready Then Return
-        _ready = True
-        GraphicsResources.InitializeCultureInfo()
-        DynamicMemoryCopy.BuildCopyDelegates()
-        SystemMonitor.DetectOsVersion()
-        NameHelper.F1()
-        If AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
-        Localizer.LoadLanguage()
-        SystemMonitor.InitializeDisplay()
-        mDPI.ComputeScales()
-        GraphicsResources.InitializeSolidBrushes()
-        GraphicsResources.InitializeGraphicsResources()
-        FontMetricsHelper.Initialize()
-        SystemMonitor.InitializeSystemState()
-    End Sub
-
     Private Shared Function MusicTags() As lib_tags_music
         NameHelper.F1()
         If AppConfig.MusicTags Is Nothing Then AppConfig.MusicTags = New lib_tags_music()

@@ -3,7 +3,8 @@
  * SetTimer posts WM_TIMER from a thread until KillTimer; one monitor of the X screen's size
  * (EnumDisplayDevices, EnumDisplaySettings, MonitorFromPoint, GetMonitorInfo, GetSystemMetrics,
  * SystemParametersInfo work area); window rectangles, pointer position and modifier keys from
- * X. Everything else answers plainly and changes nothing. */
+ * X; the foreground window (the X focus), window titles and processes, and win-event hooks called
+ * when the focus or its title changes. Everything else answers plainly and changes nothing. */
 #include "common.h"
 #include "x11post.h"
 #include <time.h>
@@ -326,6 +327,179 @@ EXPORT int16_t GetKeyState(int vk)
     return (m & bit) ? (int16_t)0x8000 : 0;
 }
 
+/* ---------------------------------------------------------------- foreground window */
+/* The foreground window is the top-level X window holding the input focus; its title is its
+ * _NET_WM_NAME or WM_NAME, its process the one the X server knows for the window's client
+ * (X-Resource QueryClientIds). SetWinEventHook's EVENT_SYSTEM_FOREGROUND (3) and
+ * EVENT_OBJECT_NAMECHANGE (0x800C) procs are called from a thread that follows the focus. */
+#define BOOL XBOOL          /* Xmd.h has a BOOL of its own */
+#include <X11/Xlibint.h>
+#include <X11/extensions/XResproto.h>
+#undef BOOL
+
+static Window top_level(Display *d, Window w)
+{
+    Window root, parent, *kids;
+    unsigned n;
+    while (w > 1 && XQueryTree(d, w, &root, &parent, &kids, &n)) {
+        if (kids) XFree(kids);
+        if (parent == root || !parent) return w;
+        w = parent;
+    }
+    return 0;
+}
+
+static char *win_title(Display *d, Window w)
+{
+    Atom type, utf8 = XInternAtom(d, "UTF8_STRING", False); int format; unsigned long n, after; unsigned char *v = NULL; char *r = NULL;
+    /* a _NET_WM_NAME of another type (xdotool writes STRING) leaves it to WM_NAME */
+    if (XGetWindowProperty(d, w, XInternAtom(d, "_NET_WM_NAME", False), 0, 4096, False, utf8,
+                           &type, &format, &n, &after, &v) == Success && v && type == utf8 && format == 8) r = strndup((char *)v, n);
+    if (v) XFree(v);
+    XTextProperty tp; char **list; int count;
+    if (!r && XGetWMName(d, w, &tp)) {
+        if (Xutf8TextPropertyToTextList(d, &tp, &list, &count) >= Success && count > 0) { r = strdup(list[0]); XFreeStringList(list); }
+        XFree(tp.value);
+    }
+    return r ? r : strdup("");
+}
+
+EXPORT uintptr_t GetForegroundWindow(void)
+{
+    Display *d = post_dpy();
+    Window f; int rev;
+    if (!d) return 0;
+    XGetInputFocus(d, &f, &rev);
+    return top_level(d, f);
+}
+
+EXPORT DWORD GetWindowThreadProcessId(uintptr_t h, DWORD *pid)
+{
+    Display *dpy = post_dpy();
+    int op, ev, er;
+    DWORD p = 0;
+    if (dpy && h && XQueryExtension(dpy, "X-Resource", &op, &ev, &er)) {
+        xXResQueryClientIdsReq *req;
+        xXResQueryClientIdsReply rep;
+        LockDisplay(dpy);
+        GetReqExtra(XResQueryClientIds, sz_xXResClientIdSpec, req);
+        req->reqType = op; req->XResReqType = X_XResQueryClientIds; req->numSpecs = 1;
+        xXResClientIdSpec *spec = (xXResClientIdSpec *)(req + 1);
+        spec->client = (CARD32)h; spec->mask = X_XResLocalClientPIDMask;
+        if (_XReply(dpy, (xReply *)&rep, 0, xFalse)) {
+            long left = (long)rep.length << 2;
+            for (CARD32 i = 0; i < rep.numIds && left >= sz_xResClientIdValue; i++) {
+                xXResClientIdValue v;
+                _XRead(dpy, (char *)&v, sz_xResClientIdValue);
+                left -= sz_xResClientIdValue + v.length;
+                if ((v.spec.mask & X_XResLocalClientPIDMask) && v.length == 4) { CARD32 x; _XRead(dpy, (char *)&x, 4); p = x; }
+                else _XEatData(dpy, v.length);
+            }
+            if (left > 0) _XEatData(dpy, (unsigned long)left);
+        }
+        UnlockDisplay(dpy);
+        SyncHandle();
+    }
+    if (pid) *pid = p;
+    return p;
+}
+
+EXPORT BOOL IsWindowVisible(uintptr_t h)
+{
+    Display *d = post_dpy();
+    XWindowAttributes a;
+    return d && h && XGetWindowAttributes(d, (Window)h, &a) && a.map_state == IsViewable;
+}
+
+EXPORT int GetWindowTextW(uintptr_t h, WCHAR *b, int n)
+{
+    Display *d = post_dpy();
+    if (!b || n <= 0) return 0;
+    b[0] = 0;
+    if (!d || !h) return 0;
+    char *t = win_title(d, (Window)h);
+    int r = (int)utf8_to_w(t, b, (size_t)n);
+    free(t);
+    return r;
+}
+EXPORT int GetWindowTextLengthW(uintptr_t h)
+{
+    WCHAR b[4096];
+    return GetWindowTextW(h, b, 4096);
+}
+
+typedef void (*WINEVENTPROC)(void *hook, DWORD ev, uintptr_t hwnd, int32_t obj, int32_t child, DWORD thread, DWORD time);
+typedef struct hook { uint32_t min, max; WINEVENTPROC cb; struct hook *next; } hook;
+static hook *g_hooks;
+static pthread_mutex_t g_hlk = PTHREAD_MUTEX_INITIALIZER;
+
+typedef struct { uint32_t ev; Window w; } event;
+static void *fire_thread(void *arg)
+{
+    event *e = arg;
+    pthread_mutex_lock(&g_hlk);
+    int n = 0;
+    struct { hook *h; WINEVENTPROC cb; } due[16];
+    for (hook *h = g_hooks; h && n < 16; h = h->next) if (e->ev >= h->min && e->ev <= h->max) { due[n].h = h; due[n++].cb = h->cb; }
+    pthread_mutex_unlock(&g_hlk);
+    for (int i = 0; i < n; i++) due[i].cb(due[i].h, e->ev, (uintptr_t)e->w, 0, 0, 0, (DWORD)mono_ms());
+    return NULL;
+}
+/* The procs are called from a thread that ends after them, so the runtime lets go of it (an
+ * AppDomain can unload); the watching thread waits for it, keeping the events in order. */
+static void fire(uint32_t ev, Window w)
+{
+    event e = { ev, w };
+    pthread_t t;
+    if (pthread_create(&t, NULL, fire_thread, &e) == 0) pthread_join(t, NULL);
+}
+
+/* Follows the focus: a new top-level window is a foreground change, a new title of the same one a
+ * name change. */
+static void *focus_thread(void *arg)
+{
+    (void)arg;
+    Display *d = XOpenDisplay(NULL);
+    Window last = 0;
+    char *title = NULL;
+    if (!d) return NULL;
+    for (;;) {
+        usleep(200000);
+        Window f; int rev;
+        XGetInputFocus(d, &f, &rev);
+        Window w = f > 1 ? top_level(d, f) : 0;
+        if (!w || w == DefaultRootWindow(d)) continue;    /* focus back on the desktop: no window came to the front */
+        char *t = win_title(d, w);
+        if (w != last) { last = w; free(title); title = t; fire(3, w); }
+        else if (strcmp(t, title)) { free(title); title = t; fire(0x800C, w); }
+        else free(t);
+    }
+    return NULL;
+}
+
+EXPORT void *SetWinEventHook(uint32_t a, uint32_t b, void *m, void *cb, int pid, int tid, uint32_t f)
+{
+    (void)m; (void)pid; (void)tid; (void)f;
+    static pthread_t th;
+    if (!cb || !post_dpy()) return NULL;
+    hook *h = calloc(1, sizeof *h);
+    h->min = a; h->max = b; h->cb = (WINEVENTPROC)cb;
+    pthread_mutex_lock(&g_hlk);
+    h->next = g_hooks; g_hooks = h;
+    if (!th) pthread_create(&th, NULL, focus_thread, NULL);
+    pthread_mutex_unlock(&g_hlk);
+    return h;
+}
+EXPORT BOOL UnhookWinEvent(void *p)
+{
+    pthread_mutex_lock(&g_hlk);
+    hook **ph = &g_hooks, *h;
+    while ((h = *ph) && h != p) ph = &h->next;
+    if (h) *ph = h->next;
+    pthread_mutex_unlock(&g_hlk);
+    return h != NULL;    /* the hook stays allocated: the thread may be calling it */
+}
+
 /* ---------------------------------------------------------------- plain answers */
 EXPORT BOOL SetWindowPos(uintptr_t h, uintptr_t a, int x, int y, int cx, int cy, uint32_t f) { (void)h; (void)a; (void)x; (void)y; (void)cx; (void)cy; (void)f; return TRUE; }
 EXPORT BOOL ShowWindowAsync(uintptr_t h, int c) { (void)h; (void)c; return TRUE; }
@@ -344,11 +518,7 @@ EXPORT int ReleaseDC(uintptr_t h, void *dc) { (void)h; (void)dc; return 1; }
 EXPORT BOOL DestroyIcon(void *i) { (void)i; return TRUE; }
 EXPORT BOOL DrawIconEx(void *dc, int x, int y, void *i, int cx, int cy, uint32_t s, void *b, uint32_t f) { (void)dc; (void)x; (void)y; (void)i; (void)cx; (void)cy; (void)s; (void)b; (void)f; return FALSE; }
 EXPORT void *CreateIconFromResourceEx(void *bits, DWORD n, BOOL icon, DWORD v, int cx, int cy, uint32_t f) { (void)bits; (void)n; (void)icon; (void)v; (void)cx; (void)cy; (void)f; return NULL; }
-EXPORT DWORD GetWindowThreadProcessId(uintptr_t h, DWORD *pid) { (void)h; if (pid) *pid = 0; return 0; }
 EXPORT uint32_t RealGetWindowClassW(uintptr_t h, WCHAR *b, uint32_t n) { (void)h; if (b && n) b[0] = 0; return 0; }
-EXPORT BOOL IsWindowVisible(uintptr_t h) { (void)h; return FALSE; }
-EXPORT int GetWindowTextLengthW(uintptr_t h) { (void)h; return 0; }
-EXPORT int GetWindowTextW(uintptr_t h, WCHAR *b, int n) { (void)h; if (b && n > 0) b[0] = 0; return 0; }
 EXPORT BOOL SetProcessDPIAware(void) { return TRUE; }
 EXPORT BOOL SetProcessDefaultLayout(DWORD l) { (void)l; return TRUE; }
 EXPORT BOOL ShutdownBlockReasonCreate(uintptr_t h, const WCHAR *r) { (void)h; (void)r; return TRUE; }
@@ -357,9 +527,7 @@ EXPORT uintptr_t FindWindowExW(uintptr_t p, uintptr_t a, const WCHAR *c, const W
 EXPORT BOOL GetComboBoxInfo(uintptr_t h, void *info) { (void)h; (void)info; return FALSE; }
 EXPORT BOOL SetMenuItemBitmaps(void *m, int p, uint32_t f, void *u, void *c) { (void)m; (void)p; (void)f; (void)u; (void)c; return TRUE; }
 EXPORT BOOL TrackPopupMenuEx(void *m, uint32_t f, int x, int y, uintptr_t h, void *p) { (void)m; (void)f; (void)x; (void)y; (void)h; (void)p; return FALSE; }
-/* Hooks are taken and never called. */
-EXPORT void *SetWinEventHook(uint32_t a, uint32_t b, void *m, void *cb, int pid, int tid, uint32_t f) { (void)a; (void)b; (void)m; (void)cb; (void)pid; (void)tid; (void)f; return (void *)(uintptr_t)0x30001; }
-EXPORT BOOL UnhookWinEvent(void *h) { (void)h; return TRUE; }
+/* Windows hooks are taken and never called. */
 EXPORT void *SetWindowsHookExW(int t, void *p, void *i, uint32_t m) { (void)t; (void)p; (void)i; (void)m; return (void *)(uintptr_t)0x30002; }
 EXPORT intptr_t CallNextHookEx(void *h, int c, uintptr_t w, intptr_t l) { (void)h; (void)c; (void)w; (void)l; return 0; }
 EXPORT BOOL UnhookWindowsHookEx(void *h) { (void)h; return TRUE; }
