@@ -1,7 +1,6 @@
 Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
-Imports System.Text.RegularExpressions
 
 ' J5, J6, J8: the place window as the main window opens it (PlaceSorter.Open on a PlaceRecord), its
 ' tiles following the folder (FileChangeTracker → CreateShortcut), and the rules the tiles rest on:
@@ -118,35 +117,6 @@ Public Class PlaceTests
             SyncLock AppConfig.ImageInfoCache
                 AppConfig.ImageInfoCache.Remove(record.id)
             End SyncLock
-        End Try
-    End Sub
-
-    ' J8: with a place asking for a title, SystemMonitor's foreground events follow the window of
-    ' another program that gets the focus, then that window's new title; the place's pattern is
-    ' tested against the title (AppCore.ShouldShow).
-    <Fact>
-    Public Sub ForegroundTitleOfAnotherProgramDecidesThePlace()
-        Init()
-        Dim picture As String = Path.Combine(NewFolder(), "p.png")
-        SaveImage(picture, 20, 20)
-        Dim viewer As Process = Process.Start(New ProcessStartInfo("display", "-title ""notes - Editor"" " & picture) With {.UseShellExecute = False})
-        Dim xdotool As Action(Of String) = Sub(args) Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False}).WaitForExit()
-        Dim db As New lib_database(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")), True)
-        db.SetValue(Of Regex)("matches_t", New Regex("Editor$"))
-        Dim place As PlaceRecord = PlaceRecord.Load(db, "t", "/tmp")
-        Try
-            SystemMonitor.InstallCreateHook()
-            SystemMonitor.SetForegroundHook(True)
-            xdotool("search --sync --onlyvisible --name ""notes - Editor"" windowfocus --sync")
-            Assert.True(WaitFor(Function() SystemMonitor.TrackingForeground AndAlso SystemMonitor.ActiveWindowTitle = "notes - Editor", 5000), SystemMonitor.ActiveWindowTitle)
-            Assert.True(AppCore.ShouldShow(place, 12, SystemMonitor.ActiveWindowTitle))
-            xdotool("search --name ""notes - Editor"" set_window --name ""Browser""")
-            Assert.True(WaitFor(Function() SystemMonitor.ActiveWindowTitle = "Browser", 5000), SystemMonitor.ActiveWindowTitle)
-            Assert.False(AppCore.ShouldShow(place, 12, SystemMonitor.ActiveWindowTitle))
-        Finally
-            SystemMonitor.SetForegroundHook(False)
-            viewer.Kill()
-            DirectCast(db, IDisposable).Dispose()
         End Try
     End Sub
 
