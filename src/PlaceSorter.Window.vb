@@ -650,7 +650,8 @@ Partial Friend NotInheritable Class PlaceSorter
 				_left = Left : _top = Top : _width = Width : _height = Height
 				SaveLocation()
 			End If
-		ElseIf e.Button = MouseButtons.Right Then
+		ElseIf (e.Button And MouseButtons.Right) <> 0 Then
+			' Tests the bit: after a menu closed by a click outside, Mono reports the next right click as Left+Right.
 			ShowMenu(e.Location)
 		End If
 	End Sub

@@ -526,7 +526,9 @@ _wait:
        Dim bufferPtr As IntPtr
        Dim overlappedPtr As IntPtr : overlappedPtr = overlappedPin.AddrOfPinnedObject()
        bufferPtr = bufferPin.AddrOfPinnedObject()
-       If (dlm()) Then Exit Try
+       ' Mended: was dlm(), a second give-back of the use StartWatch and RestartWatch had already given
+       ' back; uM fell to -1, so ilm() failed from then on and the tile never opened its viewer or player.
+       If (uM < 0) Then Exit Try
        If (Not API.rd(dirHandle, bufferPtr, BufferSize, 1, NotifyFilter, IntPtr.Zero, overlappedPtr, IntPtr.Zero)) Then Exit Try
        ' ----------------------------------------------------------------------------------
        Dim action As Byte

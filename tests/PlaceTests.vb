@@ -205,4 +205,47 @@ Public Class PlaceTests
             tile.Dispose() : empty.Dispose()
         End Try
     End Sub
+    ' J9/J10: a folder tile of images opens the image viewer on the folder's images through the
+    ' window's own open (double-click, Enter), also once its watcher runs with "eds" (the change
+    ' records), whose start gave back a use twice, so the tile never opened again.
+    <Fact>
+    Public Sub FolderTileOfImagesOpensTheViewerOnItsImages()
+        Init()
+        Dim folder As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "Pics"))
+        SaveImage(Path.Combine(folder, "Pics", "a.png"), 60, 40)
+        SaveImage(Path.Combine(folder, "Pics", "b.png"), 60, 40)
+        Dim locked As Boolean = AppConfig.IsLocked
+        AppConfig.IsLocked = True
+        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
+        SyncLock AppConfig.ImageInfoCache
+            AppConfig.ImageInfoCache.Add(record.id, record)
+        End SyncLock
+        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
+        PlaceSorter.Open(record)
+        Dim window As PlaceSorter = record.ZC
+        Dim viewerField As FieldInfo = GetType(fini_directory).GetField("_viewer", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim pics As Record = Nothing, viewer As Form = Nothing
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso Tile(window, "Pics") IsNot Nothing), "tile")
+            pics = Tile(window, "Pics")
+            Assert.True(WaitFor(Function() pics.J1 = 2UI AndAlso pics.Q5 = 4UI AndAlso pics.CFQ), "count and kind")
+            Thread.Sleep(500)   ' the watcher starts after the count
+            Dim open As MethodInfo = GetType(PlaceSorter).GetMethod("OpenItem", BindingFlags.NonPublic Or BindingFlags.Instance)
+            window.Invoke(New MethodInvoker(Sub() open.Invoke(window, New Object() {pics, False})))
+            Assert.True(WaitFor(Function() viewerField.GetValue(pics) IsNot Nothing), "viewer")
+            viewer = DirectCast(viewerField.GetValue(pics), Form)
+            Dim files As SortedFastList(Of String) = DirectCast(GetType(windowImageViewer).GetField("_files", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(viewer), SortedFastList(Of String))
+            Assert.Equal(2, files.Count)
+        Finally
+            AppConfig.IsLocked = locked
+            If viewer IsNot Nothing Then viewer.BeginInvoke(New MethodInvoker(AddressOf viewer.Close))
+            WaitFor(Function() pics Is Nothing OrElse viewerField.GetValue(pics) Is Nothing, 5000)
+            window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
+            WaitFor(Function() record.ZC Is Nothing, 5000)
+            SyncLock AppConfig.ImageInfoCache
+                AppConfig.ImageInfoCache.Remove(record.id)
+            End SyncLock
+        End Try
+    End Sub
 End Class
