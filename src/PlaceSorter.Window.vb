@@ -196,6 +196,14 @@ Partial Friend NotInheritable Class PlaceSorter
 		LoadFolder()
 		_watcher = New FileChangeTracker(Me)
 		_watcher.Start(_folder)
+		' Under Mono the UI threads of the places share one X connection, and a first expose read by
+		' another thread waits for this window's next event: a repaint is asked for once it is up.
+		Dim repaint As New System.Windows.Forms.Timer() With {.Interval = 1000}
+		AddHandler repaint.Tick, Sub()
+									 repaint.Dispose()
+									 Invalidate()
+								 End Sub
+		repaint.Start()
 	End Sub
 
 	Protected Overrides Sub OnShutdown()
@@ -322,7 +330,17 @@ Partial Friend NotInheritable Class PlaceSorter
 		e.Graphics.Clear(BackColor)
 	End Sub
 
+	' libgdiplus draws text through pango, which is not safe from several threads at once: the places,
+	' each on a thread of its own, paint one at a time.
+	Private Shared ReadOnly _paintLock As New Object()
+
 	Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+		SyncLock _paintLock
+			PaintTiles(e)
+		End SyncLock
+	End Sub
+
+	Private Sub PaintTiles(ByVal e As PaintEventArgs)
 		Dim gr As Graphics = e.Graphics
 		gr.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
 		Dim keys() As Integer = _order._items, count As Integer = _order.Count
