@@ -5,6 +5,8 @@ Friend Module ProgramStart
     Private _ready As Boolean
 
     Friend Sub Init()
+        ' A test may close the store: the next one opens it again, as Run does.
+        If _ready AndAlso AppConfig.Database Is Nothing Then AppConfig.Database = New lib_database("np", False)
         If _ready Then Return
         _ready = True
         GraphicsResources.InitializeCultureInfo()
