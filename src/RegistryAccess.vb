@@ -23,43 +23,41 @@ Friend NotInheritable Class RegistryAccess
     End Function
 
     ''' <summary>
+    ''' Opens key from root once and tells whether it is there.
+    ''' </summary>
+    Private Shared Function Ensure(ByRef key As RegistryKey, ByRef tried As Boolean, ByVal root As RegistryKey, ByVal name As String) As Boolean
+        SyncLock _keyLock
+            If Not tried Then key = Open(root, name) : tried = True
+        End SyncLock
+        Return key IsNot Nothing
+    End Function
+
+    ''' <summary>
     ''' HKEY_CURRENT_USER\Software\Classes.
     ''' </summary>
     Friend Shared Function d() As Boolean
-        SyncLock _keyLock
-            If Not _triedS Then s = Open(Registry.CurrentUser, "Software\Classes") : _triedS = True
-        End SyncLock
-        Return s IsNot Nothing
+        Return Ensure(s, _triedS, Registry.CurrentUser, "Software\Classes")
     End Function
 
     ''' <summary>
     ''' HKEY_LOCAL_MACHINE\Software\Classes.
     ''' </summary>
     Friend Shared Function b() As Boolean
-        SyncLock _keyLock
-            If Not _triedLu Then lu = Open(Registry.LocalMachine, "Software\Classes") : _triedLu = True
-        End SyncLock
-        Return lu IsNot Nothing
+        Return Ensure(lu, _triedLu, Registry.LocalMachine, "Software\Classes")
     End Function
 
     ''' <summary>
     ''' HKEY_CLASSES_ROOT.
     ''' </summary>
     Friend Shared Function a() As Boolean
-        SyncLock _keyLock
-            If Not _triedU Then u = Open(Registry.ClassesRoot, Nothing) : _triedU = True
-        End SyncLock
-        Return u IsNot Nothing
+        Return Ensure(u, _triedU, Registry.ClassesRoot, Nothing)
     End Function
 
     ''' <summary>
     ''' HKEY_CLASSES_ROOT\SystemFileAssociations.
     ''' </summary>
     Friend Shared Function c() As Boolean
-        SyncLock _keyLock
-            If Not _triedE Then e = Open(Registry.ClassesRoot, "SystemFileAssociations") : _triedE = True
-        End SyncLock
-        Return e IsNot Nothing
+        Return Ensure(e, _triedE, Registry.ClassesRoot, "SystemFileAssociations")
     End Function
 
     Private Shared ReadOnly _keyLock As New Object
