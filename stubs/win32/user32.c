@@ -1,6 +1,6 @@
 /* A stand-in for Windows' user32.dll under Mono (built as libuser32.so beside AldaRix.exe).
  * Real work: PostMessage/SendMessage reach a Mono window as an X11 ClientMessage (x11post.h);
- * SetTimer posts WM_TIMER from a thread until KillTimer; one monitor of the X screen's size
+ * SetTimer posts WM_TIMER from a thread until KillTimer or the window's end; one monitor of the X screen's size
  * (EnumDisplayDevices, EnumDisplaySettings, MonitorFromPoint, GetMonitorInfo, GetSystemMetrics,
  * SystemParametersInfo work area); window rectangles, pointer position and modifier keys from
  * X; the foreground window (the X focus), window titles and processes, and win-event hooks called
@@ -66,6 +66,23 @@ static uint64_t mono_ms(void)
     return (uint64_t)t.tv_sec * 1000 + t.tv_nsec / 1000000;
 }
 
+/* A window's timers end when the window is destroyed, as on Windows: SetTimer watches the window
+ * for its DestroyNotify on the stand-in's connection, and each tick reads what came (under g_tlk). */
+static void end_destroyed_timers(void)
+{
+    Display *d = post_dpy();
+    XEvent ev;
+    if (!d) return;
+    XSync(d, False);
+    while (XPending(d)) {
+        XNextEvent(d, &ev);
+        if (ev.type != DestroyNotify) continue;
+        for (tmr **pt = &g_timers, *t; (t = *pt); )
+            if (t->hwnd == (uintptr_t)ev.xdestroywindow.window) { *pt = t->next; t->stop = 1; }
+            else pt = &t->next;
+    }
+}
+
 static void *timer_thread(void *arg)
 {
     tmr *t = arg;
@@ -80,6 +97,8 @@ static void *timer_thread(void *arg)
             pthread_cond_timedwait(&g_tcv, &g_tlk, &ts);
             continue;
         }
+        if (t->hwnd) end_destroyed_timers();
+        if (t->stop) break;
         uintptr_t h = t->hwnd, id = t->id;
         pthread_mutex_unlock(&g_tlk);
         post_msg(h, WM_TIMER, id, 0);
@@ -108,6 +127,7 @@ EXPORT uintptr_t SetTimer(uintptr_t hwnd, uintptr_t id, uint32_t ms, void *proc)
     }
     tmr *t = calloc(1, sizeof *t);
     t->hwnd = hwnd; t->id = id; t->ms = ms;
+    if (hwnd && post_dpy()) XSelectInput(post_dpy(), (Window)hwnd, StructureNotifyMask);
     pthread_attr_t a;
     pthread_attr_init(&a);
     pthread_attr_setdetachstate(&a, PTHREAD_CREATE_DETACHED);
