@@ -466,6 +466,8 @@ Partial Friend NotInheritable Class PlaceSorter
 									 End Sub)
 			worker.IsBackground = True : worker.Priority = ThreadPriority.BelowNormal
 			worker.Start()
+			' The dialog copies the progress range once, when it shows; Sort stores it before this is set.
+			started.WaitOne()
 			dialog.ShowDialog(Me)
 			worker.Join()
 		End Using

@@ -205,6 +205,7 @@ Public Class SimilarityTests
                                                End Sub)
             worker.IsBackground = True
             worker.Start()
+            started.WaitOne()
             Using watchdog As New Threading.Timer(Sub(state)
                                                       closedByItself = False
                                                       dialog.BeginInvoke(New MethodInvoker(Sub()
