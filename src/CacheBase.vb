@@ -98,8 +98,8 @@ Friend MustInherit Class CacheBase(Of type)
                                     End Try
                                 End If
                                 If full Then
-                                    ' Mended: changes already in a whole write stayed pending and were
-                                    ' appended again at the next save, after newer records of their keys.
+                                    ' Changes already in a whole write are dropped from pending, or the next
+                                    ' save would append them again, after newer records of their keys.
                                     changesIDS = Nothing : changesP = Nothing
                                     save(g, _entries, lists)
                                     FileHelper.KW(NameHelper.F5 & FileBaseName & ".dat", ga)
@@ -210,7 +210,7 @@ Friend MustInherit Class CacheBase(Of type)
                         map.Add(key, z)
                         If savedLength <> 0 Then
                             pending = changesP
-                            ' Mended: a key already on disk was appended as a second record, and after a
+                            ' A key already on disk is not appended as a second record, since after a
                             ' restart the older one could be found; as in Put, the file is written whole.
                             If pending Is Nothing Then
                                 savedLength = 0
@@ -221,8 +221,8 @@ Friend MustInherit Class CacheBase(Of type)
                         End If
                     End SyncLock
                 Else
-                    ' Mended: this Add ran without the lock the other paths take, so threads adding or
-                    ' sorting at once could lose or mismatch entries.
+                    ' Under the lock the other paths take, so threads adding or sorting at once do not
+                    ' lose or mismatch entries.
                     SyncLock map
                         map.Add(key, z)
                         If savedLength <> 0 Then
@@ -239,7 +239,7 @@ Friend MustInherit Class CacheBase(Of type)
                 iz = lists
                 SyncLock iz
                     iz(key) = now
-                    ' Mended: a key found before is on disk; appending left its old record in force.
+                    ' A key found before is on disk; appending would leave its old record in force.
                     If x >= 0 Then savedLength = 0
                     If savedLength <> 0 Then
                         Dim pendingIds As SortedArrayMap(Of String, UInt64) = changesIDS

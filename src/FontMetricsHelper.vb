@@ -24,7 +24,7 @@ Friend Module FontMetricsHelper
         Dim d, e As Single
 
         Try
-            ' Mended: under Mono GetDC gives no device context; a Graphics of a bitmap (96 DPI, as the
+            ' Under Mono GetDC gives no device context; a Graphics of a bitmap (96 DPI, as the
             ' screen here) measures the same.
             Using b1 As New Bitmap(1, 1), g As Graphics = Graphics.FromImage(b1)
                 g.PageUnit = GraphicsUnit.Pixel

@@ -58,8 +58,7 @@ Friend NotInheritable Class MatchRule
         Return TryCast(o, MatchRule) = Me
     End Function
     Friend Function ComputeHash() As String
-        ' Mended: Mode was left out and each kind hashed another kind's fields (hours for a
-        ' pattern, the place byte for hours, nothing for places), so different rules shared a key.
+        ' Each kind hashes its own fields and the Mode, so different rules get different keys.
         Select Case Kind
             Case 0
                 Return HashUtil.CompactHash((If(IsSwapped, "01", "00") & Mode & Primary & Secondary & MinValue & "-" & MaxValue))

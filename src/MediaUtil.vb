@@ -427,8 +427,7 @@ q:          Status = 0
 
                         If A Is Nothing Then Return
 
-                        ' Mended: SortByKey is True when it sorted, so the test was inverted and a
-                        ' folder never played.
+                        ' SortByKey is True when it sorted.
                         If Not A.SortByKey(New GraphicsResources.ReverseNativeStringComparer) Then Return
 
                         ' TryGetMedia pops from this same map, so an entry taken there is not
@@ -437,7 +436,7 @@ q:          Status = 0
                         GoTo pd
                     Else
                         z = CType(U, API.CountedSlot(Of String, String)).a
-                        ' Mended: the extension is classified, not the whole path.
+                        ' The extension is classified, not the whole path.
                         a2 = ClassifyCode(NameHelper.C1K(z, ""))
                         GoTo pr
                     End If

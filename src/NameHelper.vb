@@ -81,7 +81,7 @@ Friend Module NameHelper
                     Select Case dialog._state3
                         Case 6
                             ' The new copy waits for this process to end (the "npmem" check).
-                            ' Started as a program, not through the shell (mended: under Mono the shell
+                            ' Started as a program, not through the shell (under Mono the shell
                             ' hands an .exe to a file viewer).
                             Process.Start(New ProcessStartInfo(dialog._exePath.Replace("\"c, IO.Path.DirectorySeparatorChar)) With {.UseShellExecute = False})
                             Return False

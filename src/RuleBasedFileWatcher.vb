@@ -55,7 +55,7 @@ Friend NotInheritable Class RuleBasedFileWatcher : Inherits FileWatcherBase
         Dim _4 As String()
 
         ' A batch can end with nothing queued (a delete, also of a file a rule just moved away);
-        ' an empty list made JoinPaths throw. Mended: nothing to do then.
+        ' then there is nothing to do, and JoinPaths would throw on an empty list.
         If ProcFifo.Count = 0 Then Return
         With Rules
             N = .Count
@@ -116,7 +116,7 @@ Friend NotInheritable Class RuleBasedFileWatcher : Inherits FileWatcherBase
                                 ' MinValue or at or above MaxValue.
                                 If Not (T <= R.MinValue OrElse T >= R.MaxValue) Then Continue While
                             ElseIf Not (T >= R.MinValue AndAlso T < R.MaxValue) Then
-                                ' Mended: the test was "T > Min OrElse T >= Max", true for any T past Min.
+                                ' Within the hours means Min <= T < Max.
                                 Continue While
                             End If
                         Case 2
@@ -183,7 +183,7 @@ Friend NotInheritable Class RuleBasedFileWatcher : Inherits FileWatcherBase
                         If R.IsSwapped Then
                             If Not (T <= R.MinValue OrElse T >= R.MaxValue) Then Continue While
                         ElseIf Not (T >= R.MinValue AndAlso T < R.MaxValue) Then
-                            ' Mended as above: within the hours means Min <= T < Max.
+                            ' As above: within the hours means Min <= T < Max.
                             Continue While
                         End If
                     Case 2

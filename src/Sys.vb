@@ -287,7 +287,7 @@ Friend Sub InitializeDisplay()
  metric = API.GetSystemMetrics(49) : SmallIconSize = API.GetSystemMetrics(50) : If metric > SmallIconSize Then SmallIconSize = metric
  If SmallIconSize < 16 Then SmallIconSize = 16
  Dim messageFont As Font = SystemFonts.MessageBoxFont, family As FontFamily
- ' Mended: Mono's message font is 11 pt where Windows' is 9 pt, and the dialogs' auto-sized controls then ran over their neighbours.
+ ' Mono's message font is 11 pt where Windows' is 9 pt, and the dialogs' auto-sized controls would run over their neighbours.
  If Type.GetType("Mono.Runtime") IsNot Nothing Then messageFont = New Font(messageFont.FontFamily, 9.0F)
  Try
   family = messageFont.FontFamily

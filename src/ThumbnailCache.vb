@@ -668,8 +668,7 @@ Friend Module ThumbnailCache
                                         position += 4
                                     Else
                                         ' The 2-byte ID, the length byte and the name, padded to an
-                                        ' even length. (Mended: the length was taken from buffer(2)
-                                        ' and the padding went to odd names instead of even ones.)
+                                        ' even length.
                                         size = buffer(6)
                                         If size Mod 2 <> 0 Then
                                             position = position + 3 + size
@@ -819,9 +818,8 @@ Friend Module ThumbnailCache
         Dim mosaic = ImageTransforms.CreateTaggedBitmap(size, size)
         Try
             Using gr = Graphics.FromImage(mosaic)
-                ' SourceCopy writes item pixels, alpha included, without blending them over what
-                ' is already there. (Mended for libgdiplus, whose SourceCopy clears the rest of the
-                ' bitmap on each draw: SourceOver on the empty bitmap gives the same cells.)
+                ' SourceOver on the empty bitmap gives the same cells as SourceCopy, alpha included;
+                ' libgdiplus's SourceCopy clears the rest of the bitmap on each draw.
                 gr.CompositingMode = CompositingMode.SourceOver
                 gr.InterpolationMode = InterpolationMode.HighQualityBicubic
                 gr.SmoothingMode = SmoothingMode.HighQuality
@@ -1007,8 +1005,8 @@ Friend Module ThumbnailCache
                                     If size > imageWidth OrElse size > imageHeight Then
                                         imageHeight = (imageHeight * size) \ imageWidth
                                         If imageHeight > size Then
-                                            ' Mended: the width was divided by the height already
-                                            ' scaled above, so a tall image came out far too narrow.
+                                            ' Divided by the image's own height, not the one scaled
+                                            ' above, so a tall image keeps its proportions.
                                             imageHeight = (imageWidth * size) \ DirectCast(thumb.Tag, ImageInfo).Height
                                             gr.DrawImage(thumb, (size - imageHeight) >> 1, 0, imageHeight, size)
                                         Else
@@ -1143,8 +1141,8 @@ Friend Module ThumbnailCache
                 If folderType = 4 Then code = code << 8 Or (AscW(extension(3)) And 255)
                 Dim table = _typeCodes
                 ' Same branchless search as DetectFormat, with steps of 8, 4, 2 and 1 from 0 or 10,
-                ' chosen by the comparison at index 16. (Mended: the first step went to 8, whose
-                ' next step compared index 16 again, so 24 and 25, MPEG and TIFF, were never reached.)
+                ' chosen by the comparison at index 16, so from 10 the steps reach 24 and 25 (MPEG
+                ' and TIFF).
                 folderType = (1 + ((code - table(16)) >> 31)) * 10
                 folderType += (1 + ((code - table(folderType + 8)) >> 31)) << 3
                 folderType += (1 + ((code - table(folderType + 4)) >> 31)) << 2

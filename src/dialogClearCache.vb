@@ -83,7 +83,6 @@ Friend NotInheritable Class dialogClearCache
     ''' For each key starting with "fld_", this removes the entries under its place id plus "_",
     ''' where PlaceWindowBase keeps the bounds. For example, "fld_7" removes by the prefix "7_". The
     ''' trailing underscore keeps it from matching "70". Nothing happens when no keys are returned.
-    ''' (Mended: the prefix kept "fld_", which no bounds key has, so nothing was removed.)
     ''' </summary>
     Private Shared Sub ClearRememberedBounds()
         With AppConfig.Database

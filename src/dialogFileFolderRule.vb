@@ -519,7 +519,7 @@ Partial Friend NotInheritable Class dialogFileFolderRule : Inherits ThemedForm
             Me.SourceBox.ShowBalloon(Localizer.Translate("Empty source path"), Localizer.Translate("Source path must not be empty."), 3)
             Exit Sub
         Else
-            ' Mended: the raw text was tested while BuildRule saves it expanded (FileHelper.EM).
+            ' Tested expanded (FileHelper.EM), as BuildRule saves it.
             sourcePath = FileHelper.EM(Me.SourceBox.Text)
             If Not FileHelper.K5(sourcePath) Then
                 Me.SourceBox.ShowBalloon(Localizer.Translate("Source path does not exist"), Localizer.Translate("Source path must point to existing location."), 3)

@@ -30,8 +30,7 @@ Friend NotInheritable Class dialogPortabilityLocal
 			'set vars
 			basePath = p & "Places\"
 			'write executable
-			' Copies run on this worker and are done before np.dat is opened below (mended: they ran
-			' in the background, so the store opened here was still missing).
+			' Copies run on this worker and are done before np.dat is opened below.
 			ShellFileOps.Copy(NameHelper.CXO, p & "AldaRix.exe", True, False)
 			' Under Mono the program needs its config (dll map) and the stand-ins beside it.
 			ShellFileOps.Copy(New String() {NameHelper.CXO & ".config", NameHelper.ZDN(NameHelper.CXO) & "lib*.so", NameHelper.ZDN(NameHelper.CXO) & "AldaRix.ComStubs.dll"}, p, True, False)
@@ -48,10 +47,10 @@ Friend NotInheritable Class dialogPortabilityLocal
 				basePath = "Places\Containers\"
 				'assamble containers information
 				folderMap = u_lib.GetByPrefix(Of String)("fld_")
-				' GetByPrefix gives Nothing when no key matches (mended: NullReference).
+				' GetByPrefix gives Nothing when no key matches.
 				Do While folderMap IsNot Nothing AndAlso folderMap.PopValue(key, value)
-					' With its separator, as rule keys and the "*" below take it (mended: a stored
-					' "C:\a" missed its rules and copied "C:\a*").
+					' With its separator, as rule keys and the "*" below take it ("C:\a\" and
+					' "C:\a\*", not "C:\a*").
 					value = NameHelper.ZCb(FileHelper.EM(value))
 					' Folders failing these checks are not copied and keep their stored path.
 					If NameHelper.IST(value) = 6 Then

@@ -24,7 +24,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
     Private _closeText As String = Localizer.Translate("&Close")
 
     Friend Shared Sub CopyFolder(ByVal s As String, ByVal d As String)
-        ' The shell's copy does what xcopy did (mended: no xcopy here, so nothing was copied); d is
+        ' The shell's copy does what xcopy would, as there is no xcopy here; d is
         ' made first, as xcopy does for a target ending in "\".
         FileHelper.HP(d, 8192)
         ShellFileOps.Copy(s, d, True, False)
@@ -47,8 +47,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
             If Not FileHelper.HP(s, 8192) Then Throw New Exception
             _exePath = s & "AldaRix.exe"
 
-            ' Copies run on this worker and are done before np.dat is opened below (mended: they
-            ' ran in the background).
+            ' Copies run on this worker and are done before np.dat is opened below.
             ShellFileOps.Copy(NameHelper.CXO, _exePath, False, False)
             ' Under Mono the program needs its config (dll map) and the stand-ins beside it.
             ShellFileOps.Copy({NameHelper.CXO & ".config", NameHelper.ZDN(NameHelper.CXO) & "lib*.so", NameHelper.ZDN(NameHelper.CXO) & "AldaRix.ComStubs.dll"}, s, False, False)
@@ -58,7 +57,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
             If Not FileHelper.HP(sc, 8192) Then Throw New Exception
             If Not FileHelper.HP(sc & "Containers\", 8192) Then Throw New Exception
 
-            ' "*.dat" (mended: ".dat" copied no store, np.dat included).
+            ' "*.dat" copies every store, np.dat included.
             ShellFileOps.Copy({NameHelper.F5 & "Themes\", NameHelper.F5 & "*.dat", NameHelper.C1E}, sc, False, False)
 
             Dim ss As String = Nothing, d As String = Nothing
@@ -71,7 +70,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
                     Dim t As SortedArrayMap(Of String, String) = .GetByPrefix(Of String)("fld_")
                     Dim w As Boolean
 
-                    ' GetByPrefix gives Nothing when no key matches (mended: NullReference).
+                    ' GetByPrefix gives Nothing when no key matches.
                     While t IsNot Nothing AndAlso t.PopValue(ss, d)
                         ' Values under "Places\Containers\" are moved below the local root.
                         ' "Places\" is 7 characters, so "Places\Containers\abc\" becomes sc &
@@ -110,7 +109,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
                         ' Only rules whose key exactly matches an original fld_ path are
                         ' rewritten. w makes sure only changed rules are written back.
                         ' Looked up by the stored path, the form the fld_ keys of dc have
-                        ' (mended: the key read back is made absolute and never matched).
+                        ' (the key read back is made absolute and would not match).
                         If dc.TryGetValue(vg.Primary, d) Then
                             vg.PrimaryKey = d
                             vg.Primary = d
@@ -184,8 +183,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
             Catch
             End Try
 
-            ' Outside the Try (mended: a failure before sc was set threw here and left the dialog
-            ' waiting).
+            ' Outside the Try, so a failure before sc is set still finishes the dialog.
             Invoke(_finish)
         End Try
     End Sub

@@ -136,7 +136,7 @@ newSu:                  Next
                     End Try
                 End With
                 Startup.ActiveWindow.CN6()
-                ' Mended: Mono raises FormClosing (UserClosing) inside the DialogResult setter, so the
+                ' Mono raises FormClosing (UserClosing) inside the DialogResult setter, so the
                 ' flag is set first, or a finished set up would ask "Skip set up?".
                 _closeAllowed = True : DialogResult = DialogResult.Yes
             Else : _closeAllowed = True : DialogResult = DialogResult.No

@@ -85,7 +85,7 @@ Friend NotInheritable Class dialogRenameElement
 			With _owner
 				' The caller's rectangle is applied as soon as the handle exists, before the
 				' form is shown. Manual start position keeps it there.
-				' Mended: API.SetWindowPos moves nothing under Mono; the framework's Bounds does.
+				' API.SetWindowPos moves nothing under Mono; the framework's Bounds does.
 				Bounds = ._bounds
 			End With
 		End Sub

@@ -72,8 +72,8 @@ loadAddresses:
         Else
             savedIntervalIndex = 3
         End If
-        ' Mended: the retry delays were 6 and 12 minutes (3600000000 and 7200000000 ticks), not the
-        ' 6 and 12 hours the list offers.
+        ' The retry delays are the 6 and 12 hours the list offers (216000000000 and 432000000000
+        ' ticks).
         ticks = db.GetOrDefault("ucu", 216000000000UL)
         If ticks <= 216000000000UL Then
             savedRetryIndex = 0

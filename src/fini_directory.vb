@@ -212,8 +212,8 @@ _changed:
        Else
         rRW() : If (dlm()) Then Return False
        End If
-       ' Only the count text changed here, so rrz is needed only when dcs is 6. (Mended: returned
-       ' False, which ended the watching whenever the sort was not by count.)
+       ' Only the count text changed here, so rrz is needed only when dcs is 6. Either way True
+       ' keeps the watching going.
        If (.dcs <> 6) Then Return True
        .rrz()
        Return True
@@ -229,7 +229,7 @@ _changed:
     End If
 
     ' Count unchanged: only a size change needs work, and it affects only dcs 7.
-    ' (Mended: returned holding the write lock and the use, which froze the window.)
+    ' The write lock and the use are given back before returning.
     If (totalSize = J2) Then rRW() : Return Not dlm()
     J2 = totalSize
     If (ReloadThumbnail() AndAlso Not CFP) Then
@@ -526,8 +526,8 @@ _wait:
        Dim bufferPtr As IntPtr
        Dim overlappedPtr As IntPtr : overlappedPtr = overlappedPin.AddrOfPinnedObject()
        bufferPtr = bufferPin.AddrOfPinnedObject()
-       ' Mended: was dlm(), a second give-back of the use StartWatch and RestartWatch had already given
-       ' back; uM fell to -1, so ilm() failed from then on and the tile never opened its viewer or player.
+       ' StartWatch and RestartWatch have already given back the use, so it is only tested here, not
+       ' given back again; a second give-back would leave uM at -1 and ilm() failing from then on.
        If (uM < 0) Then Exit Try
        If (Not API.rd(dirHandle, bufferPtr, BufferSize, 1, NotifyFilter, IntPtr.Zero, overlappedPtr, IntPtr.Zero)) Then Exit Try
        ' ----------------------------------------------------------------------------------
@@ -695,7 +695,7 @@ _next:
   CFK = Me.CT.CB0
   ' The mosaic is composed at mDPI.Height96Alt; a scaled copy is rendered only when the tile side
   ' differs.
-  If (CFK <> mDPI.Height96Alt) Then RenderScaled() Else iM = 2 ' Mended: was 1, so the mosaic was never drawn.
+  If (CFK <> mDPI.Height96Alt) Then RenderScaled() Else iM = 2
  End Sub
  Private Function ClearThumbnail() As Boolean
   CFQ = False
@@ -831,8 +831,8 @@ _other:
   If (ilm()) Then
    Dim worker As ParameterizedWorker(Of API.CountedSlot(Of String, WorkerThreadBase)) = New ParameterizedWorker(Of API.CountedSlot(Of String, WorkerThreadBase))(AddressOf StartWatch)
    worker.Start(New API.CountedSlot(Of String, WorkerThreadBase)(path, worker), ThreadPriority.Lowest)
-   ' Mended: the use taken above was never given back, so a closed window's folder tiles were
-   ' never reset and kept watching.
+   ' The use taken above is given back, so a closed window's folder tiles are reset and stop
+   ' watching.
    dln()
 
    _fileCount = NativeFileEnumerator.MA(path, _files) : If (_fileCount > 0) Then AnalyzeContents() : Return True
@@ -999,7 +999,7 @@ _other:
   ' Exchanged out, so this reset shuts a given controller down at most once.
   player = Interlocked.Exchange(Of MediaUtil.PlaybackController)(_player, Nothing)
   If (player IsNot Nothing) Then player.Shutdown()
-  ' Mended: the badge and the mosaic were never released, the base reset was skipped.
+  ' The base reset releases the badge and the mosaic.
   MyBase.ResetState()
  End Sub
  ' -------------------------------------------------------

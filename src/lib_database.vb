@@ -236,8 +236,6 @@ Friend NotInheritable Class lib_database
         Finally
             ExitReadLock()
         End Try
-        ' Mended: this returned True without writing and False after writing, so Sys.vb's
-        ' "shown only once" message (ce("pwd", True, False)) never showed.
         If found AndAlso TypeOf stored Is t Then
             If Not DirectCast(stored, t).Equals(compareValue) Then
                 Return False
@@ -307,8 +305,8 @@ Friend NotInheritable Class lib_database
     ''' <summary>
     ''' Header layout as written. Counts 1 to 255 are one count byte followed by the type code.
     ''' Larger counts and 0 are a zero byte, a 16- or 32-bit width marker, the count, then the type
-    ''' code, so 300 items are written as 0, DDM_LENGTH16, UInt16 300 and the code. Mended: the code
-    ''' came before the count, unlike the reader, and an empty array's header read as a scalar's.
+    ''' code, so 300 items are written as 0, DDM_LENGTH16, UInt16 300 and the code, the order the
+    ''' reader takes.
     ''' </summary>
     Private Shared Sub WriteArrayHeader(writer As BinaryDataWriter, length As Integer, typeCode As Byte)
         If length <= 255 AndAlso length > 0 Then
@@ -475,7 +473,6 @@ Friend NotInheritable Class lib_database
                                         length = DirectCast(value, ShiftList(Of String)).Count
                                         WriteArrayHeader(writer, length, DDM_SHIFTLIST)
                                         For pos = 0 To length - 1
-                                            ' Mended: this wrote strings(pos), which is Nothing here, so the save failed.
                                             writer.wStr32(DirectCast(value, ShiftList(Of String))._items(pos))
                                         Next
                                     ElseIf TypeOf value Is Boolean() Then
@@ -504,8 +501,8 @@ Friend NotInheritable Class lib_database
                                             writer.WriteDouble(doubles(pos))
                                         Next
                                     ElseIf value.GetType() Is GetType(Integer()) Then
-                                        ' Mended: TypeOf also takes a UInteger() as an Integer() (and the like for
-                                        ' Long and Short), so unsigned arrays came back signed.
+                                        ' GetType, not TypeOf: TypeOf also takes a UInteger() as an Integer() (and
+                                        ' the like for Long and Short), and unsigned arrays would come back signed.
                                         Dim ints As Integer() = DirectCast(value, Integer())
                                         length = ints.Length
                                         WriteArrayHeader(writer, length, DDM_INT32)
@@ -527,8 +524,8 @@ Friend NotInheritable Class lib_database
                                             writer.WriteUInt32(uints(pos))
                                         Next
                                     ElseIf value.GetType() Is GetType(Short()) Then
-                                        ' Mended: Short, UShort, ULong and Rectangle arrays, which the reader
-                                        ' takes, had no writer and failed or left the save.
+                                        ' Short, UShort, ULong and Rectangle arrays are written too, as the reader
+                                        ' takes them.
                                         Dim shorts As Short() = DirectCast(value, Short())
                                         length = shorts.Length
                                         WriteArrayHeader(writer, length, DDM_INT16)
@@ -628,7 +625,7 @@ Friend NotInheritable Class lib_database
                         value = number
                     End If
                 Else
-                    ' Mended: this test sat in the branch for text with a comma, so it never matched.
+                    ' Text without a comma that is not a number may still be True or False.
                     upper = GraphicsResources.InvariantTextInfo.ToUpper(text)
                     If upper.Equals("TRUE") Then
                         value = True
@@ -717,8 +714,6 @@ Friend NotInheritable Class lib_database
                             If status <> 1 Then
                                 Exit Do
                             End If
-                            ' Mended: the test was inverted, so the value loop stopped at its first
-                            ' character and kept only line breaks.
                             If ch = ControlChars.Lf OrElse ch = ControlChars.Cr Then
                                 Exit Do
                             End If
@@ -908,8 +903,7 @@ Friend NotInheritable Class lib_database
                                             Select Case typeCode
                                                 Case DDM_BOOL
                                                     Dim bools(bound) As Boolean
-                                                    ' Mended: elements were read from the last index down, so arrays came back reversed
-                                                    ' and an empty one read before its start. The first failed read throws.
+                                                    ' Read from index 0 up; the first failed read throws.
                                                     For number = 0 To bound
                                                         If reader.rBool(bools(number)) <> 1 Then Throw New IO.InvalidDataException()
                                                     Next

@@ -214,7 +214,6 @@ Friend NotInheritable Class BinaryDataReader
    Dim s As Integer
    s = BitConverter.ToUInt16(d, 0)
    ' A zero length, which the writers emit for Nothing or empty strings, reads as an empty string.
-   ' Mended: it gave -1, so a record holding an empty string failed.
    If s >= 0 Then
     Return rStr(s, o)
    Else
@@ -228,7 +227,7 @@ Friend NotInheritable Class BinaryDataReader
   If fs.Read(d, 0, 4) = 4 Then
    Dim s As Integer
    s = BitConverter.ToInt32(d, 0)
-   ' Lengths below 0 give -1; 0 is an empty string (mended: it gave -1, as in rStr16).
+   ' Lengths below 0 give -1; 0 is an empty string, as in rStr16.
    If s >= 0 Then
     Return rStr(s, o)
    Else
@@ -469,7 +468,7 @@ Friend NotInheritable Class BinaryDataWriter
    Case 1
     WriteRegex(o.Pattern)
    Case 0
-    ' Mended: written in the order given, so a swapped range comes back with IsSwapped.
+    ' Written in the order given, so a swapped range comes back with IsSwapped.
     WriteInt32(If(o.IsSwapped, o.MaxValue, o.MinValue)) : WriteInt32(If(o.IsSwapped, o.MinValue, o.MaxValue))
    Case 2
     wByte(o.Checksum)

@@ -34,7 +34,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
             barTop = vpy
             ' Maps the position to pixels: position 30000 of duration 60000 on an 800 px client
             ' gives 400.
-            ' Mended: taken in Int64, as position * width overflows Int32 past about 18 minutes.
+            ' Taken in Int64, as position * width overflows Int32 past about 18 minutes.
             barX = CInt((CLng(position) * vpw) \ duration)
         End With
         ' { Set video }
@@ -67,7 +67,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         If q.b >= barTop Then
             mouseIsDown = True
             ' With x 400 of 800 and a duration of 60000, this gives 30000.
-            seekTo = CInt((CLng(duration) * q.a) \ clientWidth)   ' Mended: in Int64, as above
+            seekTo = CInt((CLng(duration) * q.a) \ clientWidth)   ' In Int64, as above
         End If
     End Sub   ' OnBarMouseDown
     ' [ Mouse drag ]
@@ -75,7 +75,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         Dim q As API.ClientPoint = Nothing
         q.v = lParam
         If q.b >= barTop Then
-            seekTo = CInt((CLng(duration) * q.a) \ clientWidth)   ' Mended: in Int64, as above
+            seekTo = CInt((CLng(duration) * q.a) \ clientWidth)   ' In Int64, as above
         End If
     End Sub   ' OnBarMouseMove
     Protected Overrides Sub WndProc(ByRef m As Message)
@@ -198,7 +198,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         End If
         position = mcp
         ' Update bar
-        mcp = CInt((CLng(mcp) * clientWidth) \ tmd)   ' Mended: in Int64, as in UpdateVideoBounds
+        mcp = CInt((CLng(mcp) * clientWidth) \ tmd)   ' In Int64, as in UpdateVideoBounds
         tmd = barX
         If tmd <> mcp Then
             barX = mcp
@@ -215,8 +215,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
         Dim f As Integer
         Dim bd As Integer
         ' The reply is written into the pinned 24-byte buffer. Characters are read every 2 bytes,
-        ' and parsing stops at the first byte below '0'. Mended: the length is in characters, so
-        ' 12 (it said 24, letting a long reply run past the buffer).
+        ' and parsing stops at the first byte below '0'. The length is in characters, so 12.
         If API.mciSendString("status npv position", bufferPtr, 12UI, IntPtr.Zero) = 0 Then
             Dim b As Byte() = buffer
             Do
@@ -399,7 +398,7 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
     End Sub   ' CreateHandle
     Protected Overrides Sub OnLoadCore(ByVal e As EventArgs)
         MyBase.OnLoadCore(e)
-        ' Mended: under Mono the load runs inside CreateHandle, before StatefulForm stores the
+        ' Under Mono the load runs inside CreateHandle, before StatefulForm stores the
         ' handle, so the timer and the notification would go to window 0.
         _handle = Handle
         ' If attaching or starting fails, the window closes.

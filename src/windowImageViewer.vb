@@ -23,8 +23,8 @@ Private Shared ExtensionKeys() As Int32 = {
 Protected Overrides Function Accepts(ByVal extension As String) As Boolean
 Dim h As Int32 = extension.Length
 ' Packs the low byte of the first three characters into one Int32, so the extension needs at least
-' three characters; a fourth is packed only when the length is exactly 4. (Mended: a shorter one,
-' as ".c", threw here and ended the folder's viewer; it is in no table and is refused.)
+' three characters; a fourth is packed only when the length is exactly 4. A shorter one, as ".c",
+' is in no table and is refused.
 If h < 3 Then Return False
 Dim m As Int32 = ((255 And AscW(extension.Chars(0))) << 16) Or ((255 And AscW(extension.Chars(1))) << 8) Or
                  (255 And AscW(extension.Chars(2)))
@@ -193,8 +193,7 @@ End Function
 Private Sub Navigate(Optional ByVal backward As Boolean = False)
 Dim picture As Image = Nothing
 Dim path As String
-' count is the last index (mended: it was the count, so the end and the jump to the end read one
-' entry past the list, which throws once the list fills its array).
+' count is the last index, so the end and the jump to the end stay inside the list.
 Dim count As Int32 = _files.Count - 1, items As String() = _files._items, index As Int32 = _index
 Do
 If backward Then

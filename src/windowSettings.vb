@@ -344,7 +344,7 @@ Placement:
         ' corner at the cursor where possible, and is then positioned directly.
         If SystemMonitor.OsVersionIndex = 1 Then
             Dim cursorPos As API.NativePoint
-            ' Mended: the default placement is for a failed GetCursorPos (the test was inverted).
+            ' The default placement is for a failed GetCursorPos.
             If Not API.GetCursorPos(cursorPos) Then
                 GoTo DefaultPlacement
             End If
@@ -358,7 +358,6 @@ Placement:
                     If iy >= scrTop Then
                         Exit Select
                     End If
-                    ' Mended: clamped to the top edge (was scrTop + hgt).
                     iy = scrTop
                 Case AnchorStyles.Top
                     ix = cursorPos.a - wd
@@ -378,7 +377,7 @@ Placement:
                         ix = cursorPos.a
                     End If
                     If iy < scrTop Then
-                        iy = scrTop ' Mended: was scrTop + hgt.
+                        iy = scrTop
                     End If
             End Select
             GoTo SetPosition
@@ -396,7 +395,7 @@ Placement:
         Dim rc As API.NativeRect
         ' Placement next to rc is used only when ZL returns True (it found the tray icon) and rc
         ' lies strictly inside the primary screen bounds. Otherwise the default corner placement is
-        ' used. Mended: the ZL test was inverted.
+        ' used.
         If Startup.ActiveWindow.ZL(rc) AndAlso rc.Left > scrLeft AndAlso rc.Right < scrRight AndAlso rc.Top > scrTop AndAlso rc.Bottom < scrBottom Then
             GoTo NearRect
         End If
@@ -453,7 +452,7 @@ NearRect:
             iy = workTop
         End If
 SetPosition:
-        ' Mended: under Mono SetWindowPos does not move a form; its own Location does.
+        ' Under Mono SetWindowPos does not move a form; its own Location does.
         Location = New Point(ix, iy)
         API.SetWindowPos(_handle, IntPtr.Zero, ix, iy, 0, 0, 9317UI)
     End Sub
@@ -533,8 +532,8 @@ SetPosition:
         Finally
             Monitor.Exit(_iconQueue)
         End Try
-        ' The folder browser for a first place opens only after the list is fully shown. Mended:
-        ' posted, since under Mono a dialog opened from within OnShown left the window taking no
+        ' The folder browser for a first place opens only after the list is fully shown. It is
+        ' posted, since under Mono a dialog opened from within OnShown leaves the window taking no
         ' clicks after it.
         If _openFolderOnStart Then
             BeginInvoke(New MethodInvoker(Sub() AddPlace(0)))
@@ -846,7 +845,7 @@ SetPosition:
                     ' Places are compared against the stored form in UY, not the displayed text.
                     If Not location.Equals(bx.UY) Then
                         bx.UY = location
-                        item.Info = location ' Mended: Info was left in the old form.
+                        item.Info = location
                         item.Subtitle = API.LTR(location)
                         AppConfig.Database.SetValue(Of String)("fld_" & bx.id, location)
                         wv = True
@@ -858,8 +857,7 @@ SetPosition:
                     Else
                         location = FileHelper.EM(item.Info)
                     End If
-                    ' Mended: the test compared Subtitle with False, so these places were skipped;
-                    ' and the absolute form is EM of the stored one.
+                    ' The absolute form is EM of the stored one.
                     If Not location.Equals(item.Info) Then
                         item.Info = location
                         item.Subtitle = API.LTR(location)
@@ -1043,7 +1041,7 @@ CheckFolder:
             ' The required tags are name, author and margins. The other tags are checked and
             ' copied only when present.
             Dim tags As SortedArrayMap(Of String, String) = HtmlText.ExtractTags(value)
-            ' Mended: font sizes are parsed in the invariant culture (a theme's "7.5"), not the user's.
+            ' Font sizes are parsed in the invariant culture (a theme's "7.5"), not the user's.
             Dim fontSize As Single
             Dim parsedSize As Integer
             Dim buffer As New CharBuffer(4096)

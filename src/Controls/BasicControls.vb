@@ -170,8 +170,8 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
     Dim r As Rectangle = e.ClipRectangle
     Dim g As Graphics = e.Graphics
 
-    ' The buffer is opaque, so plain blending gives the same pixels. (Mended: libgdiplus drew nothing
-    ' for DrawImage in SourceCopy here, so the strip stayed black and empty.)
+    ' The buffer is opaque, so plain blending gives the same pixels. (libgdiplus draws nothing for
+    ' DrawImage in SourceCopy here.)
 
     g.DrawImage(Me._buffer, r, r, GraphicsUnit.Pixel)
     g = Nothing

@@ -454,8 +454,7 @@ Namespace Controls
         ''' order and the first category holding that id wins.
         ''' </summary>
         Friend Sub RemoveSelected()
-            ' Mended: the selected row goes whatever row the pointer last hit; the old test on
-            ' hitId left the row after its data was deleted.
+            ' The selected row goes, whatever row the pointer last hit.
             If Not SelectedId = -1 Then
                 Try
                     Dim categoryName As String, found As Boolean
@@ -789,7 +788,7 @@ Namespace Controls
             With canvas
 
                 ' Text antialiasing and icon alpha need blending. The rest of the canvas drawing
-                ' runs in SourceCopy, which is restored at the end. Mended: set before the row
+                ' runs in SourceCopy, which is restored at the end. It is set before the row
                 ' background too (it is opaque, so the result is the same), since under Mono an
                 ' image drawn in SourceCopy clears the whole canvas outside it.
                 .CompositingMode = CompositingMode.SourceOver

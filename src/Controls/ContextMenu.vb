@@ -78,12 +78,12 @@ Friend NotInheritable Class ContextMenu
   ' &H8000 is TPM_LAYOUTRTL, which mirrors the menu for right-to-left languages.
   If Localizer.RTL Then flags = &H8000UI
   ' TrackPopupMenuEx returns only after the menu closes, so IsShowing stays True the whole time.
-  ' Mended: under Mono Menu.Handle is 0 and TrackPopupMenuEx shows nothing; the framework's own
+  ' Under Mono Menu.Handle is 0 and TrackPopupMenuEx shows nothing; the framework's own
   ' Show (which also returns after the menu closes) takes the point in the control's coordinates.
   If IntPtr.Zero = hMenu Then
-   ' Mended: Mono's menu takes its clicks only through the window of CT's form while that window is
+   ' Mono's menu takes its clicks only through the window of CT's form while that window is
    ' enabled, and Mono's modal loops (the main window's ShowDialog, any dialog) disable the windows
-   ' of all forms of all threads; on such a window the menu stayed open and took no clicks. Like
+   ' of all forms of all threads; on such a window the menu stays open and takes no clicks. Like
    ' TrackPopupMenuEx on a disabled owner, the menu shows on the window enabled again.
    Dim xp As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
    xp.GetMethod("EnableWindow", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, New Object() {CT.FindForm().Handle, True})

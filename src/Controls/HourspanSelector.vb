@@ -496,7 +496,7 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
   ''' Takes internal column hours without mirroring, so inverting behaves the same in both layouts.
   ''' </summary>
   Private Sub ApplyRange(ByVal startHour As Int32, ByVal endHour As Int32)
-    ' Mended: an inverted range that ended at 24 started at 24, past the last label.
+    ' Mod 24, so an inverted range that ends at 24 starts at 0, not past the last label.
     Me._start = startHour Mod 24
     Me._end = endHour
 
@@ -672,8 +672,7 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
 
       Me._borderPen.Alignment = PenAlignment.Center
 
-      ' The border is drawn last so it lies over the hour fills. Mended: width and height were
-      ' passed the other way round, which drew a square of the bar's height.
+      ' The border is drawn last so it lies over the hour fills.
       g.DrawRectangle(Me._borderPen, mDPI.HalfBasePx, mDPI.HalfBasePx, Me._frameSize, Me._barHeight)
     Finally
       g.Dispose()
