@@ -39,7 +39,7 @@ Partial Friend NotInheritable Class PlaceSorter
 	Private _folder As String
 	Private _watcher As FileChangeTracker
 	Private _scroll, _columns As Integer
-	Private _loadQueue As New Queue(Of Record), _queued As New HashSet(Of Record)
+	Private _loadQueue As New Queue(Of Record), _queued As New HashSet(Of Record), _sortWhenLoaded As Boolean
 	Private _loader As Thread
 	Private _menu As Controls.ContextMenu
 	Private _dragStart As Point, _dragMode As Integer, _dragBounds As Rectangle
@@ -234,6 +234,12 @@ Partial Friend NotInheritable Class PlaceSorter
 			If (entry.Attributes And (IO.FileAttributes.Hidden Or IO.FileAttributes.System)) = 0 Then AddRecord(entry.Name)
 		Next
 		SortOrder()
+		' A stored similarity order compares the tiles' pictures: LoadPictures starts it once they are loaded.
+		If dcs = 10 Then
+			SyncLock _loadQueue
+				_sortWhenLoaded = True : Monitor.Pulse(_loadQueue)
+			End SyncLock
+		End If
 	End Sub
 
 	''' <summary>The item class for a name: folders, images, audio and video have their own tiles.</summary>
@@ -260,6 +266,16 @@ Partial Friend NotInheritable Class PlaceSorter
 		_order.Add(item.key)
 		QueueLoad(item)
 		Return item
+	End Function
+
+	''' <summary>True when name is in the folder and neither hidden nor system, the entries LoadFolder shows.</summary>
+	Private Function Listed(ByVal name As String) As Boolean
+		Try
+			Return (IO.File.GetAttributes(_folder.TrimEnd("\"c, "/"c) & "\" & name) And (IO.FileAttributes.Hidden Or IO.FileAttributes.System)) = 0
+		Catch ex As Exception
+			If Not API.eR(ex) Then Throw
+			Return False
+		End Try
 	End Function
 
 	Private Sub RemoveRecord(ByVal name As String)
@@ -290,6 +306,13 @@ Partial Friend NotInheritable Class PlaceSorter
 			SyncLock _loadQueue
 				Do While _loadQueue.Count = 0
 					If _loader Is Nothing Then Return
+					If _sortWhenLoaded Then
+						_sortWhenLoaded = False
+						Try
+							BeginInvoke(New MethodInvoker(AddressOf SortBySimilarity))
+						Catch ex As InvalidOperationException
+						End Try
+					End If
 					Monitor.Wait(_loadQueue)
 				Loop
 				If _loader Is Nothing Then Return
@@ -437,6 +460,20 @@ Partial Friend NotInheritable Class PlaceSorter
 			Case 7 : comparer = If(_descending, CType(New ReverseSortByS(Me), IComparer(Of Integer)), New SortByS(Me))
 			Case 8 : comparer = If(_descending, CType(New ReverseSortByB(Me), IComparer(Of Integer)), New SortByB(Me))
 			Case 9 : comparer = If(_descending, CType(New ReverseSortByR(Me), IComparer(Of Integer)), New SortByR(Me))
+			Case 0
+				' Folder order: the order the folder gives its entries, as LoadFolder adds them.
+				Dim rank As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+				Try
+					For Each entry As IO.FileSystemInfo In New IO.DirectoryInfo(_folder).GetFileSystemInfos()
+						rank(entry.Name) = rank.Count
+					Next
+				Catch ex As Exception
+					If Not API.eR(ex) Then Throw
+					Return
+				End Try
+				Dim records() As Record = Items.KeyIndex
+				Dim at As Func(Of Integer, Integer) = Function(key) If(rank.ContainsKey(records(key).AK), rank(records(key).AK), Integer.MaxValue)
+				comparer = Collections.Generic.Comparer(Of Integer).Create(Function(a, b) at(a).CompareTo(at(b)))
 			Case Else : Return
 		End Select
 		Array.Sort(Of Integer)(_order._items, 0, _order.Count, comparer)
@@ -511,15 +548,15 @@ Partial Friend NotInheritable Class PlaceSorter
 		For index As Integer = 0 To oldNames.Length - 1
 			If Items.TryGetValue(oldNames(index), item) Then
 				Dim oldPath As String = item.E0
-				RemoveRecord(oldNames(index))
-				Dim added As Record = AddRecord(newNames(index))
-				ThumbnailCache.RenameCacheEntry(oldPath, added.E0)
-			ElseIf Not Items.TryGetValue(newNames(index), item) Then
+				' A rename onto a taken name replaces the file under it.
+				RemoveRecord(oldNames(index)) : RemoveRecord(newNames(index))
+				If Listed(newNames(index)) Then ThumbnailCache.RenameCacheEntry(oldPath, AddRecord(newNames(index)).E0)
+			ElseIf Not Items.TryGetValue(newNames(index), item) AndAlso Listed(newNames(index)) Then
 				AddRecord(newNames(index))
 			End If
 		Next
 		For Each name As String In created
-			If Not Items.TryGetValue(name, item) AndAlso (IO.File.Exists(_folder & "\" & name) OrElse IO.Directory.Exists(_folder & "\" & name)) Then AddRecord(name)
+			If Not Items.TryGetValue(name, item) AndAlso Listed(name) Then AddRecord(name)
 		Next
 		For Each name As String In changed
 			' Folder tiles follow their contents through their own watcher.

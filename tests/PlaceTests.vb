@@ -45,6 +45,30 @@ Public Class PlaceTests
         Return window.Items.Values.Take(window.Items.Count).FirstOrDefault(Function(r) r IsNot Nothing AndAlso r.CHJ = name)
     End Function
 
+    ' Opens the window of a place on folder with a stored sort key, as the main window does.
+    Private Shared Function OpenPlace(ByVal folder As String, ByVal sortKey As Integer) As PlaceRecord
+        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
+        AppConfig.Database.SetValue(Of Integer)("sort_" & record.id, sortKey)
+        SyncLock AppConfig.ImageInfoCache
+            AppConfig.ImageInfoCache.Add(record.id, record)
+        End SyncLock
+        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
+        PlaceSorter.Open(record)
+        Return record
+    End Function
+
+    Private Shared Sub ClosePlace(ByVal record As PlaceRecord)
+        Dim window As PlaceSorter = record.ZC
+        window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
+        WaitFor(Function() record.ZC Is Nothing, 5000)
+        SyncLock AppConfig.ImageInfoCache
+            AppConfig.ImageInfoCache.Remove(record.id)
+        End SyncLock
+    End Sub
+
+    ' A rename as mv -f does it: onto a taken name, replacing the file under it.
+    Private Declare Ansi Function rename Lib "libc" (ByVal oldPath As String, ByVal newPath As String) As Integer
+
     ' J5/J6: a place opens its window on its own thread, one tile a file or folder in the stored
     ' order (here by name, descending), the folder tile with its count and mosaic; a file made,
     ' renamed and deleted from outside is followed within seconds.
@@ -81,6 +105,56 @@ Public Class PlaceTests
             SyncLock AppConfig.ImageInfoCache
                 AppConfig.ImageInfoCache.Remove(record.id)
             End SyncLock
+        End Try
+    End Sub
+
+    ' J5/J6: a rename onto a taken name from the window's own rename (ShellFileOps.Rename) is refused,
+    ' as by Windows' shell, and both files stay; one from outside replaces the file under the name and
+    ' leaves one tile of it; a hidden file made while the place is open gets no tile, as at load.
+    <Fact>
+    Public Sub RenamesOntoTakenNamesAndHiddenFilesLeaveTheTilesOfALoad()
+        Init()
+        Dim folder As String = NewFolder()
+        For Each name As String In {"m1.txt", "m2.txt", "x1.txt", "x2.txt"}
+            File.WriteAllText(Path.Combine(folder, name), name)
+        Next
+        Dim record As PlaceRecord = OpenPlace(folder, 1), window As PlaceSorter = record.ZC
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Items.Count = 4), "tiles")
+            Thread.Sleep(500)   ' the folder watcher starts on a worker of its own
+            ShellFileOps.Rename(folder & "\m1.txt", folder & "\m2.txt", False, False)
+            Assert.Equal("m1.txt", File.ReadAllText(Path.Combine(folder, "m1.txt")))
+            Assert.Equal("m2.txt", File.ReadAllText(Path.Combine(folder, "m2.txt")))
+            Assert.Equal(0, rename(Path.Combine(folder, "x1.txt"), Path.Combine(folder, "x2.txt")))
+            File.WriteAllText(Path.Combine(folder, ".hidden_note.txt"), "h")
+            File.WriteAllText(Path.Combine(folder, "z.txt"), "z")
+            Assert.True(WaitFor(Function() String.Join("|", Shown(window)) = "m1.txt|m2.txt|x2.txt|z.txt"), String.Join("|", Shown(window)))
+        Finally
+            ClosePlace(record)
+        End Try
+    End Sub
+
+    ' J7: a place whose stored key is similarity (10) is sorted by similarity when it loads, in the
+    ' order that choosing it gives; choosing folder order (0) then gives the folder's order at once.
+    <Fact>
+    Public Sub StoredSimilarityAppliesAtLoadAndFolderOrderAtOnce()
+        Init()
+        Dim folder As String = NewFolder()
+        For Each name As String In {"apple_pie", "zebra_run", "apple_tart", "zebra_walk", "mango_cake", "mango_drink"}
+            File.WriteAllText(Path.Combine(folder, name & ".txt"), name.Replace("_", " "))
+        Next
+        Dim listed() As String = New DirectoryInfo(folder).GetFileSystemInfos().Select(Function(f) f.Name).ToArray()
+        Dim record As PlaceRecord = OpenPlace(folder, 10), window As PlaceSorter = record.ZC
+        Dim sortBy As MethodInfo = GetType(PlaceSorter).GetMethod("SetSort", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Items.Count = 6 AndAlso Not Shown(window).SequenceEqual(listed)), "sorted at load")
+            Dim atLoad() As String = Shown(window)
+            window.Invoke(New MethodInvoker(Sub() sortBy.Invoke(window, New Object() {10, False})))
+            Assert.Equal(atLoad, Shown(window))
+            window.Invoke(New MethodInvoker(Sub() sortBy.Invoke(window, New Object() {0, False})))
+            Assert.Equal(listed, Shown(window))
+        Finally
+            ClosePlace(record)
         End Try
     End Sub
 

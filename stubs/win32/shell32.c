@@ -301,7 +301,8 @@ EXPORT int SHFileOperationW(SHFILEOPSTRUCTW *op)
             /* a bare new name stays in the source's folder */
             char *full = NULL;
             if (!strchr(t, '/')) { char *d = dir_of(from.v[i]); full = join(d, t); free(d); t = full; }
-            int r = place(FO_MOVE, from.v[i], t, flags);
+            /* Windows refuses a rename onto a name that is taken (a change of case only is no such name) */
+            int r = exists(t) && !same_file(from.v[i], t) ? ERROR_ALREADY_EXISTS : place(FO_MOVE, from.v[i], t, flags);
             if (r && !err) err = r;
             free(full);
         }
