@@ -707,8 +707,9 @@ Partial Friend NotInheritable Class PlaceSorter
 				_left = Left : _top = Top : _width = Width : _height = Height
 				SaveLocation()
 			End If
-		ElseIf (e.Button And MouseButtons.Right) <> 0 Then
-			' Tests the bit: after a menu closed by a click outside, Mono reports the next right click as Left+Right.
+		ElseIf (e.Button And Not Control.MouseButtons And MouseButtons.Right) <> 0 Then
+			' The released button is the one no longer held: Mono adds to e.Button a button whose release a
+			' closing menu took (a right click then came as Left+Right, and with Right left over every left click did).
 			ShowMenu(e.Location)
 		End If
 	End Sub
