@@ -331,8 +331,9 @@ Partial Friend NotInheritable Class PlaceSorter
 	End Sub
 
 	' libgdiplus draws text through pango, which is not safe from several threads at once: the places,
-	' each on a thread of its own, paint one at a time.
-	Private Shared ReadOnly _paintLock As New Object()
+	' each on a thread of its own, paint one at a time, and the loader threads draw their text under
+	' the same lock.
+	Friend Shared ReadOnly _paintLock As New Object()
 
 	Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
 		SyncLock _paintLock

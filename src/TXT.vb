@@ -12,9 +12,12 @@ Friend Module TXT
                 With g : .PixelOffsetMode = PixelOffsetMode.Half : .SmoothingMode = SmoothingMode.AntiAlias : .CompositingQuality = CompositingQuality.HighQuality : .InterpolationMode = InterpolationMode.HighQualityBilinear : .TextRenderingHint = TextRenderingHint.AntiAlias
                     .Clear(GraphicsResources.WhiteColor) : .ScaleTransform(s, s, MatrixOrder.Prepend)
                     Dim brush As Brush = GraphicsResources.BlackBrush
-                    ' This only excludes other code that locks the same shared brush.
-                    SyncLock brush
-                        .DrawString(content, GraphicsResources.SmallFont, brush, LayoutMetrics.WorkArea, GraphicsResources.TopLeftClipFormat)
+                    ' This only excludes other code that locks the same shared brush; the text is drawn
+                    ' under the places' paint lock (pango is not safe from several threads at once).
+                    SyncLock PlaceSorter._paintLock
+                        SyncLock brush
+                            .DrawString(content, GraphicsResources.SmallFont, brush, LayoutMetrics.WorkArea, GraphicsResources.TopLeftClipFormat)
+                        End SyncLock
                     End SyncLock
                 End With
             End Using

@@ -330,8 +330,11 @@ Friend Module ThumbnailCache
                     gr.TranslateTransform(518.2477F, -224.6F)
                     hsl.Saturation = 220
                     hsl.Lightness = 230
+                    ' Under the places' paint lock: pango is not safe from several threads at once.
                     Using brush As New SolidBrush(hsl.ToColor())
-                        gr.DrawString(text, GraphicsResources.LargeFont, brush, LayoutMetrics.ScreenBoundsF, GraphicsResources.CenteredClipFormat)
+                        SyncLock PlaceSorter._paintLock
+                            gr.DrawString(text, GraphicsResources.LargeFont, brush, LayoutMetrics.ScreenBoundsF, GraphicsResources.CenteredClipFormat)
+                        End SyncLock
                     End Using
                 End If
             End Using

@@ -36,7 +36,20 @@ Namespace Controls
         Friend Event DeleteRequested()
         Friend Event ContextMenuRequested(x As Int32, y As Int32)
         Friend Event ItemSelected(category As String, id As Int32)
-        Friend WithEvents VerticalBar As New VScrollBar
+        Friend WithEvents VerticalBar As New ListScrollBar
+
+        ''' <summary>
+        ''' Under Mono the bar moves its thumb by ScrollWindow, which waits on the one X connection for
+        ''' the NoExpose (or GraphicsExpose) of its copy; the place windows' UI threads read that
+        ''' connection too and drop such an event, so the wait would never end. A drag and a Value set
+        ''' from code hold Mono's Xlib lock, under which those threads read, while the thumb moves.
+        ''' </summary>
+        Friend NotInheritable Class ListScrollBar : Inherits VScrollBar
+            Friend Shared ReadOnly XlibLock As Object = If(GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")?.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)?.GetValue(Nothing), New Object())
+            Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
+                SyncLock XlibLock : MyBase.OnMouseMove(e) : End SyncLock
+            End Sub
+        End Class
         Private kindImage4 As Image
         Private kindImage1 As Image
         Private kindImage3 As Image
@@ -266,7 +279,7 @@ Namespace Controls
                 ' gives 25.
                 current = (scrollOffset * 100) \ maxOffset
             End If
-            VerticalBar.Value = current
+            SyncLock ListScrollBar.XlibLock : VerticalBar.Value = current : End SyncLock
 
         End Sub
 
@@ -609,7 +622,7 @@ Namespace Controls
                 ' A hovered row that is gone, or none yet (hoverId starts at 0), is no hover.
                 If Not hoverShown Then hoverId = -1 : hoverItem = Nothing
             End SyncLock
-            If maxOffset > 0 Then VerticalBar.Value = (scrollOffset * 100) \ maxOffset Else VerticalBar.Value = 0
+            SyncLock ListScrollBar.XlibLock : VerticalBar.Value = If(maxOffset > 0, (scrollOffset * 100) \ maxOffset, 0) : End SyncLock
             paintState = 1
             MyBase.Invalidate()
         End Sub
