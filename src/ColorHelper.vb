@@ -52,7 +52,7 @@ Friend Module ColorHelper
      While i > 1
       i -= 1
       Select Case s.Chars(i)
-       Case "a"c To "z"c, "A"c To "Z"c, "0"c To "9"c
+       Case "a"c To "f"c, "A"c To "F"c, "0"c To "9"c
        Case Else
         Return False
       End Select

@@ -59,6 +59,9 @@ Friend Module NameHelper
     Private Function ProgramFolder(ByVal variable As String) As String
         Dim value As String = Environment.GetEnvironmentVariable(variable)
         If String.IsNullOrEmpty(value) Then value = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
+        ' A host that names no program folder (Mono on Linux) gives the user's local application
+        ' data folder, so a local install still lands in a full path.
+        If String.IsNullOrEmpty(value) Then value = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         If String.IsNullOrEmpty(value) Then Return String.Empty
         Return ZCb(value)
     End Function

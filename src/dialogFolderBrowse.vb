@@ -111,8 +111,16 @@ Friend NotInheritable Class dialogFolderBrowse
     ''' </summary>
     Friend Overloads Function ShowDialog(ByVal owner As IntPtr) As DialogResult
         PathBox.Text = If(SelectedPath, String.Empty)
+        ' A closed show leaves the form stopped (Close, and the handle Mono destroys after a modal
+        ' show); a folder browser shows again, as AddPlace asks after a duplicate, so it runs again.
+        _state = StateRunning
         Dim result As DialogResult = ShowDialog(Control.FromHandle(owner))
-        If result = DialogResult.OK Then SelectedPath = PathBox.Text.Trim()
+        ' The folder comes back as a Windows folder browser gives it: a full path without a trailing
+        ' separator (a root keeps its own), the form the place list holds.
+        If result = DialogResult.OK Then
+            SelectedPath = IO.Path.GetFullPath(PathBox.Text.Trim())
+            If SelectedPath.Length > IO.Path.GetPathRoot(SelectedPath).Length Then SelectedPath = SelectedPath.TrimEnd("\"c, "/"c)
+        End If
         Return result
     End Function
 

@@ -63,6 +63,62 @@ Public Class SettingsTests
         End Using
     End Sub
 
+    ' Add place as the menu starts it: the listed folder typed with a trailing "/" counts as listed,
+    ' "Select other location?" Yes shows the same browser again, and the other folder is added.
+    <Fact>
+    Public Sub DuplicateAsksAgainAndTheOtherFolderIsAdded()
+        Dim live As lib_database = OpenStore()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "place_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder) : Directory.CreateDirectory(folder & "b")
+        ' A store of its own: the main window opens a place window for every stored place.
+        AppConfig.Database = New lib_database(Path.Combine(folder, "np.dat"), True)
+        Dim typed As New Queue(Of String)({folder & "/", folder & "b"})
+        Dim main As New AppCore(), previous As AppCore = Startup.ActiveWindow
+        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                       If TypeOf f Is dialogFolderBrowse AndAlso f.Visible AndAlso typed.Count > 0 Then
+                                           DirectCast(GetType(dialogFolderBrowse).GetField("_PathBox", Flags).GetValue(f), TextBox).Text = typed.Dequeue()
+                                           DirectCast(GetType(dialogFolderBrowse).GetField("_OkButton", Flags).GetValue(f), Button).PerformClick()
+                                       ElseIf f.Text = Localizer.Translate("Location Already Displayed") Then
+                                           f.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick()
+                                       End If
+                                   Next
+                               End Sub
+        Startup.ActiveWindow = main
+        Try
+            Using window As New windowSettings()
+                Invoke(window, "AddPlaceItem", HashUtil.CompactHash(folder), folder, False, CByte(0), True)
+                timer.Start()
+                Invoke(window, "AddPlace", CByte(0))
+                Assert.Equal(0, typed.Count)
+                Assert.Equal(2, window.ItemList.Categories("Places").Count)
+                Assert.True(CBool(Invoke(window, "IsPlaceListed", folder & "b")))
+            End Using
+        Finally
+            ' The two place windows close as removed places do, before the store goes.
+            AppConfig.Database.Remove("fld_" & HashUtil.CompactHash(folder)) : AppConfig.Database.Remove("fld_" & HashUtil.CompactHash(folder & "b"))
+            main.CN6()
+            Dim until As Date = Date.Now.AddSeconds(10)
+            Do While Application.OpenForms.OfType(Of PlaceSorter)().Any() AndAlso Date.Now < until
+                Application.DoEvents() : Threading.Thread.Sleep(50)
+            Loop
+            timer.Dispose()
+            Startup.ActiveWindow = previous
+            main.ncz()
+            main.Dispose()
+            DirectCast(AppConfig.Database, IDisposable).Dispose()
+            AppConfig.Database = live
+        End Try
+    End Sub
+
+    ' Pack theme takes headerFontColor and counterFontColor only in hex digits (0-9, a-f, A-F).
+    <Fact>
+    Public Sub ThemeColourTakesOnlyHexDigits()
+        Assert.False(ColorHelper.IsHexColorString("#ZZ00GG"))
+        Assert.True(ColorHelper.IsHexColorString("#0aF9bC"))
+    End Sub
+
     ' Inverting the hour range selects its complement; a range ending at midnight (24) inverts to
     ' one that starts at 0.
     <Fact>

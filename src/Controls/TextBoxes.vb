@@ -378,7 +378,9 @@ Friend Module TextBoxes
                 Dim ri As ComboBoxInfo = Nothing
                 ' GetComboBoxInfo requires Size to be filled in before the call.
                 ri.Size = Marshal.SizeOf(ri)
-                GetComboBoxInfo(Me.Handle, ri)
+                ' Under Mono no edit control is found (False): an editable combo is its own edit
+                ' control, so its cue and balloon go to the combo itself, as a TextBox's do.
+                If Not GetComboBoxInfo(Me.Handle, ri) AndAlso DropDownStyle <> ComboBoxStyle.DropDownList Then ri.EditControlHandle = Me.Handle
 
                 If IntPtr.Zero = editHandle AndAlso IntPtr.Zero <> ri.EditControlHandle Then
                     Dim a As String = cueText
