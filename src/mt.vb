@@ -27,9 +27,9 @@ Friend MustInherit Class WorkerThreadBase
     ''' Checks whether the calling thread is this thread
     ''' </summary>
     Friend Function IsWorkerThreadCurrent() As Boolean
-        ' Returns False for every thread while Startup.CrashState is below 3. Only above that is
-        ' WorkerThread read, and it must already be assigned by Start.
-        If Startup.CrashState < 3 OrElse WorkerThread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then Return False
+        ' Returns False for every thread once Startup.CrashState is 3 or more (a crash is being
+        ' reported); before that WorkerThread is compared, and it must already be assigned by Start.
+        If Startup.CrashState >= 3 OrElse WorkerThread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then Return False
         Return True
     End Function
 #End Region

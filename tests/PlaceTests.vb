@@ -307,7 +307,7 @@ Public Class PlaceTests
             Thread.Sleep(500)   ' the watcher starts after the count
             Dim open As MethodInfo = GetType(PlaceSorter).GetMethod("OpenItem", BindingFlags.NonPublic Or BindingFlags.Instance)
             window.Invoke(New MethodInvoker(Sub() open.Invoke(window, New Object() {pics, False})))
-            Assert.True(WaitFor(Function() viewerField.GetValue(pics) IsNot Nothing), "viewer")
+            Assert.True(WaitFor(Function() viewerField.GetValue(pics) IsNot Nothing AndAlso DirectCast(viewerField.GetValue(pics), Form).IsHandleCreated), "viewer")
             viewer = DirectCast(viewerField.GetValue(pics), Form)
             Dim files As SortedFastList(Of String) = DirectCast(GetType(windowImageViewer).GetField("_files", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(viewer), SortedFastList(Of String))
             Assert.Equal(2, files.Count)

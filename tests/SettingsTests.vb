@@ -70,7 +70,7 @@ Public Class SettingsTests
         Dim live As lib_database = OpenStore()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "place_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder) : Directory.CreateDirectory(folder & "b")
-        ' A store of its own: the main window opens a place window for every stored place.
+        ' A store of its own, for the main window that the new place is shown through.
         AppConfig.Database = New lib_database(Path.Combine(folder, "np.dat"), True)
         Dim typed As New Queue(Of String)({folder & "/", folder & "b"})
         Dim main As New AppCore(), previous As AppCore = Startup.ActiveWindow
@@ -86,6 +86,9 @@ Public Class SettingsTests
                                    Next
                                End Sub
         Startup.ActiveWindow = main
+        ' Both places show at no location, so the main window opens no place window for them.
+        AppConfig.Database.SetValue(Of Byte)("place_" & HashUtil.CompactHash(folder), 0)
+        AppConfig.Database.SetValue(Of Byte)("place_" & HashUtil.CompactHash(folder & "b"), 0)
         Try
             Using window As New windowSettings()
                 Invoke(window, "AddPlaceItem", HashUtil.CompactHash(folder), folder, False, CByte(0), True)
@@ -96,13 +99,6 @@ Public Class SettingsTests
                 Assert.True(CBool(Invoke(window, "IsPlaceListed", folder & "b")))
             End Using
         Finally
-            ' The two place windows close as removed places do, before the store goes.
-            AppConfig.Database.Remove("fld_" & HashUtil.CompactHash(folder)) : AppConfig.Database.Remove("fld_" & HashUtil.CompactHash(folder & "b"))
-            main.CN6()
-            Dim until As Date = Date.Now.AddSeconds(10)
-            Do While Application.OpenForms.OfType(Of PlaceSorter)().Any() AndAlso Date.Now < until
-                Application.DoEvents() : Threading.Thread.Sleep(50)
-            Loop
             timer.Dispose()
             Startup.ActiveWindow = previous
             main.ncz()

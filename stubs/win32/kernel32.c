@@ -14,6 +14,7 @@
 #include <stdio.h>
 #include <sys/mman.h>
 #include <sys/file.h>
+#include <dlfcn.h>
 #include <sys/inotify.h>
 
 #define WAIT_OBJECT_0 0
@@ -245,6 +246,15 @@ static int is_signaled(obj *o)  /* g_lk held */
 }
 static void consume(obj *o) { if (o->type == H_EVENT && !o->manual) o->signaled = 0; }
 
+/* At exit Windows ends every thread where it waits. Mono instead aborts its background threads and
+ * waits for each to come back from native code, so a wait ends once Mono shuts down. */
+static int process_ending(void)
+{
+    static int (*down)(void);
+    if (!down) down = (int (*)(void))dlsym(RTLD_DEFAULT, "mono_runtime_is_shutting_down");
+    return down && down();
+}
+
 static DWORD wait_many(DWORD n, const HANDLE *hs, BOOL all, DWORD ms)
 {
     if (n == 0 || n > 64) { SET_ERR(ERROR_INVALID_PARAMETER); return WAIT_FAILED; }
@@ -273,7 +283,8 @@ static DWORD wait_many(DWORD n, const HANDLE *hs, BOOL all, DWORD ms)
         }
         uint64_t t = now_ms();
         if (ms != INFINITE && t >= end) break;
-        uint64_t until = ms == INFINITE ? t + 3600000 : end;
+        if (process_ending()) { r = WAIT_FAILED; break; }
+        uint64_t until = ms == INFINITE || end > t + 500 ? t + 500 : end;
         if (polling && until > t + 50) until = t + 50;
         struct timespec ts; ts_at(&ts, until);
         pthread_cond_timedwait(&g_cv, &g_lk, &ts);
