@@ -998,10 +998,10 @@ Module Startup
                     Try
                         hResult = Marshal.GetHRForException(z)
                         shutdownBlocked = ReleaseAll(windowHandle)
-                        ' Under Mono a form ignores WM_CLOSE while another one is modal: a window left open
-                        ' goes on reading X events on its thread and takes those the report's dialogs wait
-                        ' for (the save window never drew), so its thread is parked, as a second fault's is.
-                        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                        ' Under Mono a form ignores WM_CLOSE while another one is modal: a place window left
+                        ' open goes on reading X events on its thread and takes those the report's dialogs
+                        ' wait for (the save window never drew), so its thread is parked, as a second fault's is.
+                        For Each f As Form In Application.OpenForms.OfType(Of PlaceWindowBase)().ToArray()
                             If f.IsHandleCreated AndAlso f.InvokeRequired Then f.BeginInvoke(New MethodInvoker(Sub() Thread.Sleep(Timeout.Infinite)))
                         Next
                     Catch x As Exception
