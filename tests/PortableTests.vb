@@ -114,7 +114,8 @@ Public Class PortableTests
         Dim answer As EventHandler =
             Sub(s, e)
                 Dim dialog As dialogPortabilityPortable = Application.OpenForms.OfType(Of dialogPortabilityPortable)().FirstOrDefault()
-                If dialog Is Nothing OrElse Not dialog.IsHandleCreated Then Return
+                ' Under Mono, Idle is raised on every UI thread: only the dialog's own thread answers it.
+                If dialog Is Nothing OrElse Not dialog.IsHandleCreated OrElse dialog.InvokeRequired Then Return
                 If watch.ElapsedMilliseconds > 15000 Then
                     ' Hung: closed so that the test fails instead of waiting.
                     dialog._state3 = 5
