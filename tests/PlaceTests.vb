@@ -45,7 +45,8 @@ Public Class PlaceTests
         Return window.Items.Values.Take(window.Items.Count).FirstOrDefault(Function(r) r IsNot Nothing AndAlso r.CHJ = name)
     End Function
 
-    ' Opens the window of a place on folder with a stored sort key, as the main window does.
+    ' Opens the window of a place on folder with a stored sort key (0, folder order, is the default),
+    ' as the main window does.
     Private Shared Function OpenPlace(ByVal folder As String, ByVal sortKey As Integer) As PlaceRecord
         Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
         AppConfig.Database.SetValue(Of Integer)("sort_" & record.id, sortKey)
@@ -81,14 +82,7 @@ Public Class PlaceTests
         Directory.CreateDirectory(Path.Combine(folder, "Sub"))
         SaveImage(Path.Combine(folder, "Sub", "p1.png"), 200, 100)
         File.WriteAllText(Path.Combine(folder, "Sub", "n.txt"), "n")
-        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
-        AppConfig.Database.SetValue(Of Integer)("sort_" & record.id, -1)
-        SyncLock AppConfig.ImageInfoCache
-            AppConfig.ImageInfoCache.Add(record.id, record)
-        End SyncLock
-        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
-        PlaceSorter.Open(record)
-        Dim window As PlaceSorter = record.ZC
+        Dim record As PlaceRecord = OpenPlace(folder, -1), window As PlaceSorter = record.ZC
         Try
             Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Items.Count = 3), "tiles")
             Assert.Equal(New String() {"Sub", "b.png", "a.txt"}, Shown(window))
@@ -100,11 +94,7 @@ Public Class PlaceTests
             File.Delete(Path.Combine(folder, "b.png"))
             Assert.True(WaitFor(Function() String.Join("|", Shown(window)) = "z.txt|Sub|c.txt"), String.Join("|", Shown(window)))
         Finally
-            window.BeginInvoke(New System.Windows.Forms.MethodInvoker(AddressOf window.Close))
-            WaitFor(Function() record.ZC Is Nothing, 5000)
-            SyncLock AppConfig.ImageInfoCache
-                AppConfig.ImageInfoCache.Remove(record.id)
-            End SyncLock
+            ClosePlace(record)
         End Try
     End Sub
 
@@ -166,13 +156,7 @@ Public Class PlaceTests
         Dim folder As String = NewFolder(), outside As String = NewFolder()
         Dim dropped As String = Path.Combine(outside, "dropped.txt")
         File.WriteAllText(dropped, "d")
-        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
-        SyncLock AppConfig.ImageInfoCache
-            AppConfig.ImageInfoCache.Add(record.id, record)
-        End SyncLock
-        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
-        PlaceSorter.Open(record)
-        Dim window As PlaceSorter = record.ZC
+        Dim record As PlaceRecord = OpenPlace(folder, 0), window As PlaceSorter = record.ZC
         Try
             Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Bounds.Width > 0), "shown")
             Thread.Sleep(500)   ' the folder watcher starts on a worker of its own
@@ -186,11 +170,7 @@ Public Class PlaceTests
             Assert.True(WaitFor(Function() File.Exists(Path.Combine(folder, "dropped.txt")) AndAlso Tile(window, "dropped.txt") IsNot Nothing), "copied in")
             Assert.True(File.Exists(dropped))
         Finally
-            window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
-            WaitFor(Function() record.ZC Is Nothing, 5000)
-            SyncLock AppConfig.ImageInfoCache
-                AppConfig.ImageInfoCache.Remove(record.id)
-            End SyncLock
+            ClosePlace(record)
         End Try
     End Sub
 
@@ -291,13 +271,7 @@ Public Class PlaceTests
         SaveImage(Path.Combine(folder, "Pics", "b.png"), 60, 40)
         Dim locked As Boolean = AppConfig.IsLocked
         AppConfig.IsLocked = True
-        Dim record As New PlaceRecord(HashUtil.CompactHash(folder), folder)
-        SyncLock AppConfig.ImageInfoCache
-            AppConfig.ImageInfoCache.Add(record.id, record)
-        End SyncLock
-        PlaceRecord.sz = PlaceWindowBase._activeCount + 1
-        PlaceSorter.Open(record)
-        Dim window As PlaceSorter = record.ZC
+        Dim record As PlaceRecord = OpenPlace(folder, 0), window As PlaceSorter = record.ZC
         Dim viewerField As FieldInfo = GetType(fini_directory).GetField("_viewer", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim pics As Record = Nothing, viewer As Form = Nothing
         Try
@@ -315,11 +289,7 @@ Public Class PlaceTests
             AppConfig.IsLocked = locked
             If viewer IsNot Nothing Then viewer.BeginInvoke(New MethodInvoker(AddressOf viewer.Close))
             WaitFor(Function() pics Is Nothing OrElse viewerField.GetValue(pics) Is Nothing, 5000)
-            window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
-            WaitFor(Function() record.ZC Is Nothing, 5000)
-            SyncLock AppConfig.ImageInfoCache
-                AppConfig.ImageInfoCache.Remove(record.id)
-            End SyncLock
+            ClosePlace(record)
         End Try
     End Sub
 End Class
