@@ -222,14 +222,19 @@ Partial Friend NotInheritable Class PlaceSorter
 		If _record.ZC Is Me Then _record.ZC = Nothing
 	End Sub
 
-	Private Sub LoadFolder()
-		Dim entries() As IO.FileSystemInfo
+	''' <summary>The folder's entries in the order the folder gives them; Nothing when it can't be read.</summary>
+	Private Function FolderEntries() As IO.FileSystemInfo()
 		Try
-			entries = New IO.DirectoryInfo(_folder).GetFileSystemInfos()
+			Return New IO.DirectoryInfo(_folder).GetFileSystemInfos()
 		Catch ex As Exception
 			If Not API.eR(ex) Then Throw
-			Return
+			Return Nothing
 		End Try
+	End Function
+
+	Private Sub LoadFolder()
+		Dim entries() As IO.FileSystemInfo = FolderEntries()
+		If entries Is Nothing Then Return
 		For Each entry As IO.FileSystemInfo In entries
 			If (entry.Attributes And (IO.FileAttributes.Hidden Or IO.FileAttributes.System)) = 0 Then AddRecord(entry.Name)
 		Next
@@ -463,15 +468,12 @@ Partial Friend NotInheritable Class PlaceSorter
 			Case 9 : comparer = If(_descending, CType(New ReverseSortByR(Me), IComparer(Of Integer)), New SortByR(Me))
 			Case 0
 				' Folder order: the order the folder gives its entries, as LoadFolder adds them.
+				Dim entries() As IO.FileSystemInfo = FolderEntries()
+				If entries Is Nothing Then Return
 				Dim rank As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
-				Try
-					For Each entry As IO.FileSystemInfo In New IO.DirectoryInfo(_folder).GetFileSystemInfos()
-						rank(entry.Name) = rank.Count
-					Next
-				Catch ex As Exception
-					If Not API.eR(ex) Then Throw
-					Return
-				End Try
+				For Each entry As IO.FileSystemInfo In entries
+					rank(entry.Name) = rank.Count
+				Next
 				Dim records() As Record = Items.KeyIndex
 				Dim at As Func(Of Integer, Integer) = Function(key) If(rank.ContainsKey(records(key).AK), rank(records(key).AK), Integer.MaxValue)
 				comparer = Collections.Generic.Comparer(Of Integer).Create(Function(a, b) at(a).CompareTo(at(b)))
