@@ -133,6 +133,27 @@ Public Class SettingsTests
         End Using
     End Sub
 
+    ' A span dragged past either end of the bar by more than a day stays within the day and draws.
+    <Fact>
+    Public Sub FlickedSpanStaysWithinTheDay()
+        OpenStore()
+        Using selector As New Controls.HourspanSelector()
+            selector.Size = New Drawing.Size(241, 20)
+            Invoke(selector, "CreateBuffer")
+            selector.SetRange(9, 17)
+            For Each x As Integer In {-5000, 5000}
+                Dim inside As Integer = ((selector.StartHour + 1) Mod 24) * 10 + 5
+                Invoke(selector, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, inside, 5, 0))
+                Invoke(selector, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, inside, 5, 0))
+                Invoke(selector, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, x, 5, 0))
+                Invoke(selector, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, x, 5, 0))
+                Assert.InRange(selector.StartHour, 0, 23)
+                Assert.Equal(8, (selector.EndHour - selector.StartHour + 24) Mod 24)
+            Next
+            Assert.Equal(19, selector.StartHour)
+        End Using
+    End Sub
+
     ' A removed row goes with its data, whichever row the pointer last passed over.
     <Fact>
     Public Sub RemovedRowLeavesTheList()

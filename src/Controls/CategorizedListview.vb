@@ -272,7 +272,7 @@ Namespace Controls
                 scrollOffset = current
                 BlitView()
             End If
-            If current = target Then
+            If current = maxOffset Then
                 current = 100
             ElseIf Not current = 0 Then
                 ' Converts the pixel offset to the bar's percent: offset 150 of maxOffset 600

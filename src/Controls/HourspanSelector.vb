@@ -112,8 +112,9 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
       If Me._overSpan Then
         If Me._lastMouseHour <> Me._mouseHour Then
           ' This shifts the whole span. Moving from hour 4 to 6 gives -2, so start 3 and end 6
-          ' become 5 and 8.
-          Me._workHour = Me._lastMouseHour - Me._mouseHour
+          ' become 5 and 8. Whole days are dropped (Mod 24), so a flick past the bar's ends still
+          ' leaves each end within one day of 0..24.
+          Me._workHour = (Me._lastMouseHour - Me._mouseHour) Mod 24
           Me._lastMouseHour = Me._mouseHour
 
           Me._start -= Me._workHour
