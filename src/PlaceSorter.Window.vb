@@ -65,6 +65,9 @@ Partial Friend NotInheritable Class PlaceSorter
 		dcs = AppConfig.Database.GetOrDefault(Of Integer)("sort_" & _placeId, 0)
 		If dcs < 0 Then dcs = -dcs : _descending = True
 		SetGeometry()
+		' The place sizes itself in pixels; Mono's autoscaling at load would only measure text
+		' through pango on this window's thread, outside the paint lock.
+		AutoScale = False
 	End Sub
 
 	''' <summary>
@@ -196,6 +199,10 @@ Partial Friend NotInheritable Class PlaceSorter
 		LoadFolder()
 		_watcher = New FileChangeTracker(Me)
 		_watcher.Start(_folder)
+		' Showing focuses the window, and Mono makes its X input context then outside its Xlib lock
+		' while the other UI threads filter their events through the same input method (starts
+		' crashed in XCreateIC or hung there): the context is made here, under the lock.
+		SyncLock Global.AldaRix.Controls.CategorizedListview.ListScrollBar.XlibLock : Focus() : End SyncLock
 		' Under Mono the UI threads of the places share one X connection, and a first expose read by
 		' another thread waits for this window's next event: a repaint is asked for once it is up.
 		Dim repaint As New System.Windows.Forms.Timer() With {.Interval = 1000}

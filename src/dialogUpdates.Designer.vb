@@ -44,18 +44,18 @@ Partial Class dialogUpdates
         PrivacyAcceptCheck.Location = ScalePoint(30, 139) : PrivacyAcceptCheck.TabIndex = 4
         PrivacyAcceptCheck.Text = Localizer.Translate("I acknowledge that I read and accept the official website privacy policy.")
         PrivacyAcceptCheck.UseVisualStyleBackColor = True : VersionUrlLabel.Location = ScalePoint(28, 188)
-        VersionUrlLabel.Size = ScaleSize(150, 13) : VersionUrlLabel.TabIndex = 6 : VersionUrlLabel.Text = Localizer.Translate("Version checking address:")
-        DownloadUrlLabel.Location = ScalePoint(28, 217) : DownloadUrlLabel.Size = ScaleSize(150, 13) : DownloadUrlLabel.TabIndex = 8
+        VersionUrlLabel.Size = ScaleSize(150, 15) : VersionUrlLabel.TabIndex = 6 : VersionUrlLabel.Text = Localizer.Translate("Version checking address:")
+        DownloadUrlLabel.Location = ScalePoint(28, 217) : DownloadUrlLabel.Size = ScaleSize(150, 15) : DownloadUrlLabel.TabIndex = 8
         DownloadUrlLabel.Text = Localizer.Translate("Download address:") : NeverCheckOption.AutoSize = True : NeverCheckOption.Location = ScalePoint(12, 54)
         NeverCheckOption.TabIndex = 1 : NeverCheckOption.TabStop = True : NeverCheckOption.Text = Localizer.Translate("Never check for updates.")
         NeverCheckOption.UseVisualStyleBackColor = True : RetryLabel.Location = ScalePoint(11, 74)
-        RetryLabel.Size = ScaleSize(160, 13) : RetryLabel.TabIndex = 15 : RetryLabel.Text = Localizer.Translate("Retry applying on failure:")
+        RetryLabel.Size = ScaleSize(160, 15) : RetryLabel.TabIndex = 15 : RetryLabel.Text = Localizer.Translate("Retry applying on failure:")
         Dim buttonSize As Size : Dim itemFormat As String = Localizer.Translate("after ~h hours") : RetryCombo.DropDownStyle = ComboBoxStyle.DropDownList
         RetryCombo.Items.AddRange(New Object() {itemFormat.Replace("~h", "6"), itemFormat.Replace("~h", "12")}) : RetryCombo.Location = ScalePoint(177, 71)
         RetryCombo.Size = ScaleSize(121, 21) : RetryCombo.TabIndex = 16 : AutoApplyCheck.AutoSize = True
         AutoApplyCheck.Location = ScalePoint(13, 20) : AutoApplyCheck.TabIndex = 12 : AutoApplyCheck.Text = Localizer.Translate("Automatically apply updates.")
         AutoApplyCheck.UseVisualStyleBackColor = True : CheckIntervalLabel.Location = ScalePoint(11, 47)
-        CheckIntervalLabel.Size = ScaleSize(160, 13) : CheckIntervalLabel.TabIndex = 13 : CheckIntervalLabel.Text = Localizer.Translate("Check for updates:") : CheckIntervalCombo.DropDownStyle = ComboBoxStyle.DropDownList
+        CheckIntervalLabel.Size = ScaleSize(160, 15) : CheckIntervalLabel.TabIndex = 13 : CheckIntervalLabel.Text = Localizer.Translate("Check for updates:") : CheckIntervalCombo.DropDownStyle = ComboBoxStyle.DropDownList
         CheckIntervalCombo.ItemHeight = 13 : itemFormat = Localizer.Translate("every ~d days")
         CheckIntervalCombo.Items.AddRange(New Object() {Localizer.Translate("everyday"), itemFormat.Replace("~d", "3"), itemFormat.Replace("~d", "7"), itemFormat.Replace("~d", "31")})
         CheckIntervalCombo.Location = ScalePoint(177, 44) : CheckIntervalCombo.Size = ScaleSize(121, 21) : CheckIntervalCombo.TabIndex = 13
