@@ -852,6 +852,7 @@ Module Startup
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException, True)
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException, False)
         Application.EnableVisualStyles()
+        Application.AddMessageFilter(New Controls.TextBoxes.XlibLockedTarget(Nothing))
 
         Try
             GraphicsResources.InitializeCultureInfo()

@@ -127,7 +127,8 @@ Friend NotInheritable Class dialogFolderBrowse
     Protected Overrides Sub OnShown(e As EventArgs)
         MyBase.OnShown(e)
         PathBox.Focus()
-        PathBox.SelectAll()
+        ' A path longer than the box scrolls it (see TextBoxes.XlibLockedTarget).
+        SyncLock AldaRix.Controls.CategorizedListview.ListScrollBar.XlibLock : PathBox.SelectAll() : End SyncLock
     End Sub
 
     Private Sub PathBox_TextChanged(s As Object, e As EventArgs) Handles PathBox.TextChanged

@@ -41,13 +41,19 @@ Namespace Controls
         ''' <summary>
         ''' Under Mono the bar moves its thumb by ScrollWindow, which waits on the one X connection for
         ''' the NoExpose (or GraphicsExpose) of its copy; the place windows' UI threads read that
-        ''' connection too and drop such an event, so the wait would never end. A drag and a Value set
-        ''' from code hold Mono's Xlib lock, under which those threads read, while the thumb moves.
+        ''' connection too and drop such an event, so the wait would never end. A drag, a Value set
+        ''' from code and a press or hold on the track or arrows (each step raises Scroll first, then
+        ''' sets Value; here the step's Value is set under the lock) hold Mono's Xlib lock, under which
+        ''' those threads read, while the thumb moves.
         ''' </summary>
         Friend NotInheritable Class ListScrollBar : Inherits VScrollBar
             Friend Shared ReadOnly XlibLock As Object = If(GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")?.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)?.GetValue(Nothing), New Object())
             Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
                 SyncLock XlibLock : MyBase.OnMouseMove(e) : End SyncLock
+            End Sub
+            Protected Overrides Sub OnScroll(se As ScrollEventArgs)
+                MyBase.OnScroll(se)
+                SyncLock XlibLock : Value = se.NewValue : End SyncLock
             End Sub
         End Class
         Private kindImage4 As Image

@@ -312,6 +312,16 @@ Friend Module TextBoxes
             Me.Font = SystemMonitor.ScaledMessageFont
         End Sub
 
+        ''' <summary>A text set from code moves the caret, which may scroll the box (see XlibLockedTarget).</summary>
+        Public Overrides Property Text As String
+            Get
+                Return MyBase.Text
+            End Get
+            Set(ByVal value As String)
+                SyncLock CategorizedListview.ListScrollBar.XlibLock : MyBase.Text = value : End SyncLock
+            End Set
+        End Property
+
         Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
             Select Case m.Msg
                 Case EM_SHOWBALLOONTIP
@@ -412,6 +422,37 @@ Friend Module TextBoxes
             If IntPtr.Zero <> editHandle Then
                 ShowBalloonTip(editHandle, Title, Text, Icon)
             End If
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Under Mono a text box scrolls its text by ScrollWindow, which waits on the one X connection
+    ''' for the NoExpose of its copy; the place windows' UI threads read that connection too and drop
+    ''' such an event, so the wait would never end. As the message filter (added once in Main, it
+    ''' sees every thread's messages) this gives each text box, the framework's own dialogs' too, at
+    ''' its first message a window target that handles the box's messages under Mono's Xlib lock.
+    ''' Where the program's code moves a shown box's caret (TextBox.Text, a selection), it holds the
+    ''' lock itself.
+    ''' </summary>
+    Friend NotInheritable Class XlibLockedTarget : Implements IMessageFilter, IWindowTarget
+        Private ReadOnly inner As IWindowTarget
+
+        Friend Sub New(ByVal target As IWindowTarget)
+            inner = target
+        End Sub
+
+        Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+            Dim box As TextBoxBase = TryCast(Control.FromHandle(m.HWnd), TextBoxBase)
+            If box IsNot Nothing AndAlso Not TypeOf box.WindowTarget Is XlibLockedTarget Then box.WindowTarget = New XlibLockedTarget(box.WindowTarget)
+            Return False
+        End Function
+
+        Public Sub OnHandleChange(ByVal newHandle As IntPtr) Implements IWindowTarget.OnHandleChange
+            inner.OnHandleChange(newHandle)
+        End Sub
+
+        Public Sub OnMessage(ByRef m As Message) Implements IWindowTarget.OnMessage
+            SyncLock CategorizedListview.ListScrollBar.XlibLock : inner.OnMessage(m) : End SyncLock
         End Sub
     End Class
 End Module
