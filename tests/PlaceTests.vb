@@ -61,7 +61,9 @@ Public Class PlaceTests
     Private Shared Sub ClosePlace(ByVal record As PlaceRecord)
         Dim window As PlaceSorter = record.ZC
         window.BeginInvoke(New MethodInvoker(AddressOf window.Close))
-        WaitFor(Function() record.ZC Is Nothing, 5000)
+        ' A window not yet gone keeps its place: one still loading (a slow test) lays itself out
+        ' among the places before it closes, and finds none but itself.
+        If Not WaitFor(Function() record.ZC Is Nothing, 5000) Then Return
         SyncLock AppConfig.ImageInfoCache
             AppConfig.ImageInfoCache.Remove(record.id)
         End SyncLock

@@ -26,5 +26,15 @@ Friend Module ProgramStart
         If AppConfig.DH8 Is Nothing Then AppConfig.DH8 = New lib_shortcut()
         If AppConfig.SH Is Nothing Then AppConfig.SH = New lib_shell_queries()
         If AppConfig.ImageInfoCache Is Nothing Then AppConfig.ImageInfoCache = New SortedArrayMap(Of String, PlaceRecord)(GraphicsResources.OrdinalStringSorter)
+        ' A fatal error ends the program once its report's dialog is answered, and nobody answers it in a
+        ' test run: the run ends with it, failed, and prints what the report holds.
+        Dim watcher As New Threading.Thread(Sub()
+                                                 Do Until Startup.CrashState = Startup.StatusFatal : Threading.Thread.Sleep(100) : Loop
+                                                 Threading.Thread.Sleep(2000)
+                                                 Dim report As FastList(Of Exception) = DirectCast(GetType(Startup).GetField("_exceptions", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), FastList(Of Exception))
+                                                 Console.Error.WriteLine("Fatal error, the run ends:" & vbLf & String.Join(vbLf, report._items.Take(report.Count)))
+                                                 Environment.Exit(1)
+                                             End Sub) With {.IsBackground = True}
+        watcher.Start()
     End Sub
 End Module
