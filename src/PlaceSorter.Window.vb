@@ -76,7 +76,17 @@ Partial Friend NotInheritable Class PlaceSorter
 	Friend Shared Sub Open(ByVal record As PlaceRecord)
 		Dim window As New PlaceSorter(record)
 		record.ZC = window
-		Dim t As New Thread(Sub() Application.Run(window))
+		' Under Mono a UI thread that reads the expose of another thread's window adds it to that window's
+		' invalid areas while their owner may be clearing them to paint ("Collection was modified" out of
+		' this loop): that expose is lost, and the place's loop goes on.
+		Dim t As New Thread(Sub()
+			Do
+				Try
+					Application.Run(window) : Exit Do
+				Catch ex As InvalidOperationException When ex.StackTrace.Contains("Hwnd.AddInvalidArea")
+				End Try
+			Loop
+		End Sub)
 		t.IsBackground = True
 		t.SetApartmentState(ApartmentState.STA)
 		t.Start()

@@ -30,8 +30,9 @@ Friend Module ProgramStart
         ' test run: the run ends with it, failed, and prints what the report holds.
         Dim watcher As New Threading.Thread(Sub()
                                                  Do Until Startup.CrashState = Startup.StatusFatal : Threading.Thread.Sleep(100) : Loop
-                                                 Threading.Thread.Sleep(2000)
                                                  Dim report As FastList(Of Exception) = DirectCast(GetType(Startup).GetField("_exceptions", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), FastList(Of Exception))
+                                                 Dim waited As Integer = 0
+                                                 Do While report.Count = 0 AndAlso waited < 2000 : Threading.Thread.Sleep(50) : waited += 50 : Loop
                                                  Console.Error.WriteLine("Fatal error, the run ends:" & vbLf & String.Join(vbLf, report._items.Take(report.Count)))
                                                  Environment.Exit(1)
                                              End Sub) With {.IsBackground = True}
