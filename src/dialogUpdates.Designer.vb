@@ -56,7 +56,7 @@ Partial Class dialogUpdates
         AutoApplyCheck.Location = ScalePoint(13, 20) : AutoApplyCheck.TabIndex = 12 : AutoApplyCheck.Text = Localizer.Translate("Automatically apply updates.")
         AutoApplyCheck.UseVisualStyleBackColor = True : CheckIntervalLabel.Location = ScalePoint(11, 47)
         CheckIntervalLabel.Size = ScaleSize(160, 15) : CheckIntervalLabel.TabIndex = 13 : CheckIntervalLabel.Text = Localizer.Translate("Check for updates:") : CheckIntervalCombo.DropDownStyle = ComboBoxStyle.DropDownList
-        CheckIntervalCombo.ItemHeight = 13 : itemFormat = Localizer.Translate("every ~d days")
+        CheckIntervalCombo.ItemHeight = 15 : itemFormat = Localizer.Translate("every ~d days")
         CheckIntervalCombo.Items.AddRange(New Object() {Localizer.Translate("everyday"), itemFormat.Replace("~d", "3"), itemFormat.Replace("~d", "7"), itemFormat.Replace("~d", "31")})
         CheckIntervalCombo.Location = ScalePoint(177, 44) : CheckIntervalCombo.Size = ScaleSize(121, 21) : CheckIntervalCombo.TabIndex = 13
         TitleHeader.Dock = DockStyle.Top : TitleHeader.Size = ScaleSize(496, 45) : TitleHeader.TabIndex = 0
