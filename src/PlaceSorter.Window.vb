@@ -77,13 +77,14 @@ Partial Friend NotInheritable Class PlaceSorter
 		Dim window As New PlaceSorter(record)
 		record.ZC = window
 		' Under Mono a UI thread that reads the expose of another thread's window adds it to that window's
-		' invalid areas while their owner may be clearing them to paint ("Collection was modified" out of
-		' this loop): that expose is lost, and the place's loop goes on.
+		' invalid areas while their owner may be clearing them to paint ("Collection was modified", or a
+		' NullReferenceException for an area cleared under it, out of this loop): that expose is lost,
+		' and the place's loop goes on.
 		Dim t As New Thread(Sub()
 			Do
 				Try
 					Application.Run(window) : Exit Do
-				Catch ex As InvalidOperationException When ex.StackTrace.Contains("Hwnd.AddInvalidArea")
+				Catch ex As Exception When ex.StackTrace.Contains("Hwnd.AddInvalidArea")
 				End Try
 			Loop
 		End Sub)
