@@ -111,11 +111,14 @@ Public Class PortableTests
         Dim store As New lib_database(Path.Combine(NewFolder("Store"), "np.dat"), True)
         Dim seen As Integer = -1
         Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Dim own As Threading.Thread = Threading.Thread.CurrentThread
         Dim answer As EventHandler =
             Sub(s, e)
+                ' Under Mono, Idle is raised on every UI thread (place windows left open change the open
+                ' forms meanwhile): only this thread, the dialog's, answers it.
+                If Threading.Thread.CurrentThread IsNot own Then Return
                 Dim dialog As dialogPortabilityPortable = Application.OpenForms.OfType(Of dialogPortabilityPortable)().FirstOrDefault()
-                ' Under Mono, Idle is raised on every UI thread: only the dialog's own thread answers it.
-                If dialog Is Nothing OrElse Not dialog.IsHandleCreated OrElse dialog.InvokeRequired Then Return
+                If dialog Is Nothing OrElse Not dialog.IsHandleCreated Then Return
                 If watch.ElapsedMilliseconds > 15000 Then
                     ' Hung: closed so that the test fails instead of waiting.
                     dialog._state3 = 5
