@@ -86,7 +86,9 @@ Public Class SettingsTests
                                    Next
                                End Sub
         Startup.ActiveWindow = main
-        ' Both places show at no location, so the main window opens no place window for them.
+        ' Both places show at no location, so at home (where the main window's start puts the program)
+        ' the main window opens no place window for them.
+        AppConfig.ActiveFlags = 2
         AppConfig.Database.SetValue(Of Byte)("place_" & HashUtil.CompactHash(folder), 0)
         AppConfig.Database.SetValue(Of Byte)("place_" & HashUtil.CompactHash(folder & "b"), 0)
         Try
