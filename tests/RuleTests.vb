@@ -72,7 +72,8 @@ Public Class RuleTests
             Assert.True(File.Exists(Path.Combine(sources(1), "a.txt")))
             Assert.True(File.Exists(Path.Combine(sources(2), "a.txt")))
             Dim target As String = Nothing
-            Assert.True(New lib_shortcut().TryGetTarget(link, target))
+            ' The link can be seen before all of it is written.
+            Assert.True(WaitFor(Function() New lib_shortcut().TryGetTarget(link, target)))
             Assert.Equal(Path.Combine(sources(2), "a.txt"), target.Replace("\"c, "/"c))
             ' The rule that does not hold leaves its file, also after the others' batches.
             Threading.Thread.Sleep(2000)
