@@ -213,7 +213,7 @@ Partial Friend NotInheritable Class PlaceSorter
 		' Showing focuses the window, and Mono makes its X input context then outside its Xlib lock
 		' while the other UI threads filter their events through the same input method (starts
 		' crashed in XCreateIC or hung there): the context is made here, under the lock.
-		SyncLock Global.AldaRix.Controls.CategorizedListview.ListScrollBar.XlibLock : Focus() : End SyncLock
+		SyncLock Global.AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : Focus() : End SyncLock
 		' Under Mono the UI threads of the places share one X connection, and a first expose read by
 		' another thread waits for this window's next event: a repaint is asked for once it is up.
 		Dim repaint As New System.Windows.Forms.Timer() With {.Interval = 1000}

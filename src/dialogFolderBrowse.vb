@@ -128,7 +128,7 @@ Friend NotInheritable Class dialogFolderBrowse
         MyBase.OnShown(e)
         PathBox.Focus()
         ' A path longer than the box scrolls it (see TextBoxes.XlibLockedTarget).
-        SyncLock AldaRix.Controls.CategorizedListview.ListScrollBar.XlibLock : PathBox.SelectAll() : End SyncLock
+        SyncLock AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : PathBox.SelectAll() : End SyncLock
     End Sub
 
     Private Sub PathBox_TextChanged(s As Object, e As EventArgs) Handles PathBox.TextChanged

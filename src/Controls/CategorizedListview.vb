@@ -47,13 +47,12 @@ Namespace Controls
         ''' those threads read, while the thumb moves.
         ''' </summary>
         Friend NotInheritable Class ListScrollBar : Inherits VScrollBar
-            Friend Shared ReadOnly XlibLock As Object = If(GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")?.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)?.GetValue(Nothing), New Object())
             Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
-                SyncLock XlibLock : MyBase.OnMouseMove(e) : End SyncLock
+                SyncLock TextBoxes.XlibLockedTarget.XlibLock : MyBase.OnMouseMove(e) : End SyncLock
             End Sub
             Protected Overrides Sub OnScroll(se As ScrollEventArgs)
                 MyBase.OnScroll(se)
-                SyncLock XlibLock : Value = se.NewValue : End SyncLock
+                SyncLock TextBoxes.XlibLockedTarget.XlibLock : Value = se.NewValue : End SyncLock
             End Sub
         End Class
         Private kindImage4 As Image
@@ -285,7 +284,7 @@ Namespace Controls
                 ' gives 25.
                 current = (scrollOffset * 100) \ maxOffset
             End If
-            SyncLock ListScrollBar.XlibLock : VerticalBar.Value = current : End SyncLock
+            SyncLock TextBoxes.XlibLockedTarget.XlibLock : VerticalBar.Value = current : End SyncLock
 
         End Sub
 
@@ -627,7 +626,7 @@ Namespace Controls
                 ' A hovered row that is gone, or none yet (hoverId starts at 0), is no hover.
                 If Not hoverShown Then hoverId = -1 : hoverItem = Nothing
             End SyncLock
-            SyncLock ListScrollBar.XlibLock : VerticalBar.Value = If(maxOffset > 0, (scrollOffset * 100) \ maxOffset, 0) : End SyncLock
+            SyncLock TextBoxes.XlibLockedTarget.XlibLock : VerticalBar.Value = If(maxOffset > 0, (scrollOffset * 100) \ maxOffset, 0) : End SyncLock
             paintState = 1
             MyBase.Invalidate()
         End Sub

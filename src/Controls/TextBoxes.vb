@@ -318,7 +318,7 @@ Friend Module TextBoxes
                 Return MyBase.Text
             End Get
             Set(ByVal value As String)
-                SyncLock CategorizedListview.ListScrollBar.XlibLock : MyBase.Text = value : End SyncLock
+                SyncLock XlibLockedTarget.XlibLock : MyBase.Text = value : End SyncLock
             End Set
         End Property
 
@@ -435,6 +435,8 @@ Friend Module TextBoxes
     ''' lock itself.
     ''' </summary>
     Friend NotInheritable Class XlibLockedTarget : Implements IMessageFilter, IWindowTarget
+        ''' <summary>Mono's own lock of its X connection, under which its UI threads read events.</summary>
+        Friend Shared ReadOnly XlibLock As Object = If(GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")?.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)?.GetValue(Nothing), New Object())
         Private ReadOnly inner As IWindowTarget
 
         Friend Sub New(ByVal target As IWindowTarget)
@@ -452,7 +454,7 @@ Friend Module TextBoxes
         End Sub
 
         Public Sub OnMessage(ByRef m As Message) Implements IWindowTarget.OnMessage
-            SyncLock CategorizedListview.ListScrollBar.XlibLock : inner.OnMessage(m) : End SyncLock
+            SyncLock XlibLock : inner.OnMessage(m) : End SyncLock
         End Sub
     End Class
 End Module
