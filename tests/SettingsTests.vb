@@ -173,6 +173,29 @@ Public Class SettingsTests
         End Using
     End Sub
 
+    ' The bar's full travel, as far as a user can move it, is the list's: its end shows the last
+    ' row, and the list at its end puts the bar there.
+    <Fact>
+    Public Sub ScrollBarTravelCoversTheWholeList()
+        OpenStore()
+        Using list As New Controls.CategorizedListview()
+            list.AddCategory("Places")
+            For id As Integer = 0 To 9
+                list.Categories("Places").Add(id, New Controls.CategorizedListview.ListItem(CStr(id)))
+            Next
+            list.Size = New Drawing.Size(200, 60)
+            list.D7()
+            Dim bar As Controls.CategorizedListview.ListScrollBar = list.VerticalBar
+            Dim userEnd As Integer = bar.Maximum - bar.LargeChange + 1
+            Invoke(bar, "OnScroll", New ScrollEventArgs(ScrollEventType.ThumbPosition, userEnd))
+            Dim field As FieldInfo = GetType(Controls.CategorizedListview).GetField("scrollOffset", Flags)
+            Assert.Equal(GetType(Controls.CategorizedListview).GetField("maxOffset", Flags).GetValue(list), field.GetValue(list))
+            bar.Value = 0
+            list.D7()
+            Assert.Equal(userEnd, bar.Value)
+        End Using
+    End Sub
+
     ' Fills the rule dialog that the window opens (source, destination, name pattern) and presses its
     ' OK button, as a user would, once it shows.
     Private Shared Function FillRuleDialog(ByVal source As String, ByVal destination As String, ByVal pattern As String) As Windows.Forms.Timer

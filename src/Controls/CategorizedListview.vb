@@ -112,8 +112,9 @@ Namespace Controls
                     .Dock = DockStyle.Right
                 End If
                 ' The bar works in percent, 0..100, not in pixels. VerticalBar_Scroll and
-                ' ScrollStep convert between the two through maxOffset.
-                .Maximum = 100
+                ' ScrollStep convert between the two through maxOffset. A user moves the bar only
+                ' up to Maximum - LargeChange + 1, so that is 100.
+                .Maximum = 100 + .LargeChange - 1
                 .Visible = False
             End With
             MyBase.Controls.Add(VerticalBar)
