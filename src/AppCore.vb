@@ -103,6 +103,9 @@ Friend NotInheritable Class AppCore : Inherits FormBase
         _clock = New Windows.Forms.Timer()
         _clock.Interval = 60000
         _clock.Start()
+        ' Showing focuses the window, and Mono makes its X input context then outside its Xlib lock,
+        ' as the place windows' threads make theirs: the context is made here, under the lock.
+        SyncLock Global.AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : Focus() : End SyncLock
     End Sub
 
     ''' <summary>
@@ -168,7 +171,9 @@ Friend NotInheritable Class AppCore : Inherits FormBase
         End Try
         ' The foreground window's title is followed only while a place asks for it.
         SystemMonitor.SetForegroundHook(titles)
-        ApplyConditions()
+        ' Under Mono a modal loop disables the forms of every thread that are shown when it starts,
+        ' and the main window's loop never ends: its places open once that loop runs.
+        If IsHandleCreated Then BeginInvoke(_applyConditions) Else ApplyConditions()
     End Sub
 
     ''' <summary>

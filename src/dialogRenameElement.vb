@@ -11,8 +11,10 @@ Friend NotInheritable Class dialogRenameElement
 	Private _restoreOwner As Boolean, _bounds As Rectangle
 
 	Private Sub RunDialog()
+		' The box has its own thread, whose windows are only its own. (Mono's ShowDialog disables and
+		' repaints the forms of every thread, and those paints drew the box's caret while it went.)
 		Using dialog As New RenameForm(Me)
-			dialog.ShowDialog(Nothing)
+			Application.Run(dialog)
 		End Using
 
 		' The pulse comes only after the form is disposed, so the waiting caller reads final

@@ -105,6 +105,9 @@ Friend NotInheritable Class dialogSorting : Inherits ThemedForm
         Controls.Add(_header)
 
         FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
+        ' Shown on a place's thread: Mono's autoscaling at load would measure text through pango
+        ' there, outside the paint lock; the dialog is laid out in pixels.
+        AutoScale = False
         Icon = Startup.Icon
         MaximizeBox = False
         _sizeMode = 0

@@ -189,10 +189,14 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
       If Me._hasText Then
         Dim textBrush As Brush = GraphicsResources.TextBrush
 
-        ' The text brush is shared, so drawing with it is serialized by locking the brush object.
-        SyncLock textBrush
-          ' The text is inset by Px10 on each side.
-          g.DrawString(MyBase.Text, Me._font, textBrush, New Rectangle(mDPI.Px10, 0, w - mDPI.Px20, h), Me._format)
+        ' The text brush is shared, so drawing with it is serialized by locking the brush object;
+        ' the text is drawn under the places' paint lock (pango is not safe from several threads
+        ' at once, and a place's thread sets the text of its sorting dialog).
+        SyncLock PlaceSorter._paintLock
+          SyncLock textBrush
+            ' The text is inset by Px10 on each side.
+            g.DrawString(MyBase.Text, Me._font, textBrush, New Rectangle(mDPI.Px10, 0, w - mDPI.Px20, h), Me._format)
+          End SyncLock
         End SyncLock
       End If
     End Using

@@ -39,6 +39,17 @@ Friend NotInheritable Class LinkLabel
   MyBase.WndProc(m)
  End Sub
 
+ ' The link's text is measured when the handle is made and drawn in OnPaint, through pango, which
+ ' is not safe from several threads at once: both under the places' paint lock, since a place's
+ ' thread shows its sorting dialog while the others paint.
+ Protected Overrides Sub CreateHandle()
+  SyncLock PlaceSorter._paintLock : MyBase.CreateHandle() : End SyncLock
+ End Sub
+
+ Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+  SyncLock PlaceSorter._paintLock : MyBase.OnPaint(e) : End SyncLock
+ End Sub
+
  ''' <summary>
  ''' Tilde pairs mark links and are removed: "Open ~help~ now" shows "Open help now" with one link
  ''' at 5, length 4. An unpaired or empty pair adds no link.
