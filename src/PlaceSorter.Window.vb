@@ -513,10 +513,16 @@ Partial Friend NotInheritable Class PlaceSorter
 			keys.Add(_order._items(index))
 		Next
 		Dim descending As Boolean = _descending
-		Using dialog As New dialogSorting()
+		' The dialog lays out and measures its text as it is made and given its texts, on this thread
+		' while the other places paint: under the paint lock (pango is not safe from several threads).
+		Dim dialog As dialogSorting
+		SyncLock _paintLock
+			dialog = New dialogSorting()
 			dialog._header.Text = Localizer.Translate("Sorting by similarity")
 			dialog._linkTarget = _folder
 			dialog.DetailsLink.Text = _folder
+		End SyncLock
+		Using dialog
 			Dim started As New EventSignal(False)
 			Dim worker As New Thread(Sub()
 										 SimilaritySorter.Sort(descending, dialog, Items, keys, started)
