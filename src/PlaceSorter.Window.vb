@@ -74,7 +74,10 @@ Partial Friend NotInheritable Class PlaceSorter
 	''' Makes the window of a place on a thread of its own and runs it until it closes.
 	''' </summary>
 	Friend Shared Sub Open(ByVal record As PlaceRecord)
-		Dim window As New PlaceSorter(record)
+		' Mono's Form constructor measures text (its autoscale size) through pango, here while the
+		' places already open paint: under the paint lock.
+		Dim window As PlaceSorter
+		SyncLock _paintLock : window = New PlaceSorter(record) : End SyncLock
 		record.ZC = window
 		' Under Mono a UI thread that reads the expose of another thread's window adds it to that window's
 		' invalid areas while their owner may be clearing them to paint ("Collection was modified", or a
@@ -532,7 +535,21 @@ Partial Friend NotInheritable Class PlaceSorter
 			worker.Start()
 			' The dialog copies the progress range once, when it shows; Sort stores it before this is set.
 			started.WaitOne()
-			dialog.ShowDialog(Me)
+			If Type.GetType("Mono.Runtime") Is Nothing Then
+				dialog.ShowDialog(Me)
+			Else
+				' Mono's ShowDialog disables, and enables again, the forms of every thread, reading the
+				' list of open forms outside its lock while the other places' threads add theirs. As on
+				' Windows, the dialog disables only its own thread's window, this place's, and runs on
+				' the place's loop.
+				Dim enable As Reflection.MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("EnableWindow", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+				enable.Invoke(Nothing, New Object() {Handle, False})
+				dialog.Show(Me)
+				Do While dialog.Visible
+					Application.DoEvents() : Thread.Sleep(15)
+				Loop
+				enable.Invoke(Nothing, New Object() {Handle, True})
+			End If
 			worker.Join()
 		End Using
 		If keys.Count = _order.Count Then
