@@ -544,7 +544,12 @@ Partial Friend NotInheritable Class PlaceSorter
 				' the place's loop.
 				Dim enable As Reflection.MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("EnableWindow", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
 				enable.Invoke(Nothing, New Object() {Handle, False})
-				dialog.Show(Me)
+				' Showing focuses the dialog, and Mono makes its X input context then outside its Xlib
+				' lock (see OnLoadCore): it is shown under that lock, taken after the paint lock as its
+				' link's handle takes them.
+				SyncLock _paintLock
+					SyncLock Global.AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : dialog.Show(Me) : End SyncLock
+				End SyncLock
 				Do While dialog.Visible
 					Application.DoEvents() : Thread.Sleep(15)
 				Loop
