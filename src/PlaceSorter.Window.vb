@@ -553,7 +553,8 @@ Partial Friend NotInheritable Class PlaceSorter
 				Do While dialog.Visible
 					Application.DoEvents() : Thread.Sleep(15)
 				Loop
-				enable.Invoke(Nothing, New Object() {Handle, True})
+				' A place closed meanwhile (Exit) has no window left to enable.
+				If IsHandleCreated Then enable.Invoke(Nothing, New Object() {Handle, True})
 			End If
 			worker.Join()
 		End Using

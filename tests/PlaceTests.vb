@@ -150,6 +150,32 @@ Public Class PlaceTests
         End Try
     End Sub
 
+    ' J5: while a place's similarity dialog shows (at start, as the other places open), only that
+    ' place takes no input; another place, a window of another thread, stays enabled.
+    <Fact>
+    Public Sub SimilarityDialogDisablesOnlyItsOwnPlace()
+        Init()
+        Dim other As PlaceRecord = OpenPlace(NewFolder(), 0), folder As String = NewFolder()
+        For index As Integer = 1 To 30
+            File.WriteAllText(Path.Combine(folder, index & ".txt"), "word " & index)
+        Next
+        Dim record As PlaceRecord = OpenPlace(folder, 10)
+        Dim isEnabled As MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("IsEnabled", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim enabled As Func(Of PlaceRecord, Boolean) = Function(place) CBool(isEnabled.Invoke(Nothing, New Object() {place.ZC.Handle}))
+        Try
+            Assert.True(WaitFor(Function() other.ZC.IsHandleCreated), "other place shown")
+            Assert.True(WaitFor(Function()
+                                    SyncLock Application.OpenForms
+                                        Return Application.OpenForms.OfType(Of dialogSorting)().Any()
+                                    End SyncLock
+                                End Function), "dialog shown")
+            Assert.False(enabled(record))
+            Assert.True(enabled(other))
+        Finally
+            ClosePlace(record) : ClosePlace(other)
+        End Try
+    End Sub
+
     ' J6: files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
     ' delivers a drop) are copied into the place's folder, and their tile appears.
     <Fact>
