@@ -419,7 +419,9 @@ Partial Friend NotInheritable Class PlaceSorter
 				gr.TranslateTransform(bounds.X, bounds.Y)
 				Dim modeSet As Boolean
 				If item.ShouldRefresh() Then QueueLoad(item)
-				item.aR()
+				' Lock order: a tile's gate, then the paint lock (a folder tile's watcher draws its text
+				' pages under both), so the gate is awaited with the paint lock given back.
+				Monitor.Exit(_paintLock) : item.aR() : Monitor.Enter(_paintLock)
 				Try
 					item.DrawImage(gr, selected, modeSet)
 				Finally

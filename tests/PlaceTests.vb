@@ -287,6 +287,38 @@ Public Class PlaceTests
             tile.Dispose() : empty.Dispose()
         End Try
     End Sub
+    ' J5: a folder tile's watcher draws the text page of a changed file under the tile's gate, while
+    ' the place paints the tile under the paint lock: a paint waiting for the gate gives the paint
+    ' lock back, so the page is drawn and neither waits for ever.
+    <Fact>
+    Public Sub PaintWaitingForAFolderTileLetsItsTextPageBeDrawn()
+        Init()
+        Dim folder As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "Sub"))
+        File.WriteAllText(Path.Combine(folder, "Sub", "n.txt"), "n")
+        Dim record As PlaceRecord = OpenPlace(folder, 0), window As PlaceSorter = record.ZC
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Items.Count = 1), "tile")
+            Dim folderTile As Record = Tile(window, "Sub")
+            Assert.True(WaitFor(Function() folderTile.J1 = 1UI AndAlso folderTile.iM >= 2), "count and mosaic")
+            Dim gate As Object = GetType(Record).GetField("_gate", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(folderTile)
+            Dim state As FieldInfo = gate.GetType().GetField("_state", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim page As Task(Of Drawing.Image) = Nothing
+            folderTile.aRW()
+            Try
+                window.BeginInvoke(New MethodInvoker(AddressOf window.Refresh))
+                ' A reader waiting at the gate: the place's paint.
+                Assert.True(WaitFor(Function() CInt(state.GetValue(gate)) > Integer.MinValue), "paint waiting")
+                page = Task.Run(Function() TXT.RenderTextPage("more", 100, 141))
+                Assert.True(page.Wait(5000), "text page drawn")
+            Finally
+                folderTile.rRW()
+            End Try
+            page.Result.Dispose()
+        Finally
+            ClosePlace(record)
+        End Try
+    End Sub
     ' J9/J10: a folder tile of images opens the image viewer on the folder's images through the
     ' window's own open (double-click, Enter), also once its watcher runs with "eds" (the change
     ' records), whose start gave back a use twice, so the tile never opened again.
