@@ -43,6 +43,8 @@ Partial Friend NotInheritable Class PlaceSorter
 	Private _loader As Thread
 	Private _menu As Controls.ContextMenu
 	Private _dragStart As Point, _dragMode As Integer, _dragBounds As Rectangle
+	''' <summary>Under Mono: the place is disabled under its similarity dialog (see WndProc).</summary>
+	Private _underDialog As Boolean
 	Private _font As Font
 	Private _background As Color = Color.FromArgb(96, 0, 0, 0)
 
@@ -531,7 +533,12 @@ Partial Friend NotInheritable Class PlaceSorter
 			Dim started As New EventSignal(False)
 			Dim worker As New Thread(Sub()
 										 SimilaritySorter.Sort(descending, dialog, Items, keys, started)
-										 dialog.MarkComplete()
+										 ' Exit may have shut the dialog down under the sort (its handlers gone): there is
+										 ' nothing left to close then, and the fault must not end the process before the store is saved.
+										 Try
+											 dialog.MarkComplete()
+										 Catch ex As Exception When dialog._state <= StateStopping
+										 End Try
 									 End Sub)
 			worker.IsBackground = True : worker.Priority = ThreadPriority.BelowNormal
 			worker.Start()
@@ -545,7 +552,7 @@ Partial Friend NotInheritable Class PlaceSorter
 				' Windows, the dialog disables only its own thread's window, this place's, and runs on
 				' the place's loop.
 				Dim enable As Reflection.MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("EnableWindow", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
-				enable.Invoke(Nothing, New Object() {Handle, False})
+				enable.Invoke(Nothing, New Object() {Handle, False}) : _underDialog = True
 				' Showing focuses the dialog, and Mono makes its X input context then outside its Xlib
 				' lock (see OnLoadCore): it is shown under that lock, taken after the paint lock as its
 				' link's handle takes them.
@@ -555,6 +562,7 @@ Partial Friend NotInheritable Class PlaceSorter
 				Do While dialog.Visible
 					Application.DoEvents() : Thread.Sleep(15)
 				Loop
+				_underDialog = False
 				' A place closed meanwhile (Exit) has no window left to enable.
 				If IsHandleCreated Then enable.Invoke(Nothing, New Object() {Handle, True})
 			End If
@@ -723,6 +731,15 @@ Partial Friend NotInheritable Class PlaceSorter
 
 #Region "Mouse, keys and drops"
 	Private Const DragNone As Integer = 0, DragMove As Integer = 1, DragSize As Integer = 2
+
+	''' <summary>
+	''' Mono hands a disabled window its mouse and key messages still, and the loop under the similarity
+	''' dialog dispatches them: the place drops them there, as Windows gives a disabled window none.
+	''' </summary>
+	Protected Overrides Sub WndProc(ByRef m As Message)
+		If _underDialog AndAlso (m.Msg >= &H100 AndAlso m.Msg <= &H109 OrElse m.Msg >= &H200 AndAlso m.Msg <= &H20E) Then Return
+		MyBase.WndProc(m)
+	End Sub
 
 	Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
 		MyBase.OnMouseDown(e)

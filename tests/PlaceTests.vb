@@ -176,6 +176,44 @@ Public Class PlaceTests
         End Try
     End Sub
 
+    ' J5: Mono still hands a disabled window its mouse messages; a click on a tile of the place under
+    ' its similarity dialog, delivered on the place's thread as its loop does, selects nothing, as
+    ' on Windows. Once the dialog has closed, the same click selects the tile.
+    <Fact>
+    Public Sub SimilarityDialogKeepsClicksFromItsOwnPlace()
+        Init()
+        Dim folder As String = NewFolder()
+        For index As Integer = 1 To 400
+            File.WriteAllText(Path.Combine(folder, index & ".txt"), "word " & index & " other " & (index Mod 7))
+        Next
+        Dim record As PlaceRecord = OpenPlace(folder, 10), window As PlaceSorter = record.ZC
+        Dim isEnabled As MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("IsEnabled", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim tileBounds As MethodInfo = GetType(PlaceSorter).GetMethod("TileBounds", BindingFlags.NonPublic Or BindingFlags.Instance)
+        ' A left click (WM_LBUTTONDOWN, WM_LBUTTONUP) on the first tile; True when the place was under its dialog.
+        Dim click As Func(Of Boolean) = Function()
+                                            Dim disabled As Boolean
+                                            window.Invoke(New MethodInvoker(Sub()
+                                                                                disabled = Not CBool(isEnabled.Invoke(Nothing, New Object() {window.Handle}))
+                                                                                Dim at As Drawing.Point = DirectCast(tileBounds.Invoke(window, New Object() {0}), Drawing.Rectangle).Location + New Drawing.Size(10, 10)
+                                                                                Dim lParam As New IntPtr(at.Y << 16 Or at.X)
+                                                                                wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H201, New IntPtr(1), lParam)})
+                                                                                wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H202, IntPtr.Zero, lParam)})
+                                                                            End Sub))
+                                            Return disabled
+                                        End Function
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso Not CBool(isEnabled.Invoke(Nothing, New Object() {window.Handle}))), "dialog shown")
+            Assert.True(click(), "under its dialog")
+            Assert.Equal(-1, window.Z2fc)
+            Assert.True(WaitFor(Function() CBool(isEnabled.Invoke(Nothing, New Object() {window.Handle})), 60000), "dialog closed")
+            Assert.False(click())
+            Assert.NotEqual(-1, window.Z2fc)
+        Finally
+            ClosePlace(record)
+        End Try
+    End Sub
+
     ' J6: files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
     ' delivers a drop) are copied into the place's folder, and their tile appears.
     <Fact>
