@@ -422,8 +422,12 @@ Partial Friend NotInheritable Class PlaceSorter
 				Dim modeSet As Boolean
 				If item.ShouldRefresh() Then QueueLoad(item)
 				' Lock order: a tile's gate, then the paint lock (a folder tile's watcher draws its text
-				' pages under both), so the gate is awaited with the paint lock given back.
-				Monitor.Exit(_paintLock) : item.aR() : Monitor.Enter(_paintLock)
+				' pages under both), so the gate is awaited with the paint lock given back, as often as
+				' this thread holds it (the paint, and the loop under the similarity dialog).
+				Dim held As Integer = 0
+				Do While Monitor.IsEntered(_paintLock) : Monitor.Exit(_paintLock) : held += 1 : Loop
+				item.aR()
+				For hold As Integer = 1 To held : Monitor.Enter(_paintLock) : Next
 				Try
 					item.DrawImage(gr, selected, modeSet)
 				Finally
@@ -559,8 +563,9 @@ Partial Friend NotInheritable Class PlaceSorter
 				SyncLock _paintLock
 					SyncLock Global.AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : dialog.Show(Me) : End SyncLock
 				End SyncLock
+				' The dialog's paints hide and show Mono's caret (see WndProc): its messages run under the paint lock.
 				Do While dialog.Visible
-					Application.DoEvents() : Thread.Sleep(15)
+					SyncLock _paintLock : Application.DoEvents() : End SyncLock : Thread.Sleep(15)
 				Loop
 				_underDialog = False
 				' A place closed meanwhile (Exit) has no window left to enable.
@@ -735,10 +740,14 @@ Partial Friend NotInheritable Class PlaceSorter
 	''' <summary>
 	''' Mono hands a disabled window its mouse and key messages still, and the loop under the similarity
 	''' dialog dispatches them: the place drops them there, as Windows gives a disabled window none.
+	''' Mono hides and shows its one caret around every paint, on whatever thread, while a text box on
+	''' another thread may destroy it: the whole paint (WM_PAINT) is under the paint lock, under which
+	''' the text boxes' messages run (see TextBoxes.XlibLockedTarget).
 	''' </summary>
 	Protected Overrides Sub WndProc(ByRef m As Message)
 		If _underDialog AndAlso (m.Msg >= &H100 AndAlso m.Msg <= &H109 OrElse m.Msg >= &H200 AndAlso m.Msg <= &H20E) Then Return
-		MyBase.WndProc(m)
+		If m.Msg <> &HF Then MyBase.WndProc(m) : Return
+		SyncLock _paintLock : MyBase.WndProc(m) : End SyncLock
 	End Sub
 
 	Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)

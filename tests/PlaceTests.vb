@@ -214,6 +214,39 @@ Public Class PlaceTests
         End Try
     End Sub
 
+    ' J6: the rename box closed with Esc gives the place the keyboard again, so its keys act with no
+    ' click (the box's caller asks for the place's foreground, as F2 on a tile does).
+    <Fact>
+    Public Sub RenameBoxClosedWithEscGivesThePlaceItsKeysAgain()
+        Init()
+        Dim folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
+        Dim record As PlaceRecord = OpenPlace(folder, 0)
+        Dim window As PlaceSorter = record.ZC
+        Dim box As Func(Of Form) = Function()
+                                       SyncLock Application.OpenForms
+                                           Return Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "RenameForm")
+                                       End SyncLock
+                                   End Function
+        Try
+            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Items.Count = 1), "tile")
+            ' The box blocks its caller until it closes.
+            Dim caller As New Thread(Sub()
+                                         Dim dialog As New dialogRenameElement() With {.ResultName = "a.txt"}
+                                         dialog.ShowDialog(window.Handle, New Drawing.Rectangle(100, 100, 120, 20))
+                                     End Sub)
+            caller.Start()
+            Assert.True(WaitFor(Function() box() IsNot Nothing AndAlso box().ContainsFocus), "box has the keys")
+            Assert.False(window.Focused)
+            ' Esc reaches the box's text box as a posted key (WM_KEYDOWN, VK_ESCAPE).
+            API.PostMessage(box().Controls(0).Handle, &H100UI, New IntPtr(Keys.Escape), IntPtr.Zero)
+            Assert.True(caller.Join(10000), "box closed")
+            Assert.True(WaitFor(Function() window.Focused), "place has the keys")
+        Finally
+            ClosePlace(record)
+        End Try
+    End Sub
+
     ' J6: files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
     ' delivers a drop) are copied into the place's folder, and their tile appears.
     <Fact>

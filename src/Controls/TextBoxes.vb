@@ -454,7 +454,10 @@ Friend Module TextBoxes
         End Sub
 
         Public Sub OnMessage(ByRef m As Message) Implements IWindowTarget.OnMessage
-            SyncLock XlibLock : inner.OnMessage(m) : End SyncLock
+            ' A box's messages make, move and destroy Mono's one caret, which every thread's paint hides
+            ' and shows again: they also run under the places' paint lock, taken first (paint lock, then
+            ' Xlib lock, as everywhere).
+            SyncLock PlaceSorter._paintLock : SyncLock XlibLock : inner.OnMessage(m) : End SyncLock : End SyncLock
         End Sub
     End Class
 End Module

@@ -3,8 +3,9 @@
  * SetTimer posts WM_TIMER from a thread until KillTimer or the window's end; one monitor of the X screen's size
  * (EnumDisplayDevices, EnumDisplaySettings, MonitorFromPoint, GetMonitorInfo, GetSystemMetrics,
  * SystemParametersInfo work area); window rectangles, pointer position and modifier keys from
- * X; the foreground window (the X focus), window titles and processes, and win-event hooks called
- * when the focus or its title changes. Everything else answers plainly and changes nothing. */
+ * X; the foreground window (the X focus; a shown one raised and activated), window titles and processes,
+ * and win-event hooks called when the focus or its title changes. Everything else answers plainly and
+ * changes nothing. */
 #include "common.h"
 #include "x11post.h"
 #include <time.h>
@@ -393,6 +394,17 @@ EXPORT uintptr_t GetForegroundWindow(void)
     return top_level(d, f);
 }
 
+/* A shown window comes to the front and is activated on its own thread (WM_ACTIVATE, WA_ACTIVE), where
+ * the framework gives it the keyboard focus, as on Windows. A window not shown cannot take the foreground. */
+EXPORT BOOL SetForegroundWindow(uintptr_t h)
+{
+    Display *d = post_dpy();
+    XWindowAttributes a;
+    if (!d || !h || !XGetWindowAttributes(d, (Window)h, &a) || a.map_state != IsViewable) return FALSE;
+    XRaiseWindow(d, top_level(d, (Window)h));
+    return post_msg(h, 6 /* WM_ACTIVATE */, 1, 0);
+}
+
 EXPORT DWORD GetWindowThreadProcessId(uintptr_t h, DWORD *pid)
 {
     Display *dpy = post_dpy();
@@ -523,7 +535,6 @@ EXPORT BOOL UnhookWinEvent(void *p)
 /* ---------------------------------------------------------------- plain answers */
 EXPORT BOOL SetWindowPos(uintptr_t h, uintptr_t a, int x, int y, int cx, int cy, uint32_t f) { (void)h; (void)a; (void)x; (void)y; (void)cx; (void)cy; (void)f; return TRUE; }
 EXPORT BOOL ShowWindowAsync(uintptr_t h, int c) { (void)h; (void)c; return TRUE; }
-EXPORT BOOL SetForegroundWindow(uintptr_t h) { (void)h; return TRUE; }
 EXPORT BOOL ValidateRect(uintptr_t h, void *r) { (void)h; (void)r; return TRUE; }
 EXPORT BOOL UpdateLayeredWindow(uintptr_t h, void *a, void *b, void *c, void *d, void *e, uint32_t k, void *f, uint32_t g) { (void)h; (void)a; (void)b; (void)c; (void)d; (void)e; (void)k; (void)f; (void)g; return TRUE; }
 EXPORT int32_t SetWindowLongW(uintptr_t h, int i, int32_t v) { (void)h; (void)i; (void)v; return 0; }
