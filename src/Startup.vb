@@ -853,6 +853,7 @@ Module Startup
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException, False)
         Application.EnableVisualStyles()
         Application.AddMessageFilter(New Controls.TextBoxes.XlibLockedTarget(Nothing))
+        LockedHoverTimer.Install()
 
         Try
             GraphicsResources.InitializeCultureInfo()
@@ -1185,4 +1186,45 @@ Module Startup
             End Try
         End If
     End Sub
+
+    ''' <summary>
+    ''' Mono's mouse-hover timer is one for every UI thread: the pointer entering a window starts it, leaving
+    ''' one stops it, each on the thread of that window. Two threads setting it at once could leave it enabled
+    ''' with no thread (ArgumentNullException in KillTimer at its next stop), and a stop changed the list of
+    ''' timers of the thread that started it while that thread read it ("Collection was modified"): both threw
+    ''' out of a message loop. This timer takes its place: it is in no thread's list, counts on a clock of its
+    ''' own and is set under a lock of its own. Mono may set it under its Xlib lock; no lock is taken inside.
+    ''' </summary>
+    Private NotInheritable Class LockedHoverTimer : Inherits Windows.Forms.Timer
+        Private ReadOnly clock As New Threading.Timer(AddressOf Elapsed)
+        Private running As Boolean
+
+        Friend Shared Sub Install()
+            Dim x11 As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+            If x11 Is Nothing Then Exit Sub
+            x11.GetMethod("GetInstance").Invoke(Nothing, Nothing)
+            Dim field As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            Dim stateField As Reflection.FieldInfo = x11.GetField("HoverState", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            ' Held as ValueType, not Object: Visual Basic would pass a copy of the boxed structure.
+            Dim state As ValueType = stateField.GetValue(Nothing), timerField As Reflection.FieldInfo = state.GetType().GetField("Timer", field)
+            Dim mono As Windows.Forms.Timer = timerField.GetValue(state), timer As New LockedHoverTimer With {.Interval = mono.Interval}
+            AddHandler timer.Tick, CType(GetType(Windows.Forms.Timer).GetField("Tick", field).GetValue(mono), EventHandler)
+            timerField.SetValue(state, timer) : stateField.SetValue(Nothing, state)
+        End Sub
+
+        Public Overrides Property Enabled As Boolean
+            Get
+                Return running
+            End Get
+            Set(ByVal value As Boolean)
+                SyncLock Me
+                    If value <> running Then running = value : clock.Change(If(value, Interval, Timeout.Infinite), Timeout.Infinite)
+                End SyncLock
+            End Set
+        End Property
+
+        Private Sub Elapsed(ByVal state As Object)
+            If running Then OnTick(EventArgs.Empty)
+        End Sub
+    End Class
 End Module
