@@ -190,7 +190,8 @@ Public Class SettingsTests
             Invoke(bar, "OnScroll", New ScrollEventArgs(ScrollEventType.ThumbPosition, userEnd))
             Dim field As FieldInfo = GetType(Controls.CategorizedListview).GetField("scrollOffset", Flags)
             Assert.Equal(GetType(Controls.CategorizedListview).GetField("maxOffset", Flags).GetValue(list), field.GetValue(list))
-            bar.Value = 0
+            ' As the list sets it: under the Xlib lock, since a place still closing reads the connection.
+            SyncLock Controls.TextBoxes.XlibLockedTarget.XlibLock : bar.Value = 0 : End SyncLock
             list.D7()
             Assert.Equal(userEnd, bar.Value)
         End Using
