@@ -386,10 +386,9 @@ Partial Friend NotInheritable Class PlaceSorter
 	' the same lock.
 	Friend Shared ReadOnly _paintLock As New Object()
 
+	' Under the paint lock, which WndProc takes for the whole WM_PAINT.
 	Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-		SyncLock _paintLock
-			PaintTiles(e)
-		End SyncLock
+		PaintTiles(e)
 	End Sub
 
 	Private Sub PaintTiles(ByVal e As PaintEventArgs)
