@@ -847,6 +847,10 @@ Module Startup
     Friend Sub Main()
         Dim h As IntPtr, ie As IntPtr
 
+        ' Mono's key translation looks a key up in an input context of X's input method, shared by every UI
+        ' thread's windows, and a key with no character (Menu) made libX11 crash in it: no input method, set
+        ' before Mono's X start (EnableVisualStyles below), keeps that lookup to X's plain one.
+        Environment.SetEnvironmentVariable("MONO_WINFORMS_XIM_STYLE", "disabled")
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf OnUnhandledException
         AddHandler Application.ThreadException, ThreadExceptionHandler
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException, True)
