@@ -567,8 +567,9 @@ Partial Friend NotInheritable Class PlaceSorter
 					SyncLock _paintLock : Application.DoEvents() : End SyncLock : Thread.Sleep(15)
 				Loop
 				_underDialog = False
-				' A place closed meanwhile (Exit) has no window left to enable.
-				If IsHandleCreated Then enable.Invoke(Nothing, New Object() {Handle, True})
+				' A place closed meanwhile (Exit) has no window left to enable; one still open is active again, as
+				' the owner of a closed dialog is on Windows.
+				If IsHandleCreated Then enable.Invoke(Nothing, New Object() {Handle, True}) : API.SetForegroundWindow(_handle)
 			End If
 			worker.Join()
 		End Using
@@ -692,7 +693,10 @@ Partial Friend NotInheritable Class PlaceSorter
 			Dim name As String = PlaceName()
 			dialog._originalName = name
 			dialog.NameBox.Text = name
-			Select Case dialog.ShowDialog(Me)
+			Dim answer As DialogResult = dialog.ShowDialog(Me)
+			' As on Windows, the owner is active again when its dialog closes, so the next key reaches the place.
+			API.SetForegroundWindow(_handle)
+			Select Case answer
 				Case DialogResult.Yes
 					AppConfig.Database.SetValue(Of String)("name_" & _placeId, dialog.NameBox.Text)
 				Case DialogResult.No

@@ -179,15 +179,18 @@ Protected Overrides Sub CreateHandle()
 MyBase.CreateHandle() : If AppConfig.IsFullScreen Then DesktopWindowManager.EnableBlur(Me._handle)
 End Sub
 
-Private Shared Function ConfirmJumpToEnd() As Boolean
-Return (MsgBox(Localizer.Translate("Jump to the collection end?"), Localizer.LayoutStyle Or (MsgBoxStyle.YesNo Or
+Private Function ConfirmJumpToEnd() As Boolean
+ConfirmJumpToEnd = (MsgBox(Localizer.Translate("Jump to the collection end?"), Localizer.LayoutStyle Or (MsgBoxStyle.YesNo Or
 MsgBoxStyle.Question), Localizer.Translate("Jump?")) = MsgBoxResult.Yes)
+' As on Windows, the viewer is active again when the question box closes, so the next key reaches it.
+API.SetForegroundWindow(Handle)
 End Function
 
-Private Shared Function ConfirmRewind() As Boolean
-Return (MsgBox(Localizer.Translate("Reached end of the collection. Rewind to the beginning?"),
+Private Function ConfirmRewind() As Boolean
+ConfirmRewind = (MsgBox(Localizer.Translate("Reached end of the collection. Rewind to the beginning?"),
 Localizer.LayoutStyle Or (MsgBoxStyle.YesNo Or MsgBoxStyle.Question), Localizer.Translate("Rewind?")) =
 MsgBoxResult.Yes)
+API.SetForegroundWindow(Handle)
 End Function
 
 Private Sub Navigate(Optional ByVal backward As Boolean = False)

@@ -119,8 +119,9 @@ Public Class ImageTests
     End Sub
 
     ' Navigate's rules: a file that fails to load is passed over; Backspace at the first image asks
-    ' to jump to the end, Space at the last asks to rewind (No stays). 512 images fill the list's
-    ' array, where reading one past the last entry throws.
+    ' to jump to the end, Space at the last asks to rewind (No stays), and the viewer has the keys again
+    ' once the question box closes. 512 images fill the list's array, where reading one past the last
+    ' entry throws.
     <Fact>
     Public Sub PagingSkipsBadFilesAndAsksAtBothEnds()
         Init()
@@ -149,6 +150,7 @@ Public Class ImageTests
             Key(viewer, Keys.Space)
             Assert.StartsWith("p000.png", viewer.Text)
             Assert.Equal(New String() {"Jump?", "Rewind?", "Rewind?"}, asked.ToArray())
+            Assert.True(WaitFor(Function() viewer.Focused), "viewer has the keys")
         Finally
             viewer.Close()
         End Try

@@ -178,7 +178,8 @@ Public Class PlaceTests
 
     ' J5: Mono still hands a disabled window its mouse messages; a click on a tile of the place under
     ' its similarity dialog, delivered on the place's thread as its loop does, selects nothing, as
-    ' on Windows. Once the dialog has closed, the same click selects the tile.
+    ' on Windows. Once the dialog has closed, the place has the keys again and the same click selects
+    ' the tile.
     <Fact>
     Public Sub SimilarityDialogKeepsClicksFromItsOwnPlace()
         Init()
@@ -207,6 +208,7 @@ Public Class PlaceTests
             Assert.True(click(), "under its dialog")
             Assert.Equal(-1, window.Z2fc)
             Assert.True(WaitFor(Function() CBool(isEnabled.Invoke(Nothing, New Object() {window.Handle})), 60000), "dialog closed")
+            Assert.True(WaitFor(Function() window.Focused), "place has the keys")
             Assert.False(click())
             Assert.NotEqual(-1, window.Z2fc)
         Finally
@@ -215,9 +217,10 @@ Public Class PlaceTests
     End Sub
 
     ' J6: the rename box closed with Esc gives the place the keyboard again, so its keys act with no
-    ' click (the box's caller asks for the place's foreground, as F2 on a tile does).
+    ' click (the box's caller asks for the place's foreground, as F2 on a tile does); so does the
+    ' place's rename dialog, opened by a double-click on its header.
     <Fact>
-    Public Sub RenameBoxClosedWithEscGivesThePlaceItsKeysAgain()
+    Public Sub RenameBoxAndDialogClosedWithEscGiveThePlaceItsKeysAgain()
         Init()
         Dim folder As String = NewFolder()
         File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
@@ -236,12 +239,21 @@ Public Class PlaceTests
                                          dialog.ShowDialog(window.Handle, New Drawing.Rectangle(100, 100, 120, 20))
                                      End Sub)
             caller.Start()
-            Assert.True(WaitFor(Function() box() IsNot Nothing AndAlso box().ContainsFocus), "box has the keys")
-            Assert.False(window.Focused)
+            Assert.True(WaitFor(Function() box() IsNot Nothing AndAlso box().ContainsFocus AndAlso Not window.Focused), "box has the keys")
             ' Esc reaches the box's text box as a posted key (WM_KEYDOWN, VK_ESCAPE).
             API.PostMessage(box().Controls(0).Handle, &H100UI, New IntPtr(Keys.Escape), IntPtr.Zero)
             Assert.True(caller.Join(10000), "box closed")
             Assert.True(WaitFor(Function() window.Focused), "place has the keys")
+            API.PostMessage(window.Handle, &H203UI, New IntPtr(1), New IntPtr(5 << 16 Or 20))
+            API.PostMessage(window.Handle, &H202UI, IntPtr.Zero, New IntPtr(5 << 16 Or 20))
+            Dim renameDialog As Func(Of dialogRenameContainer) = Function()
+                                                               SyncLock Application.OpenForms
+                                                                   Return Application.OpenForms.OfType(Of dialogRenameContainer)().FirstOrDefault()
+                                                               End SyncLock
+                                                           End Function
+            Assert.True(WaitFor(Function() renameDialog() IsNot Nothing AndAlso renameDialog().ContainsFocus), "dialog has the keys")
+            API.PostMessage(renameDialog().NameBox.Handle, &H100UI, New IntPtr(Keys.Escape), IntPtr.Zero)
+            Assert.True(WaitFor(Function() renameDialog() Is Nothing AndAlso window.Focused), "place has the keys after its dialog")
         Finally
             ClosePlace(record)
         End Try
