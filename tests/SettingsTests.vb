@@ -197,6 +197,31 @@ Public Class SettingsTests
         End Using
     End Sub
 
+    ' A press made while one of the window's menus is open reaches the control that Mono's menu
+    ' tracking finds under it (GetRealChildAtPoint, the form's hidden scroll bars first): on the
+    ' list's bar and on the foot of the button bar it moves no hidden bar's thumb, which Mono would
+    ' move outside the Xlib lock (here it is pressed under it, as a failure must not hang the run).
+    <Fact>
+    Public Sub PressPassedOnByAnOpenMenuMovesNoHiddenScrollBar()
+        OpenStore()
+        Using window As New windowSettings()
+            ' With a handle, the layout puts the hidden bars at the form's edges, as showing does.
+            Assert.NotEqual(IntPtr.Zero, window.Handle) : window.PerformLayout()
+            Dim size As Drawing.Size = window.ClientSize
+            For Each point As Drawing.Point In {New Drawing.Point(size.Width - 8, size.Height \ 2), New Drawing.Point(20, size.Height - 4)}
+                Dim screen As Drawing.Point = window.PointToScreen(point)
+                Dim target As Control = DirectCast(GetType(Control).GetMethod("GetRealChildAtPoint", Flags).Invoke(window, New Object() {screen}), Control)
+                Dim local As Drawing.Point = target.PointToClient(screen)
+                For Each msg As Integer In {&H201, &H202}
+                    Dim m As Message = Message.Create(target.Handle, msg, New IntPtr(If(msg = &H201, 1, 0)), New IntPtr((local.Y << 16) Or local.X))
+                    SyncLock Controls.TextBoxes.XlibLockedTarget.XlibLock : Invoke(target, "WndProc", m) : End SyncLock
+                Next
+            Next
+            Assert.Equal(0, window.VerticalScroll.Value)
+            Assert.Equal(0, window.HorizontalScroll.Value)
+        End Using
+    End Sub
+
     ' Fills the rule dialog that the window opens (source, destination, name pattern) and presses its
     ' OK button, as a user would, once it shows.
     Private Shared Function FillRuleDialog(ByVal source As String, ByVal destination As String, ByVal pattern As String) As Windows.Forms.Timer
