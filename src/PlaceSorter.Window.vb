@@ -55,8 +55,6 @@ Partial Friend NotInheritable Class PlaceSorter
 		_order = New ValueShiftList(Of Integer)()
 		FormBorderStyle = FormBorderStyle.None
 		ShowInTaskbar = False
-		' A press made while the place's menu is open reaches its hidden scroll bars first (see windowSettings).
-		HorizontalScroll.Enabled = False : VerticalScroll.Enabled = False
 		StartPosition = FormStartPosition.Manual
 		AllowDrop = True
 		KeyPreview = True

@@ -23,6 +23,11 @@ Friend MustInherit Class StatefulForm : Inherits FormBase
 
     Public Sub New()
         _state = StateRunning
+        ' Mono passes a press made while one of the window's menus is open to the first control whose
+        ' bounds hold it, the form's own hidden scroll bars first (over a list's bar, a place's edge);
+        ' their thumb moves by ScrollWindow outside the Xlib lock (see ListScrollBar). Disabled, they
+        ' leave the press alone, and the menu only closes.
+        HorizontalScroll.Enabled = False : VerticalScroll.Enabled = False
     End Sub
 
     ''' <summary>

@@ -61,11 +61,6 @@ Partial Class windowSettings
         End With
         Text = "AldaRix" : Icon = TrayIconFactory.GearIcon
         FormBorderStyle = FormBorderStyle.FixedToolWindow : ShowInTaskbar = False
-        ' Mono passes a press made while one of the window's menus is open to the first control whose
-        ' bounds hold it, the form's own hidden scroll bars first (over the list's bar and the button
-        ' bar's foot); their thumb moves by ScrollWindow outside the Xlib lock (see ListScrollBar).
-        ' Disabled, they leave the press alone, and the menu only closes.
-        HorizontalScroll.Enabled = False : VerticalScroll.Enabled = False
         MaximizeBox = False : MinimizeBox = False : ControlBox = False
         BackColor = SystemColors.Window : StartPosition = FormStartPosition.Manual
         Background.ResumeLayout(False)

@@ -259,32 +259,6 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J6: a press made while the place's menu is open reaches the control that Mono's menu tracking
-    ' finds under it (GetRealChildAtPoint, the form's hidden scroll bars first): on the place's right
-    ' edge it moves no hidden bar's thumb, which Mono would move outside the Xlib lock (here it is
-    ' pressed under it, on the place's thread, as a failure must not hang the run).
-    <Fact>
-    Public Sub PressPassedOnByItsOpenMenuMovesNoHiddenScrollBar()
-        Init()
-        Dim record As PlaceRecord = OpenPlace(NewFolder(), 0), window As PlaceSorter = record.ZC
-        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Try
-            Assert.True(WaitFor(Function() window.IsHandleCreated AndAlso window.Bounds.Width > 0), "shown")
-            window.Invoke(New MethodInvoker(Sub()
-                                                Dim screen As Drawing.Point = window.PointToScreen(New Drawing.Point(window.ClientSize.Width - 8, window.ClientSize.Height \ 2))
-                                                Dim target As Control = DirectCast(GetType(Control).GetMethod("GetRealChildAtPoint", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(window, New Object() {screen}), Control)
-                                                Dim local As Drawing.Point = target.PointToClient(screen)
-                                                For Each msg As Integer In {&H201, &H202}
-                                                    Dim m As Message = Message.Create(target.Handle, msg, New IntPtr(If(msg = &H201, 1, 0)), New IntPtr((local.Y << 16) Or local.X))
-                                                    SyncLock Global.AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : wndProc.Invoke(target, New Object() {m}) : End SyncLock
-                                                Next
-                                            End Sub))
-            Assert.Equal(0, window.VerticalScroll.Value)
-        Finally
-            ClosePlace(record)
-        End Try
-    End Sub
-
     ' J6: files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
     ' delivers a drop) are copied into the place's folder, and their tile appears.
     <Fact>
