@@ -562,14 +562,17 @@ Partial Friend NotInheritable Class PlaceSorter
 				SyncLock _paintLock
 					SyncLock Global.AldaRix.Controls.TextBoxes.XlibLockedTarget.XlibLock : dialog.Show(Me) : End SyncLock
 				End SyncLock
+				' As on Windows, the owner is active again only where the dialog still had the keys when it
+				' closed: a window the user activated meanwhile keeps them.
+				Dim hadKeys As Boolean
+				AddHandler dialog.FormClosed, Sub() hadKeys = dialog.ContainsFocus
 				' The dialog's paints hide and show Mono's caret (see WndProc): its messages run under the paint lock.
 				Do While dialog.Visible
 					SyncLock _paintLock : Application.DoEvents() : End SyncLock : Thread.Sleep(15)
 				Loop
 				_underDialog = False
-				' A place closed meanwhile (Exit) has no window left to enable; one still open is active again, as
-				' the owner of a closed dialog is on Windows.
-				If IsHandleCreated Then enable.Invoke(Nothing, New Object() {Handle, True}) : API.SetForegroundWindow(_handle)
+				' A place closed meanwhile (Exit) has no window left to enable.
+				If IsHandleCreated Then enable.Invoke(Nothing, New Object() {Handle, True}) : If hadKeys Then API.SetForegroundWindow(_handle)
 			End If
 			worker.Join()
 		End Using

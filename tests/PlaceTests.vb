@@ -216,6 +216,45 @@ Public Class PlaceTests
         End Try
     End Sub
 
+    ' J6/J7: a place clicked while another place's similarity dialog shows keeps the keys when that
+    ' dialog closes by itself, as on Windows: the sorted place does not take them back.
+    <Fact>
+    Public Sub SimilarityDialogLeavesTheKeysWithAPlaceClickedMeanwhile()
+        Init()
+        Dim folder As String = NewFolder(), otherFolder As String = NewFolder()
+        For index As Integer = 1 To 400
+            File.WriteAllText(Path.Combine(folder, index & ".txt"), "word " & index & " other " & (index Mod 7))
+        Next
+        File.WriteAllText(Path.Combine(otherFolder, "d1.txt"), "d1")
+        Dim otherRecord As PlaceRecord = OpenPlace(otherFolder, 0), other As PlaceSorter = otherRecord.ZC, record As PlaceRecord = Nothing
+        Dim dialog As Func(Of dialogSorting) = Function()
+                                                  SyncLock Application.OpenForms
+                                                      Return Application.OpenForms.OfType(Of dialogSorting)().FirstOrDefault()
+                                                  End SyncLock
+                                              End Function
+        Try
+            Assert.True(WaitFor(Function() other.IsHandleCreated AndAlso other.Items.Count = 1), "tile")
+            record = OpenPlace(folder, 10)
+            Assert.True(WaitFor(Function() dialog() IsNot Nothing AndAlso dialog().ContainsFocus), "dialog has the keys")
+            Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim tileBounds As MethodInfo = GetType(PlaceSorter).GetMethod("TileBounds", BindingFlags.NonPublic Or BindingFlags.Instance)
+            ' A left click on the other place's tile, delivered on its thread as its loop does.
+            other.Invoke(New MethodInvoker(Sub()
+                                               Dim tile As Drawing.Point = DirectCast(tileBounds.Invoke(other, New Object() {0}), Drawing.Rectangle).Location + New Drawing.Size(10, 10)
+                                               Dim at As New IntPtr(tile.Y << 16 Or tile.X)
+                                               wndProc.Invoke(other, New Object() {Message.Create(other.Handle, &H201, New IntPtr(1), at)})
+                                               wndProc.Invoke(other, New Object() {Message.Create(other.Handle, &H202, IntPtr.Zero, at)})
+                                           End Sub))
+            Assert.True(other.Focused, "clicked place has the keys")
+            Assert.True(WaitFor(Function() dialog() Is Nothing, 60000), "dialog closed")
+            Assert.False(WaitFor(Function() record.ZC.Focused, 2000), "sorted place took the keys")
+            Assert.True(other.Focused)
+        Finally
+            ClosePlace(otherRecord)
+            If record IsNot Nothing Then ClosePlace(record)
+        End Try
+    End Sub
+
     ' J6: the rename box closed with Esc gives the place the keyboard again, so its keys act with no
     ' click (the box's caller asks for the place's foreground, as F2 on a tile does); so does the
     ' place's rename dialog, opened by a double-click on its header.
