@@ -45,6 +45,24 @@ Public Class PlaceTests
         Return window.Items.Values.Take(window.Items.Count).FirstOrDefault(Function(r) r IsNot Nothing AndAlso r.CHJ = name)
     End Function
 
+    ' The open form of type T, if one is open; the places' threads add and remove theirs meanwhile.
+    Private Shared Function OpenForm(Of T As Form)() As T
+        SyncLock Application.OpenForms
+            Return Application.OpenForms.OfType(Of T)().FirstOrDefault()
+        End SyncLock
+    End Function
+
+    ' A left click (WM_LBUTTONDOWN, WM_LBUTTONUP) on the window's first tile, delivered on its
+    ' thread as its loop does; called on that thread.
+    Private Shared Sub ClickFirstTile(ByVal window As PlaceSorter)
+        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim tileBounds As MethodInfo = GetType(PlaceSorter).GetMethod("TileBounds", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim at As Drawing.Point = DirectCast(tileBounds.Invoke(window, New Object() {0}), Drawing.Rectangle).Location + New Drawing.Size(10, 10)
+        Dim lParam As New IntPtr(at.Y << 16 Or at.X)
+        wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H201, New IntPtr(1), lParam)})
+        wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H202, IntPtr.Zero, lParam)})
+    End Sub
+
     ' Opens the window of a place on folder with a stored sort key (0, folder order, is the default),
     ' as the main window does.
     Private Shared Function OpenPlace(ByVal folder As String, ByVal sortKey As Integer) As PlaceRecord
@@ -164,11 +182,7 @@ Public Class PlaceTests
         Dim enabled As Func(Of PlaceRecord, Boolean) = Function(place) CBool(isEnabled.Invoke(Nothing, New Object() {place.ZC.Handle}))
         Try
             Assert.True(WaitFor(Function() other.ZC.IsHandleCreated), "other place shown")
-            Assert.True(WaitFor(Function()
-                                    SyncLock Application.OpenForms
-                                        Return Application.OpenForms.OfType(Of dialogSorting)().Any()
-                                    End SyncLock
-                                End Function), "dialog shown")
+            Assert.True(WaitFor(Function() OpenForm(Of dialogSorting)() IsNot Nothing), "dialog shown")
             Assert.False(enabled(record))
             Assert.True(enabled(other))
         Finally
@@ -189,17 +203,12 @@ Public Class PlaceTests
         Next
         Dim record As PlaceRecord = OpenPlace(folder, 10), window As PlaceSorter = record.ZC
         Dim isEnabled As MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("IsEnabled", BindingFlags.Static Or BindingFlags.NonPublic)
-        Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Dim tileBounds As MethodInfo = GetType(PlaceSorter).GetMethod("TileBounds", BindingFlags.NonPublic Or BindingFlags.Instance)
-        ' A left click (WM_LBUTTONDOWN, WM_LBUTTONUP) on the first tile; True when the place was under its dialog.
+        ' A click on the first tile; True when the place was under its dialog.
         Dim click As Func(Of Boolean) = Function()
                                             Dim disabled As Boolean
                                             window.Invoke(New MethodInvoker(Sub()
                                                                                 disabled = Not CBool(isEnabled.Invoke(Nothing, New Object() {window.Handle}))
-                                                                                Dim at As Drawing.Point = DirectCast(tileBounds.Invoke(window, New Object() {0}), Drawing.Rectangle).Location + New Drawing.Size(10, 10)
-                                                                                Dim lParam As New IntPtr(at.Y << 16 Or at.X)
-                                                                                wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H201, New IntPtr(1), lParam)})
-                                                                                wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H202, IntPtr.Zero, lParam)})
+                                                                                ClickFirstTile(window)
                                                                             End Sub))
                                             Return disabled
                                         End Function
@@ -227,24 +236,12 @@ Public Class PlaceTests
         Next
         File.WriteAllText(Path.Combine(otherFolder, "d1.txt"), "d1")
         Dim otherRecord As PlaceRecord = OpenPlace(otherFolder, 0), other As PlaceSorter = otherRecord.ZC, record As PlaceRecord = Nothing
-        Dim dialog As Func(Of dialogSorting) = Function()
-                                                  SyncLock Application.OpenForms
-                                                      Return Application.OpenForms.OfType(Of dialogSorting)().FirstOrDefault()
-                                                  End SyncLock
-                                              End Function
+        Dim dialog As Func(Of dialogSorting) = AddressOf OpenForm(Of dialogSorting)
         Try
             Assert.True(WaitFor(Function() other.IsHandleCreated AndAlso other.Items.Count = 1), "tile")
             record = OpenPlace(folder, 10)
             Assert.True(WaitFor(Function() dialog() IsNot Nothing AndAlso dialog().ContainsFocus), "dialog has the keys")
-            Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Dim tileBounds As MethodInfo = GetType(PlaceSorter).GetMethod("TileBounds", BindingFlags.NonPublic Or BindingFlags.Instance)
-            ' A left click on the other place's tile, delivered on its thread as its loop does.
-            other.Invoke(New MethodInvoker(Sub()
-                                               Dim tile As Drawing.Point = DirectCast(tileBounds.Invoke(other, New Object() {0}), Drawing.Rectangle).Location + New Drawing.Size(10, 10)
-                                               Dim at As New IntPtr(tile.Y << 16 Or tile.X)
-                                               wndProc.Invoke(other, New Object() {Message.Create(other.Handle, &H201, New IntPtr(1), at)})
-                                               wndProc.Invoke(other, New Object() {Message.Create(other.Handle, &H202, IntPtr.Zero, at)})
-                                           End Sub))
+            other.Invoke(New MethodInvoker(Sub() ClickFirstTile(other)))
             Assert.True(other.Focused, "clicked place has the keys")
             Assert.True(WaitFor(Function() dialog() Is Nothing, 60000), "dialog closed")
             Assert.False(WaitFor(Function() record.ZC.Focused, 2000), "sorted place took the keys")
@@ -285,11 +282,7 @@ Public Class PlaceTests
             Assert.True(WaitFor(Function() window.Focused), "place has the keys")
             API.PostMessage(window.Handle, &H203UI, New IntPtr(1), New IntPtr(5 << 16 Or 20))
             API.PostMessage(window.Handle, &H202UI, IntPtr.Zero, New IntPtr(5 << 16 Or 20))
-            Dim renameDialog As Func(Of dialogRenameContainer) = Function()
-                                                               SyncLock Application.OpenForms
-                                                                   Return Application.OpenForms.OfType(Of dialogRenameContainer)().FirstOrDefault()
-                                                               End SyncLock
-                                                           End Function
+            Dim renameDialog As Func(Of dialogRenameContainer) = AddressOf OpenForm(Of dialogRenameContainer)
             Assert.True(WaitFor(Function() renameDialog() IsNot Nothing AndAlso renameDialog().ContainsFocus), "dialog has the keys")
             API.PostMessage(renameDialog().NameBox.Handle, &H100UI, New IntPtr(Keys.Escape), IntPtr.Zero)
             Assert.True(WaitFor(Function() renameDialog() Is Nothing AndAlso window.Focused), "place has the keys after its dialog")
