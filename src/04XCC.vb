@@ -281,9 +281,11 @@ ex:     b3 = b4
             ' Bitmap rows in the resource run bottom-up.
             b.RotateFlip(RotateFlipType.RotateNoneFlipY)
 
-            Dim een As BitmapData = b.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
+            Dim een As BitmapData = b.LockBits(New Rectangle(0, b.Height - h, w, h), ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
             Try
-                DynamicMemoryCopy.CopyPointerWithOffsets.Invoke(bxm, een.Scan0, 40, 0, bgc)
+                For r As Int32 = 0 To h - 1
+                    DynamicMemoryCopy.CopyPointerWithOffsets.Invoke(bxm, een.Scan0, 40 + r * (w << 2), r * een.Stride, w << 2)
+                Next
 
             Finally
                 b.UnlockBits(een)
@@ -468,7 +470,13 @@ ex:     b3 = b4
                                 ' equal.
                                 Do
                                     If bb < ba Then
-                                        iKs(j + 3) = CByte((ba - bb) Xor 255)
+                                        Dim av As Int32 = (ba - bb) Xor 255
+                                        iKs(j + 3) = CByte(av)
+                                        If av > 0 Then
+                                            iKs(j) = CByte(Math.Min(255, (iKs(j) * 255 + (av >> 1)) \ av))
+                                            iKs(j + 1) = CByte(Math.Min(255, (iKs(j + 1) * 255 + (av >> 1)) \ av))
+                                            iKs(j + 2) = CByte(Math.Min(255, (iKs(j + 2) * 255 + (av >> 1)) \ av))
+                                        End If
                                     End If
                                     If j <= 0 Then Exit Do
                                     j -= 4
