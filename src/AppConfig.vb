@@ -125,8 +125,8 @@ Friend Const TicksPerSecond As ULong = 10000000UL
 ''' 86400 seconds times TicksPerSecond.
 ''' </summary>
 Friend Const TicksPerDay As ULong = 864000000000UL
-Friend Const TicksPerHour As ULong = 3600000000UL
-Friend Const TicksPerMonth As ULong = 2592000000000UL
+Friend Const TicksPerHour As ULong = 36000000000UL
+Friend Const TicksPerMonth As ULong = 25920000000000UL
 
 Friend Const MaxDecimalPlaces As Integer = 9
 Friend Const TabWidth As Integer = 8
