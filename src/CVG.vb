@@ -40,7 +40,7 @@ Friend MustInherit Class FileWatcherBase
                 Dim a As New ParameterizedWorker(Of WorkerThreadBase)(AddressOf WatchRestart)
                 a.Start(a, Threading.ThreadPriority.Lowest)
             End If
-        ElseIf Threading.Interlocked.CompareExchange(_state, 2, 1) = 2 Then
+        ElseIf Threading.Interlocked.CompareExchange(_state, 2, 2) = 2 Then
             StopWatching()
         End If
     End Sub
@@ -161,6 +161,7 @@ Friend MustInherit Class FileWatcherBase
                             If Threading.Interlocked.Add(_readOffset, entryLength) = _endOffset Then isEnd = True : Exit Do
                             action = buffer(_readOffset + 4)
                             If action = 5 Then isRename = True : Exit Do
+                            entryLength = BitConverter.ToInt32(buffer, _readOffset)
                             Continue Do
                     End Select
                     Exit Do
