@@ -28,7 +28,7 @@ Module ClipboardHelper
     ''' Returns None unless the format holds a MemoryStream of exactly four bytes.
     ''' </summary>
     Friend Function GetDropEffect(o As IDataObject) As DragDropEffects
-        Using a = o.GetData("Preferred DropEffect", False)
+        Using a = TryCast(o.GetData("Preferred DropEffect", False), IDisposable)
             Dim ms = TryCast(a, IO.MemoryStream)
             If ms IsNot Nothing AndAlso ms.Length = 4 Then
                 Dim bys As Byte() = New Byte(3) {}
