@@ -133,15 +133,19 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
 
   Private _hasText As Boolean
   Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler = AddressOf Me.OptimizeAppearance
-  Private _refreshInvoker As MethodInvoker = AddressOf Me.Refresh
 
   Private Sub OptimizeAppearance(ByVal composition As Boolean)
+    If MyBase.InvokeRequired Then
+      MyBase.Invoke(Me._compositionHandler, composition)
+      Exit Sub
+    End If
+
     If _buffer IsNot Nothing Then
       _buffer.Dispose()
       _buffer = Nothing
     End If
 
-    MyBase.Invoke(Me._refreshInvoker)
+    Me.Refresh()
   End Sub
 
   Protected Overrides Sub OnParentChanged(ByVal e As System.EventArgs)
@@ -214,6 +218,11 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
 
       MyBase.Text = value
 
+      If Me._buffer IsNot Nothing Then
+        Me._buffer.Dispose()
+        Me._buffer = Nothing
+      End If
+
       Me.CreateBuffer()
 
       MyBase.Invalidate(False)
@@ -235,7 +244,12 @@ Friend NotInheritable Class HeaderLabel : Inherits Control
       If Me._format IsNot Nothing Then
         Me._format.Dispose()
       End If
+
+      If Me._font IsNot Nothing Then
+        Me._font.Dispose()
+      End If
     Finally
+      Me._font = Nothing
       Me._format = Nothing
       Me._whiteBrush = Nothing
       Me._buffer = Nothing

@@ -244,8 +244,6 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
 
   Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler = AddressOf Me.OptimizeAppearance
 
-  Private _refreshInvoker As MethodInvoker = AddressOf Me.Refresh
-
 #Region "Invariable objects"
 
   Private WithEvents SelectionMenu As New ContextMenu
@@ -423,13 +421,18 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
   End Sub
 
   Private Sub OptimizeAppearance(ByVal composition As Boolean)
+    If MyBase.InvokeRequired Then
+      MyBase.Invoke(Me._compositionHandler, composition)
+      Exit Sub
+    End If
+
     Me.CreateResources()
 
     If Me._buffer IsNot Nothing Then
       Me.RedrawBuffer()
     End If
 
-    MyBase.Invoke(Me._refreshInvoker)
+    Me.Refresh()
   End Sub
 
 #End Region
