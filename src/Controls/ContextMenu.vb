@@ -59,8 +59,12 @@ Friend NotInheritable Class ContextMenu
    Dim ch As System.Windows.Forms.MenuItem = (mi.Item(il))
    Dim mii As MenuItem = TryCast(ch, MenuItem)
    If (mii IsNot Nothing) Then
-    If (mii.UncheckedBitmap <> IntPtr.Zero) OrElse (mii.CheckedBitmap <> IntPtr.Zero) Then
-     SetMenuItemBitmaps(GA, mii.Index, &H404UI, mii.UncheckedBitmap, mii.CheckedBitmap)
+    If mii.Visible AndAlso ((mii.UncheckedBitmap <> IntPtr.Zero) OrElse (mii.CheckedBitmap <> IntPtr.Zero)) Then
+     Dim pos As Int32 = 0
+     For j As Int32 = 0 To mii.Index - 1
+      If mi.Item(j).Visible Then pos += 1
+     Next
+     SetMenuItemBitmaps(GA, pos, &H404UI, mii.UncheckedBitmap, mii.CheckedBitmap)
     End If
    End If
    With ch.MenuItems
