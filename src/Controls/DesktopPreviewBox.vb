@@ -440,13 +440,14 @@ Friend NotInheritable Class DesktopPreviewBox
  End Sub
 
  Protected Overrides Sub OnEnabledChanged(e As EventArgs)
-  ' Size and enabled changes redraw the tiles; only ResetAndRefresh recaptures the snapshot.
+  ' Enabled changes redraw the tiles; size changes and ResetAndRefresh also recapture the snapshot.
   _dirty = False
   MyBase.OnEnabledChanged(e)
  End Sub
 
  Protected Overrides Sub OnSizeChanged(e As EventArgs)
   _dirty = False
+  _dirtyCache = False
   MyBase.OnSizeChanged(e)
  End Sub
 
