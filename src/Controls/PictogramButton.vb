@@ -23,8 +23,6 @@ Partial Friend NotInheritable Class PictogramButton : Inherits Control
 
   Private _compositionHandler As SystemMonitor.CompositionChangedEventHandler = AddressOf Me.OptimizeAppearance
 
-  Private _refreshInvoker As MethodInvoker = AddressOf Me.Refresh
-
   Friend Event Click()
 
 #Region "Overriden event members"
@@ -95,10 +93,15 @@ Partial Friend NotInheritable Class PictogramButton : Inherits Control
   End Property
 
   Private Sub OptimizeAppearance(ByVal composition As Boolean)
+    If MyBase.InvokeRequired Then
+      MyBase.Invoke(Me._compositionHandler, composition)
+      Exit Sub
+    End If
+
     Me.ReleaseBitmaps()
 
-    ' Invoke runs Refresh on the control's thread, so the bitmaps are rebuilt during that paint.
-    MyBase.Invoke(Me._refreshInvoker)
+    ' The bitmaps are rebuilt during this paint.
+    Me.Refresh()
   End Sub
 
   ''' <summary>
