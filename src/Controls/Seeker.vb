@@ -123,7 +123,7 @@ Namespace Controls
 
     Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
       If Not bm AndAlso e.Button = MouseButtons.Left Then
-        bm = True : q(CUInt(CLng(m * e.X) \ w))
+        bm = True : q(CULng(CLng(m * e.X) \ w))
       End If
     End Sub
 
@@ -132,7 +132,7 @@ Namespace Controls
         ' Clamping keeps a drag outside the control within 0..m. With w = 200, x = 250 is treated
         ' as 200, which gives position m.
         Dim x As Int32 = Math.Max(0, Math.Min(e.X, w))
-        q(CUInt(CLng(m * x) \ w))
+        q(CULng(CLng(m * x) \ w))
       End If
     End Sub
 
