@@ -22,8 +22,16 @@ Friend NotInheritable Class SurfacePanel : Inherits Panel
 
   Private Sub OptimizeBackColor(ByVal composition As Boolean)
     ' The flag argument is ignored. The state is read again on the control's thread through
-    ' Invoke.
-    Me.Invoke(Me._optimizeInvoker)
+    ' Invoke when a handle exists, or directly when none does yet.
+    If Threading.Thread.VolatileRead(Me._notDisposed) = 0 OrElse Me.IsDisposed Then Return
+    If Me.InvokeRequired Then
+      Try
+        Me.Invoke(Me._optimizeInvoker)
+      Catch ex As InvalidOperationException
+      End Try
+    Else
+      Me.OptimizeBackColor()
+    End If
   End Sub
 
   Private _white As Boolean
