@@ -10,7 +10,9 @@ Friend Module TextBoxes
 
     Private Sub SetCueBanner(ByVal hwnd As IntPtr, ByVal s As String)
         On Error Resume Next
-        API.PostMessage(hwnd, EM_SETCUEBANNER, AppConfig.ProcAddress3, s)
+        Dim p As IntPtr = Marshal.StringToHGlobalUni(s)
+        API.SendMessage(hwnd, EM_SETCUEBANNER, AppConfig.ProcAddress3, p)
+        Marshal.FreeHGlobal(p)
     End Sub
 
     Private Sub HideBalloonTip(ByVal hwnd As IntPtr)
@@ -135,7 +137,7 @@ Friend Module TextBoxes
         End Sub
 
         Protected Overrides Sub OnKeyUp(ByVal e As System.Windows.Forms.KeyEventArgs)
-            If capsDown AndAlso ((e.KeyData And Keys.Capital) = Keys.Capital) Then
+            If capsDown AndAlso ((e.KeyData And Keys.KeyCode) = Keys.Capital) Then
                 capsDown = False
             End If
             MyBase.OnKeyUp(e)
@@ -161,7 +163,7 @@ Friend Module TextBoxes
             Dim m As Int32 = e.KeyData
             ' capsDown is cleared only on key up, so auto-repeat does not restart the timer. The
             ' start tick is recorded only when no press is already pending.
-            If Not capsDown AndAlso ((m And (Keys.Capital Or Keys.CapsLock)) = (Keys.Capital Or Keys.CapsLock)) Then
+            If Not capsDown AndAlso ((m And Keys.KeyCode) = Keys.Capital) Then
                 capsDown = True
                 If (flags And FlagCapsPending) <> FlagCapsPending Then
                     flags = flags Or FlagCapsPending
@@ -293,14 +295,13 @@ Friend Module TextBoxes
         Protected Overrides Sub OnHandleCreated(ByVal e As System.EventArgs)
             MyBase.OnHandleCreated(e)
 
-            ' A cue set before the handle exists is held in cueText and applied here, then
-            ' cleared. Only the first handle is recorded.
-            If IntPtr.Zero = editHandle Then
+            ' The cue is held in cueText and applied here to each new handle. The handle is
+            ' recorded again whenever it is recreated.
+            If IntPtr.Zero = editHandle OrElse editHandle <> Handle Then
                 Dim w As String = cueText
                 If w IsNot Nothing AndAlso w.Length > 0 Then
                     editHandle = Handle
                     SetCueBanner(editHandle, w)
-                    cueText = Nothing
                 Else
                     editHandle = Handle
                 End If
@@ -337,11 +338,10 @@ Friend Module TextBoxes
                 Return cueText
             End Get
             Set(ByVal value As String)
-                ' Before the handle exists, the value is kept for OnHandleCreated.
+                ' The value is kept for the getter and for OnHandleCreated.
+                cueText = value
                 If IntPtr.Zero <> editHandle Then
                     SetCueBanner(editHandle, value)
-                Else
-                    cueText = value
                 End If
             End Set
         End Property
@@ -392,7 +392,7 @@ Friend Module TextBoxes
                 ' control, so its cue and balloon go to the combo itself, as a TextBox's do.
                 If Not GetComboBoxInfo(Me.Handle, ri) AndAlso DropDownStyle <> ComboBoxStyle.DropDownList Then ri.EditControlHandle = Me.Handle
 
-                If IntPtr.Zero = editHandle AndAlso IntPtr.Zero <> ri.EditControlHandle Then
+                If editHandle <> ri.EditControlHandle AndAlso IntPtr.Zero <> ri.EditControlHandle Then
                     Dim a As String = cueText
                     If a IsNot Nothing AndAlso a.Length > 0 Then
                         SetCueBanner(ri.EditControlHandle, a)
