@@ -91,7 +91,7 @@ Friend Module DesktopWindowManager
         Return DwmSetWindowAttribute(hnd, 3, 1, Marshal.SizeOf(GetType(Integer))) = 0
     End Function
     Friend Function EnableNcPaint(ByVal hnd As IntPtr) As Boolean
-        Return DwmSetWindowAttribute(hnd, 12, 1, Marshal.SizeOf(GetType(Integer))) = 0
+        Return DwmSetWindowAttribute(hnd, 4, 1, Marshal.SizeOf(GetType(Integer))) = 0
     End Function
     Friend Function EnableBackdropFlag(ByVal hnd As IntPtr) As Boolean
         Return DwmSetWindowAttribute(hnd, 8, 1, Marshal.SizeOf(GetType(Integer))) = 0
