@@ -53,10 +53,12 @@ Friend NotInheritable Class EventSignal : Implements ISignal
         Try
             If Interlocked.CompareExchange(_state, 0, 1) = 1 Then Return True
             Dim w As UInt32 = API.GetTickCount()
+            Dim n As Integer = t
             Do
                 ' A False return means the remaining interval passed without a pulse.
                 If Not Monitor.Wait(Me, t, False) Then Return False
                 If Interlocked.CompareExchange(_state, 0, 1) = 1 Then Return True
+                If n = Timeout.Infinite Then Continue Do
                 ' Elapsed milliseconds since w, allowing for GetTickCount wrapping past
                 ' UInt32.MaxValue. Example: w = 100 and i = 350 gives 250; with t = 1000 the next
                 ' wait is 750.
@@ -66,8 +68,8 @@ Friend NotInheritable Class EventSignal : Implements ISignal
                 Else
                     i -= w
                 End If
-                If i >= t Then Exit Do
-                t = t - CInt(i)
+                If i >= n Then Exit Do
+                t = n - CInt(i)
             Loop
         Finally
             Monitor.Exit(Me)
