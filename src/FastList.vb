@@ -86,7 +86,7 @@ Partial Friend Class FastList(Of T) : Implements IValueCollection(Of T), IItemSe
     ''' <returns>A length-sized subset of the source array</returns>
     Friend Function GetRange(ByVal i As Integer, ByVal d As Integer) As T()
         Dim m As Integer = Count
-        If i + d >= m Then d = m - i - 1
+        If i + d > m Then d = m - i
         Dim f(d - 1) As T
         Array.Copy(_items, i, f, 0, d)
         Return f
