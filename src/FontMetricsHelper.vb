@@ -32,13 +32,13 @@ Friend Module FontMetricsHelper
                 b = g.MeasureString("MWQypq" & vbCrLf & "MWQypq" & vbCrLf & "MWQypq", f, b, Nothing)
             End Using
         Finally
-            If IntPtr.Zero <> c Then API.DeleteDC(c)
+            If IntPtr.Zero <> c Then API.ReleaseDC(AppCore.fh, c)
         End Try
 
         e = b.Height - a.Height
         s *= SystemMonitor.GraphicsDpiScale
         d = SystemMonitor.DpiScale
-        Return New BaseMetrics(a.Width * d / (s * 6.0F), e * d / s, (a.Height - e) * d / s)
+        Return New BaseMetrics(a.Width * d / (s * 6.0F), (a.Height - e) * d / s, e * d / s)
     End Function
 
     ''' <summary>
@@ -161,7 +161,7 @@ Friend Module FontMetricsHelper
             Case GraphicsUnit.Pixel
                 d = f.Size
             Case GraphicsUnit.Point
-                d = f.Size * SystemMonitor.DpiScale * 0.75F
+                d = f.Size * SystemMonitor.DpiScale / 0.75F
             Case GraphicsUnit.Document
                 d = f.Size * SystemMonitor.DpiScale * 0.32F
             Case Else
@@ -234,7 +234,7 @@ Failed:
                 End Using
             End If
         Finally
-            If IntPtr.Zero <> b Then API.DeleteDC(b)
+            If IntPtr.Zero <> b Then API.ReleaseDC(IntPtr.Zero, b)
         End Try
 
         ' Thrown when no screen device context could be obtained.
@@ -258,7 +258,7 @@ Failed:
         End Function
 
         Friend Function FromPixels(ByVal Height As Integer) As Integer
-            Return ToPixels(CInt((Height - Ascent) / Spacing))
+            Return ToPixels(CInt((Height - Ascent) / Spacing) + 1)
         End Function
 
         Public Sub New(ByVal Width As Single, ByVal Ascent As Single, ByVal Spacing As Single)
