@@ -107,7 +107,7 @@ Module GraphicsResources
             Dim item As Record = TryCast(x, Record)
             ' One operand must be a Record and the other a String key. Any other mix fails on the
             ' casts with InvalidCastException.
-            If item Is Nothing Then Return String.CompareOrdinal(DirectCast(y, Record).AK, DirectCast(x, String))
+            If item Is Nothing Then Return String.CompareOrdinal(DirectCast(x, String), DirectCast(y, Record).AK)
             Return String.CompareOrdinal(item.AK, DirectCast(y, String))
         End Function
     End Class
