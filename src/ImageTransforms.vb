@@ -57,8 +57,12 @@ Friend Module ImageTransforms
          ' Up to 90°, shifting right by h·sin brings the rotated bottom-left corner to x = 0.
          If a <= 90 Then
           gg.TranslateTransform(CSng(he), 0, MatrixOrder.Prepend)
-         Else
+         ElseIf a <= 180 Then
           gg.TranslateTransform(CSng(tx), CSng(ty), MatrixOrder.Prepend)
+         ElseIf a <= 270 Then
+          gg.TranslateTransform(CSng(tx - he), CSng((a1 * dw) + ty), MatrixOrder.Prepend)
+         Else
+          gg.TranslateTransform(0, CSng(a1 * dw), MatrixOrder.Prepend)
          End If
          ' With Prepend, drawn points are rotated first and then translated.
          gg.RotateTransform(a, MatrixOrder.Prepend)
