@@ -28,7 +28,7 @@ Friend Module Localizer
                 If OD IsNot Nothing AndAlso OD.Count < 1024 Then
                     ' A title starting with U+202B (right-to-left embedding) switches the process
                     ' and message boxes to right-to-left layout.
-                    If OD.TryGetValue("title", N) AndAlso N(0) = ChrW(&H202B) Then
+                    If OD.TryGetValue("title", N) AndAlso Not String.IsNullOrEmpty(N) AndAlso N(0) = ChrW(&H202B) Then
                         API.SetProcessDefaultLayout(1)
                         RTL = True
                         LayoutStyle = MsgBoxStyle.MsgBoxRight Or MsgBoxStyle.MsgBoxRtlReading

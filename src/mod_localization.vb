@@ -24,7 +24,7 @@ Friend Module mod_localization
                 If cp IsNot Nothing AndAlso cp.Count < 1024 Then
 					' A title that starts with U+202B switches the process and message boxes to
 					' right-to-left.
-					If cp.TryGetValue("title", c) AndAlso c(0) = ChrW(&H202B) Then
+					If cp.TryGetValue("title", c) AndAlso Not String.IsNullOrEmpty(c) AndAlso c(0) = ChrW(&H202B) Then
 						API.SetProcessDefaultLayout(1)
 						RTL = True : MRL = MsgBoxStyle.MsgBoxRight Or MsgBoxStyle.MsgBoxRtlReading
 					End If
