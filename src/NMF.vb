@@ -180,6 +180,7 @@ Friend NotInheritable Class RecordList
 	''' </summary>
 	Public Function SetAt(ByVal k As Integer, ByVal v As Record) As Record
 		Dim items() As Record = Values : Dim old As Record = items(k)
+		If v IsNot Nothing Then v.key = old.key
 		items(k) = v : KeyIndex(old.key) = v
 		If _sortState < 0 OrElse _sortState = 2 Then
 			' A different name can break the sorted order, so the next lookup re-sorts.
