@@ -202,6 +202,8 @@ Module NativeFileEnumerator
                         r.Add(New FileEntry(findData))
                         Do While FindNextFile(handle, findData)
                             If (findData.FileAttributes And 16) = 16 Then
+                                Dim dirName As String = findData.FileName
+                                If dirName.Length <= 2 AndAlso dirName(0) = "."c AndAlso (dirName.Length <= 1 OrElse dirName(1) = "."c) Then Continue Do
                                 d = New FastList(Of DirectoryEntry)(16)
                                 d.Add(New DirectoryEntry(findData))
                                 GoTo L3
@@ -340,15 +342,16 @@ L1:
                                 fileCount += 1UI
                             End If
                         End While
-                        ' The running factor takes in this level's folder count, which includes
-                        ' the folder being entered.
-                        factor *= dirCount
+                        ' This level's files count once per folder of the levels above; then the
+                        ' running factor takes in this level's folder count, which includes the
+                        ' folder being entered.
                         If fileCount > 0UI Then
                             CK = CK + fileCount * factor
                             A7 = A7 + totalSize * factor
                             fileCount = 0UI
                             totalSize = 0UL
                         End If
+                        factor *= dirCount
                         dirCount = 1UI
                         ' Leaving the Try by GoTo runs the inner Finally, so the parent handle is
                         ' closed before the child search opens.
@@ -359,7 +362,11 @@ L2:
                         totalSize += size.vU
                         fileCount += 1UI
                         While FindNextFile(handle, buffer)
-                            If (ReadInt32(buffer, 0) And 16) = 16 Then GoTo L1
+                            If (ReadInt32(buffer, 0) And 16) = 16 Then
+                                Dim dirChars As Integer = ReadInt32(namePtr, 0)
+                                If dirChars = 46 OrElse (dirChars = 3014702 AndAlso ReadInt16(namePtr, 4) = 0) Then Continue While
+                                GoTo L1
+                            End If
                             size.b = ReadInt32(buffer, sizeHighOffset)
                             size.a = ReadInt32(buffer, sizeLowOffset)
                             totalSize += size.vU
@@ -478,7 +485,7 @@ L2:
         End Operator
 
         Public Overrides Function GetHashCode() As Integer
-            Return (CreationTime Xor LastWriteTime Xor Size Xor CULng(Path.GetHashCode Xor Extension.GetHashCode)).GetHashCode
+            Return (CreationTime Xor LastWriteTime Xor Size).GetHashCode Xor Path.GetHashCode
         End Function
         Public Overrides Function Equals(ByVal o As Object) As Boolean
             If o Is Nothing OrElse Not TypeOf o Is FileStamp Then Return False
