@@ -37,12 +37,14 @@ Friend MustInherit Class PlaceWindowBase : Inherits StatefulForm
 
 	Private Sub PulseWaiters()
 		Dim gate As Integer() = _layoutLock
-		' TryEnter keeps this from blocking. When the gate is held, the pulse is skipped.
-		If Monitor.TryEnter(gate) Then
+		' Enter blocks until the gate is free. A waiter releases the gate only inside Wait,
+		' so it is already waiting when the pulse is sent.
+		Monitor.Enter(gate)
+		Try
 			If _waitingCount > 0 Then Monitor.Pulse(gate)
-
+		Finally
 			Monitor.Exit(gate)
-		End If
+		End Try
 	End Sub
 	Private Sub EnterLayout()
 		' The exchange makes repeated calls count the window only once.
