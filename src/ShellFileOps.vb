@@ -28,7 +28,7 @@ Friend Module ShellFileOps
     End Sub
 
     ''' <summary>
-    ''' Strips one trailing backslash, e.g. "C:\Dir\" becomes "C:\Dir". Throws ArgumentException for
+    ''' Strips one trailing backslash, e.g. "C:\Dir\" becomes "C:\Dir"; a root such as "C:\" is kept. Throws ArgumentException for
     ''' "" or a lone "\".
     ''' </summary>
     Private Function TrimSlash(ByVal p As String) As String
@@ -36,7 +36,7 @@ Friend Module ShellFileOps
         If a > 0 Then
             a -= 1
             If p(a) <> "\"c Then Return p
-            If a > 0 Then Return p.Substring(0, a)
+            If a > 0 Then Return If(p(a - 1) = ":"c, p, p.Substring(0, a))
         End If
         Throw New ArgumentException()
     End Function
