@@ -176,7 +176,7 @@ ish:
   SyncLock GateState
    If GateState(0) <> 0 Then Exit Sub
    ' Reserving the state before the thread starts blocks a second prompt.
-   GateState(0) = 3
+   GateState(0) = 5
   End SyncLock
   Dim er As InvokerThread
   er = New InvokerThread(AddressOf ShowLockPrompt)
