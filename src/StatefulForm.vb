@@ -64,10 +64,10 @@ Friend MustInherit Class StatefulForm : Inherits FormBase
     End Sub
 
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
-        ' e.Cancel is read before the base call raises FormClosing. A cancel already set here
+        ' e.Cancel is read after the base call raises FormClosing. A cancel set by then
         ' moves Closing back to Running, so Close can run again.
-        If e.Cancel Then Interlocked.CompareExchange(_state, StateRunning, StateClosing)
         MyBase.OnFormClosing(e)
+        If e.Cancel Then Interlocked.CompareExchange(_state, StateRunning, StateClosing)
     End Sub
 
     Protected Overrides Sub DestroyHandle()
@@ -81,6 +81,9 @@ Friend MustInherit Class StatefulForm : Inherits FormBase
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Shutdown()
+        RemoveHandler CountActive, AddressOf CountIfActive
+        RemoveHandler ReleaseRequested, AddressOf RequestRelease
+        RemoveHandler ShutdownRequested, AddressOf Shutdown
         MyBase.Dispose(disposing)
     End Sub
 
