@@ -186,7 +186,8 @@ Friend Function CreateSmallKindBitmap(ByVal c As Int32) As Bitmap
                         swh = New SolidBrush(Color.FromArgb(-8934101))
                         g.FillPath(swh, PlusPath)
                     Case 2
-                        g.TranslateTransform(0.0!, mDPI.ScaledWidth35, MatrixOrder.Prepend)
+                        ' The 13-unit arrow is centred in the 16-unit cell: 1.5 units, scaled by DpiScale.
+                        g.TranslateTransform(0.0!, 1.5!, MatrixOrder.Prepend)
                         swh = New SolidBrush(Color.FromArgb(-12216367))
                         g.FillPath(swh, ArrowPath)
                     Case 3
@@ -350,7 +351,7 @@ Friend Function RenderScaledKindBitmap(ByVal w As Int32,
             g.PixelOffsetMode = PixelOffsetMode.HighQuality
             Select Case c
                 Case 13
-                    g.ScaleTransform(w / 28.0!, h / 16.0!)
+                    g.ScaleTransform(w / 24.0!, h / 16.0!)
                     g.FillPath(z, EyePath)
                     g.FillEllipse(z, PupilOffset + 4.0!, 4.0!, 4.0!, 4.0!)
                 Case 5

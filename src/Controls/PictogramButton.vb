@@ -115,7 +115,7 @@ Partial Friend NotInheritable Class PictogramButton : Inherits Control
     ' The glyph sizes are the units RenderScaledKindBitmap lays each kind out in.
     Dim uw, uh As Int32
     Select Case Me._pictogramIndex
-      Case 13 : uw = 28 : uh = 16
+      Case 13 : uw = 24 : uh = 16
       Case 5 : uw = 18 : uh = 16
       Case 2 : uw = 12 : uh = 14
       Case 4 : uw = 16 : uh = 17
