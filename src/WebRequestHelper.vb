@@ -75,6 +75,7 @@ Module WebRequestHelper
                         b = s.Read(Buffer, 0, 16384)
 
                         If b = 0 Then
+                            result = Nothing
                             GoTo Last
                         End If
 
