@@ -183,11 +183,17 @@ Partial Friend NotInheritable Class dialogAdvancedSettings
                 ' again on save. With the default True, the box starts unchecked.
                 initialBasicComposition = Not .GetOrDefault("chb", True)
                 BasicCompositionBox.Checked = initialBasicComposition
+                If initialBasicComposition Then
+                    initialAllowComposition = False
+                    AllowCompositionBox.Enabled = False
+                    AllowCompositionBox.Checked = False
+                End If
 
             Else
 
                 ' Without basic colors, both composition boxes are locked and display fixed
-                ' values. Their initial fields keep their default False.
+                ' values. Their initial fields match those fixed values.
+                initialBasicComposition = True
                 AllowCompositionBox.Enabled = False
                 BasicCompositionBox.Enabled = False
 
@@ -306,7 +312,7 @@ Partial Friend NotInheritable Class dialogAdvancedSettings
 
 
     Private Sub OptionBox_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles ProcessLargeFilesBox.PreviewKeyDown, EstimateDirectoriesBox.PreviewKeyDown, BasicCompositionBox.PreviewKeyDown, _
-       AllowCompositionBox.PreviewKeyDown
+       AllowCompositionBox.PreviewKeyDown, PreferShellBox.PreviewKeyDown
         ' Masking with KeyCode drops modifier bits, so Shift+Enter or Ctrl+Escape act like the
         ' plain keys.
         Select Case e.KeyData And Keys.KeyCode
