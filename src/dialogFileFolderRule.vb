@@ -536,6 +536,10 @@ Partial Friend NotInheritable Class dialogFileFolderRule : Inherits ThemedForm
                 Me.DestinationBox.ShowBalloon(Localizer.Translate("Destination path does not exist"), Localizer.Translate("Destination path must point to existing location."), 3)
                 Exit Sub
             End If
+            If destinationPath.Equals(sourcePath) Then
+                Me.DestinationBox.ShowBalloon(Localizer.Translate("Paths have to be different"), Localizer.Translate("Monitored and destination paths have to be different."), 3)
+                Exit Sub
+            End If
         End If
 
         If Me.NameOption.Checked Then
