@@ -142,6 +142,9 @@ Friend NotInheritable Class dialogPortabilityLocal
 			'delete copy
 			ShellFileOps.Delete(p & "AldaRix.exe", True, True)
 			ShellFileOps.Delete(p & "Places\", True, True)
+		Catch
+		End Try
+		Try
 			Me.Invoke(completeInvoker)
 		Catch
 		End Try
@@ -432,7 +435,6 @@ Friend NotInheritable Class dialogPortabilityLocal
 					CreateButton.Enabled = False
 				End If
 			Finally
-				Me.isLoaded = False
 			End Try
 		End If
 	End Sub
