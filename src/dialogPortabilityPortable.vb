@@ -154,6 +154,8 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
                 Next
             End If
 
+            If _state3 <> 1 Then Throw New Exception
+
             ' Registry errors are swallowed, so a failed auto-start entry does not turn a finished
             ' copy into a failure.
             If _autoStart Then
@@ -302,7 +304,7 @@ Partial Friend NotInheritable Class dialogPortabilityPortable
                 If CreateLocalRadio.Checked Then
                     _state3 = 1
 
-                    ActionButton.Enabled = False
+                    ActionButton.Enabled = True
 
                     ProgressPanel.Visible = True
                     OptionsPanel.Visible = False
