@@ -3,7 +3,7 @@ Partial Friend NotInheritable Class dialogQuickSetup
     Private _closeAllowed, _previewReady As Boolean
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
-        ' Only user-initiated closes are questioned. ApplySetup sets _closeAllowed in its Finally
+        ' Only user-initiated closes are questioned. ApplySetup sets _closeAllowed right
         ' before calling Close, so that close goes through without the prompt.
         If e.CloseReason = CloseReason.UserClosing AndAlso Not _closeAllowed Then
             If MsgBox(Localizer.Translate("~n set up was not finished.").Replace("~n", "AldaRix") & vbCrLf & vbCrLf & Localizer.Translate("Skip set up?"), MsgBoxStyle.Exclamation + MsgBoxStyle.YesNo + Localizer.LayoutStyle, Localizer.Translate("Skip Set Up?")) = MsgBoxResult.Yes Then _closeAllowed = True Else e.Cancel = True
@@ -105,7 +105,7 @@ skipCrDir:                  With primary
                             Select Case tile.type
                                 ' minWidth is assigned only for type 0. Other types keep the
                                 ' previous value, which is 0 before any type-0 tile.
-                                Case 0 : minWidth = mDPI.Scaled108 : mDPI.Scaled100 = mDPI.Scaled163
+                                Case 0 : minWidth = mDPI.Scaled108
                             End Select
                             ' Grow to the minimum. If the tile would pass the screen edge, shift
                             ' it back by the growth. E.g. posX 1800, width 100, minimum 200: the
@@ -141,8 +141,8 @@ newSu:                  Next
                 _closeAllowed = True : DialogResult = DialogResult.Yes
             Else : _closeAllowed = True : DialogResult = DialogResult.No
             End If
-        Finally : _closeAllowed = True
-        End Try : Close()
+        Finally
+        End Try : _closeAllowed = True : Close()
     End Sub
 
     'Finish handler
