@@ -199,7 +199,7 @@ Friend NotInheritable Class dialogSorting : Inherits ThemedForm
             End If
             ' Remaining work times whole elapsed units, divided by the work done. For example,
             ' with maximum 1000, value 250 and hTs returning 30000: 750 * 30 \ 250 = 90.
-            Dim seconds As Int32 = (_progressMaximum - _progressValue) * CInt(API.hTs(_startTick) \ 1000UI) \ _progressValue
+            Dim seconds As Int32 = CInt(Math.Min(CLng(_progressMaximum - _progressValue) * CLng(API.hTs(_startTick) \ 1000UI) \ _progressValue, Int32.MaxValue))
             ' The title is only set again when the estimate changes.
             If _lastEstimate = seconds Then Exit Sub
             _lastEstimate = seconds
