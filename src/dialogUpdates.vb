@@ -220,15 +220,15 @@ disableOk:
     End Sub
 
     Private Sub CheckIntervalCombo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CheckIntervalCombo.SelectedIndexChanged
-        ' These handlers track changes only when settings were stored. On a first save, the
-        ' schedule and auto-apply keys are not written.
-        If hasSavedSettings AndAlso currentMode <> 0 Then
+        ' The schedule and auto-apply handlers track changes once loading has finished, so a
+        ' first save also writes a changed interval, retry delay or auto-apply choice.
+        If isLoaded AndAlso currentMode <> 0 Then
             selectedIntervalIndex = CheckIntervalCombo.SelectedIndex : intervalChanged = selectedIntervalIndex <> savedIntervalIndex : UpdateOkState()
         End If
     End Sub
 
     Private Sub RetryCombo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles RetryCombo.SelectedIndexChanged
-        If hasSavedSettings AndAlso currentMode <> 0 Then
+        If isLoaded AndAlso currentMode <> 0 Then
             selectedRetryIndex = RetryCombo.SelectedIndex : retryChanged = selectedRetryIndex <> savedRetryIndex : UpdateOkState()
         End If
     End Sub
@@ -240,7 +240,7 @@ disableOk:
     End Sub
 
     Private Sub AutoApplyCheck_CheckedChanged(sender As Object, e As EventArgs) Handles AutoApplyCheck.CheckedChanged
-        If hasSavedSettings AndAlso currentMode <> 0 Then
+        If isLoaded AndAlso currentMode <> 0 Then
             autoApply = AutoApplyCheck.Checked : autoApplyChanged = autoApply <> savedAutoApply : UpdateOkState()
         End If
     End Sub
