@@ -54,7 +54,7 @@ Friend MustInherit Class fini_counter : Inherits Record
 			h = mDPI.Px23
 		End If
 		w = width
-		Dim newImage As Image = New Bitmap(width, mDPI.Px20, Imaging.PixelFormat.Format32bppPArgb)
+		Dim newImage As Image = New Bitmap(width, h, Imaging.PixelFormat.Format32bppPArgb)
 		Try
 			Using gr As Graphics = Graphics.FromImage(newImage)
 				gr.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
