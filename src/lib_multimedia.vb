@@ -157,7 +157,7 @@ Partial NotInheritable Class lib_multimedia : Inherits SF
 				mu = Nothing
 			End If
 		End If
-		If CHF IsNot Nothing Then CHF.Invoke(E0)
+		If CHF IsNot Nothing Then CHF.Invoke(If(E0 = cr_p, cr_e, E0))
 		CHF = Nothing
 	End Sub
 
