@@ -84,7 +84,14 @@ Partial Friend NotInheritable Class lib_shortcut
                 Dim p As String = Nothing
                 ' A location whose display name starts with "::" is stored without those two
                 ' characters as a kind-1 entry; anything else is treated as a file path.
-                If i2.GetIDList(iip) = 0 AndAlso shll.DIA(iip, p) AndAlso p.Length > 1 AndAlso p(0) = ":"c AndAlso p(1) = ":"c Then
+                Dim dn As Boolean
+                Try
+                    dn = i2.GetIDList(iip) = 0 AndAlso shll.DIA(iip, p)
+                Finally
+                    If IntPtr.Zero <> iip Then API.ILFree(iip)
+                    iip = IntPtr.Zero
+                End Try
+                If dn AndAlso p.Length > 1 AndAlso p(0) = ":"c AndAlso p(1) = ":"c Then
                     p = p.Substring(2)
                     Z7a2 = New DEN(p, 1)
                     iip = API.GlobalAlloc(0, lb.tBN)
@@ -169,11 +176,11 @@ Partial Friend NotInheritable Class lib_shortcut
                     End Try
                 End If
 
-                ' Only show-command values 2 and 3 are kept; any other value skips to E1, leaving
+                ' Only show-command values 2, 3 and 7 are kept; any other value skips to E1, leaving
                 ' flag 16 unset and EM at 0.
                 If i2.GetShowCmd(i) = 0 Then            ' OK
                     Select Case i
-                        Case 2, 3
+                        Case 2, 3, 7
                         Case Else
                             GoTo E1
                     End Select

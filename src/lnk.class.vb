@@ -114,10 +114,10 @@ Partial Friend NotInheritable Class lib_shortcut
 L0:
             Dim nShowCmd As Integer
             If lnk.GetShowCmd(nShowCmd) = 0 Then
-                ' Only minimized (2) and maximized (3) are kept. Any other value leaves bit 16
-                ' clear.
+                ' Only minimized (2, or 7 as the shell reports it) and maximized (3) are kept. Any
+                ' other value leaves bit 16 clear.
                 Select Case nShowCmd
-                    Case 2, 3
+                    Case 2, 3, 7
                         data.ShowCommand = CByte(nShowCmd)
                         flags = flags Or 16
                 End Select
