@@ -9,7 +9,7 @@ Friend NotInheritable Class lib_tags_music
     Private Shared Function DEH(<[In]> ByVal AI As Stream, <[In]> ByVal AL() As Byte, <Out> ByRef l As Int32) As Boolean
         Try
             If AI.Read(AL, 0, 6) = 6 Then
-                l = (CInt(AL(3)) << 6) Or (CInt(AL(4)) << 7) Or CInt(AL(5))
+                l = (CInt(AL(3)) << 16) Or (CInt(AL(4)) << 8) Or CInt(AL(5))
                 Return (l > 0)
             End If
         Catch
@@ -17,10 +17,11 @@ Friend NotInheritable Class lib_tags_music
         Return False
     End Function
     '
-    Private Shared Function DEC(<[In]> ByVal AI As Stream, <[In]> ByVal AL() As Byte, <Out> ByRef l As Int32, <Out> ByRef f As Int16) As Boolean
+    Private Shared Function DEC(<[In]> ByVal AI As Stream, <[In]> ByVal AL() As Byte, <Out> ByRef l As Int32, <Out> ByRef f As Int16, ByVal v As Byte) As Boolean
         Try
             If AI.Read(AL, 0, 10) = 10 Then
-                l = (CInt(AL(4)) << 5) Or (CInt(AL(4)) << 6) Or (CInt(AL(6)) << 7) Or CInt(AL(7))
+                ' v2.4 sizes are synchsafe (7 bits a byte), v2.3 sizes plain big-endian.
+                l = If(v = 4, (CInt(AL(4)) << 21) Or (CInt(AL(5)) << 14) Or (CInt(AL(6)) << 7), (CInt(AL(4)) << 24) Or (CInt(AL(5)) << 16) Or (CInt(AL(6)) << 8)) Or CInt(AL(7))
                 If l > 0 Then
                     f = BitConverter.ToInt16(AL, 8)
                     Return True
@@ -31,20 +32,20 @@ Friend NotInheritable Class lib_tags_music
         Return False
     End Function
     '
-    Private Shared Function gEH(<[In]> ByVal AI As Stream, <[In]> ByVal AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef k As Int32) As Boolean
+    Private Shared Function gEH(<[In]> ByVal AI As Stream, <[In]> ByRef AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef k As Int32) As Boolean
         If l > 0 Then
             If bl < l Then
                 bl = l
                 ReDim AL(l - 1)
             End If
             If AI.Read(AL, 0, l) = l Then
-                If (f And dt_g) = dt_g Then
+                If (f And &H80) = &H80 Then
                     Dim aJ(l - 1) As Byte
                     Dim n As Int32
                     Dim m As Int32
                     Do
                         If AL(n) = 255 Then
-                            If n < k Then
+                            If n < l - 1 Then
                                 n += 1
                                 If AL(n) <> 0 Then
                                     aJ(m) = 255
@@ -59,7 +60,7 @@ Friend NotInheritable Class lib_tags_music
                             aJ(m) = AL(n)
                             m += 1
                         End If
-                        If n < k Then
+                        If n < l - 1 Then
                             n += 1
                         Else
                             Exit Do
@@ -76,12 +77,13 @@ Friend NotInheritable Class lib_tags_music
         Return False
     End Function
     '
-    Private Shared Function gEC(<[In]> ByVal AI As Stream, <[In]> ByVal AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef k As Int32) As Boolean
+    Private Shared Function gEC(<[In]> ByVal AI As Stream, <[In]> ByRef AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef k As Int32) As Boolean
         If (f And 1) = 1 Then
             If AI.Read(AL, 0, 4) <> 4 Then
                 Return False
             End If
-            k = (CInt(AL(0)) << 5) Or (CInt(AL(0)) << 6) Or (CInt(AL(2)) << 7) Or CInt(AL(3))
+            k = (CInt(AL(0)) << 21) Or (CInt(AL(1)) << 14) Or (CInt(AL(2)) << 7) Or CInt(AL(3))
+            l -= 4
         End If
         If l > 0 Then
             If bl < l Then
@@ -95,7 +97,7 @@ Friend NotInheritable Class lib_tags_music
                     Dim m As Int32
                     Do
                         If AL(n) = 255 Then
-                            If n < k Then
+                            If n < l - 1 Then
                                 n += 1
                                 If AL(n) <> 0 Then
                                     aJ(m) = 255
@@ -110,7 +112,7 @@ Friend NotInheritable Class lib_tags_music
                             aJ(m) = AL(n)
                             m += 1
                         End If
-                        If n < k Then
+                        If n < l - 1 Then
                             n += 1
                         Else
                             Exit Do
@@ -120,9 +122,20 @@ Friend NotInheritable Class lib_tags_music
                     l = m
                 End If
                 If (f And dt_g) = dt_g Then
-                    Dim oO As New DeflateStream(AI, CompressionMode.Decompress)
+                    ' zlib data: the 2-byte header is skipped; Read may return less than asked.
+                    If k <= 0 OrElse l < 2 Then Return False
+                    Dim oO As New DeflateStream(New MemoryStream(CType(AL.Clone(), Byte()), 2, l - 2), CompressionMode.Decompress)
                     Try
-                        l = AI.Read(AL, 0, k)
+                        If bl < k Then
+                            bl = k
+                            ReDim AL(k - 1)
+                        End If
+                        l = 0
+                        Do
+                            Dim r As Int32 = oO.Read(AL, l, k - l)
+                            If r <= 0 Then Exit Do
+                            l += r
+                        Loop While l < k
                     Finally
                         oO.Dispose()
                     End Try
@@ -146,7 +159,7 @@ Friend NotInheritable Class lib_tags_music
                 Case 1
                     If k > 2 Then
                         If AL(1) = &HFF AndAlso AL(2) = &HFE Then
-                            z = srf.C55.GetString(AL, 1, k - 1)
+                            z = System.Text.Encoding.Unicode.GetString(AL, 3, k - 3)
                         Else
                             z = srf.OA.GetString(AL, 1, k - 1)
                         End If
@@ -166,7 +179,7 @@ Friend NotInheritable Class lib_tags_music
         Return True
     End Function
     '
-    Private Shared Function yEC(<[In]> ByVal AI As Stream, <[In]> ByVal AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef z As String, Optional ByVal tx As Boolean = True) As Boolean
+    Private Shared Function yEC(<[In]> ByVal AI As Stream, <[In]> ByRef AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef z As String, Optional ByVal tx As Boolean = True) As Boolean
         Dim yXPX As Int32
         If Not gEC(AI, AL, f, l, bl, yXPX) OrElse Not yX(AL, yXPX, tx, z) Then
             Return False
@@ -174,7 +187,7 @@ Friend NotInheritable Class lib_tags_music
         Return True
     End Function
     '
-    Private Shared Function yEH(<[In]> AI As Stream, <[In]> AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef z As String, Optional ByVal tx As Boolean = True) As Boolean
+    Private Shared Function yEH(<[In]> AI As Stream, <[In]> ByRef AL() As Byte, ByVal f As Int16, ByVal l As Int32, ByRef bl As Int32, ByRef z As String, Optional ByVal tx As Boolean = True) As Boolean
         Dim yXPX As Int32
         If Not gEH(AI, AL, f, l, bl, yXPX) OrElse Not yX(AL, yXPX, tx, z) Then
             Return False
@@ -194,21 +207,21 @@ Friend NotInheritable Class lib_tags_music
                         Select Case AL(3)
                             Case 2 ' ID3, v2.2
                                 Dim z As Int32
-                                Dim f As Int16 = BitConverter.ToInt16(AL, 8)
+                                Dim f As Int16 = AL(5)
                                 Dim l As UInt32
                                 Do While DEH(AI, AL, z)
                                     l = BitConverter.ToUInt32(AL, 0) << 8
                                     If l = &H32545400UI Then ' TT2
                                         If Not yEH(AI, AL, f, z, b, zt.CL, True) Then GoTo lIO
-                                    ElseIf l = &H414F5400UI Then ' TOA
+                                    ElseIf l = &H31505400UI Then ' TP1
                                         If Not yEH(AI, AL, f, z, b, zt.DER, True) Then GoTo lIO
                                     ElseIf l = &H4C415400UI Then ' TAL
                                         If Not yEH(AI, AL, f, z, b, zt.DEY, True) Then GoTo lIO
                                     ElseIf l = &H45595400UI Then ' TYE
-                                        If Not yEH(AI, AL, f, z, b, s, True) OrElse s.Length <> 4 Then GoTo lIO
-                                        zt.DE0(s)
+                                        If Not yEH(AI, AL, f, z, b, s, True) Then GoTo lIO
+                                        If s.Length = 4 Then zt.DE0(s)
                                     ElseIf l = &H4B525400UI Then ' TRK
-                                        If Not yEH(AI, AL, f, z, b, s, True) OrElse s.Length <= 2 Then GoTo lIO
+                                        If Not yEH(AI, AL, f, z, b, s, True) Then GoTo lIO
                                         zt.DEV(s)
                                     Else
                                         AI.Position += z
@@ -220,7 +233,8 @@ Friend NotInheritable Class lib_tags_music
                                 Dim z As Int32
                                 Dim f As Int16
                                 Dim l As UInt32
-                                Do While DEC(AI, AL, z, f)
+                                Dim v As Byte = AL(3)
+                                Do While DEC(AI, AL, z, f, v)
                                     l = BitConverter.ToUInt32(AL, 0)
                                     If l = &H32544954UI Then ' TIT2
                                         If Not yEC(AI, AL, f, z, b, zt.CL, True) Then GoTo lIO
@@ -229,10 +243,10 @@ Friend NotInheritable Class lib_tags_music
                                     ElseIf l = &H424C4154UI Then ' TALB
                                         If Not yEC(AI, AL, f, z, b, zt.DEY, True) Then GoTo lIO
                                     ElseIf l = &H52455954UI Then ' TYER
-                                        If Not yEC(AI, AL, f, z, b, s, True) OrElse s.Length <> 4 Then GoTo lIO
-                                        zt.DE0(s)
+                                        If Not yEC(AI, AL, f, z, b, s, True) Then GoTo lIO
+                                        If s.Length = 4 Then zt.DE0(s)
                                     ElseIf l = &H4B435254UI Then ' TRCK
-                                        If Not yEC(AI, AL, f, z, b, s, True) OrElse s.Length <= 2 Then GoTo lIO
+                                        If Not yEC(AI, AL, f, z, b, s, True) Then GoTo lIO
                                         zt.DEV(s)
                                     Else
                                         AI.Position += z
