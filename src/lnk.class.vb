@@ -25,9 +25,15 @@ Partial Friend NotInheritable Class lib_shortcut
 
             Dim idl As IntPtr
             Dim s As String
+            Dim isShellTarget As Boolean
             ' Only targets whose display path starts with "::" take the shell-namespace branch,
             ' and that prefix is dropped before storing.
-            If lnk.GetIDList(idl) = 0 AndAlso ShellLauncher.TryGetDisplayPathFromItem(idl, s) AndAlso s.Length > 1 AndAlso s(0) = ":"c AndAlso s(1) = ":"c Then
+            Try
+                isShellTarget = lnk.GetIDList(idl) = 0 AndAlso ShellLauncher.TryGetDisplayPathFromItem(idl, s) AndAlso s.Length > 1 AndAlso s(0) = ":"c AndAlso s(1) = ":"c
+            Finally
+                If IntPtr.Zero <> idl Then API.ILFree(idl)
+            End Try
+            If isShellTarget Then
                 s = s.Substring(2)
                 data = New ShortcutData(s, 1)
                 buffer = API.GlobalAlloc(0, AppConfig.PathBufferBytes)
