@@ -266,7 +266,7 @@ End Sub
 Private Sub RequestScale(ByVal v As Double)
 If _requestedScale <> v Then
 If v = _scale Then
-Text = _titleText
+_requestedScale = v : Text = _titleText
 Else
 _requestedScale = v
 Text = _rescalingTitleFormat.Replace("~n", _displayName).Replace("~p", Math.Round(100 * v, 2).ToString())
@@ -655,8 +655,8 @@ End Sub
 Private Sub EndSelection()
 Try
 _selecting = False : _zoomEnabled = _scalable
-' Copies only a stroke longer than 3; the Finally still disposes the path when this returns early.
-If _strokeLength > 3 Then CopySelection() Else Return
+' Copies only a stroke longer than 3; the Finally disposes the path either way.
+If _strokeLength > 3 Then CopySelection()
 Finally
 _selectionPath.Dispose() : _selectionPath = Nothing
 End Try
