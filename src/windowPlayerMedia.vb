@@ -264,6 +264,7 @@ Friend NotInheritable Class windowPlayerMedia
                     Exit Sub
                 Case &H202 ' WM_LBUTTONUP
                     If Zmd Then
+                        Zmd = False
                         CLB = False
                         If zri Then
                             zri = False
@@ -292,7 +293,7 @@ Friend NotInheritable Class windowPlayerMedia
                     End If
                 Case &H201 ' WM_LBUTTONDOWN
                     If Not Zmd Then
-                        Zmd = False
+                        Zmd = True
                         If Not CK6 Then
                             CLB = True
                             zrw = API.SetTimer(fh, zrw, 500UI, 0)
@@ -484,10 +485,10 @@ Friend NotInheritable Class windowPlayerMedia
                     API.KillTimer(fh, h)
                 End If
             End If
-            If CK9 > CULng(i) Then
-                CK9 -= CULng(i)
+            If CK9 > CULng(i) * 1000UL Then
+                CK9 -= CULng(i) * 1000UL
                 mzs.u(CK9)
-                API.mciSendString("seek npv to " & CK9.ToString & "000", Nothing, 0, IntPtr.Zero)
+                API.mciSendString("seek npv to " & CK9.ToString, Nothing, 0, IntPtr.Zero)
             Else
                 CK9 = 0UL
                 mzs.u(0UL)
@@ -512,12 +513,12 @@ Friend NotInheritable Class windowPlayerMedia
                     API.KillTimer(fh, h)
                 End If
             End If
-            CK9 += CULng(i)
+            CK9 += CULng(i) * 1000UL
             If CK8 < CK9 Then
                 CK9 = CK8
             End If
             mzs.u(CK9)
-            API.mciSendString("seek npv to " & CStr(CK9) & "000", Nothing, 0, IntPtr.Zero)
+            API.mciSendString("seek npv to " & CStr(CK9), Nothing, 0, IntPtr.Zero)
             zts = API.SetTimer(fh, zts, 300UI, 1)
         End If
     End Sub
