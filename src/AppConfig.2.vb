@@ -20,21 +20,21 @@ Friend ActiveName As String, ItemCount As Integer,
  Priority As Integer = Process.GetCurrentProcess().Id
 
 ''' <summary>
-''' Constants the native calls take as IntPtr: ProcAddress1 is INVALID_HANDLE_VALUE, 3 and 4 the
+''' Constants the native calls take as IntPtr: InvalidHandleValue is INVALID_HANDLE_VALUE, 3 and 4 the
 ''' values 1 and 2 (ICON_BIG, TRUE, the timer's busy marks), 5 RT_ICON, 6 and 7 the byte sizes 4 and
-''' 8, 8 RT_GROUP_ICON, 9 a 1024-character reply buffer. NativeInfo is a marker no real handle
+''' 8, ResourceTypeGroupIcon RT_GROUP_ICON, ReplyBufferBytes a 1024-character reply buffer. NativeInfo is a marker no real handle
 ''' equals. The others stay zero.
 ''' </summary>
 Friend ReadOnly NativeInfo As New API.HandleHolder()
-Friend ReadOnly ProcAddress1 As IntPtr = New IntPtr(-1)
+Friend ReadOnly InvalidHandleValue As IntPtr = New IntPtr(-1)
 Friend ReadOnly ProcAddress2 As IntPtr
 Friend ReadOnly ProcAddress3 As IntPtr = New IntPtr(1)
 Friend ReadOnly ProcAddress4 As IntPtr = New IntPtr(2)
 Friend ReadOnly ProcAddress5 As IntPtr = New IntPtr(3)
 Friend ReadOnly ProcAddress6 As IntPtr = New IntPtr(4)
 Friend ReadOnly ProcAddress7 As IntPtr = New IntPtr(8)
-Friend ReadOnly ProcAddress8 As IntPtr = New IntPtr(14)
-Friend ReadOnly ProcAddress9 As IntPtr = New IntPtr(2048)
+Friend ReadOnly ResourceTypeGroupIcon As IntPtr = New IntPtr(14)
+Friend ReadOnly ReplyBufferBytes As IntPtr = New IntPtr(2048)
 Friend ReadOnly ProcAddress10 As IntPtr
 ''' <summary>
 ''' Byte count given to GlobalAlloc for the path buffers in lib_shortcut.TryLoadValue.

@@ -228,7 +228,7 @@ Friend NotInheritable Class FileHelper
 
     ''' <summary>
     ''' Opens the folder path for ReadDirectoryChangesW (list access, shared, backup semantics,
-    ''' overlapped). Returns AppConfig.ProcAddress1 (INVALID_HANDLE_VALUE) when it cannot.
+    ''' overlapped). Returns AppConfig.InvalidHandleValue (INVALID_HANDLE_VALUE) when it cannot.
     ''' </summary>
     Friend Shared Function HX(ByVal path As String) As IntPtr
         Return CreateFile(aNr(path), 1UI, 7UI, IntPtr.Zero, 3UI, &H42000000UI, IntPtr.Zero)

@@ -220,7 +220,7 @@ Friend MustInherit Class FileWatcherBase
         Try
             Dim dirHandle As IntPtr = FileHelper.HX(Path)
             Try
-                If dirHandle <> AppConfig.ProcAddress1 Then
+                If dirHandle <> AppConfig.InvalidHandleValue Then
                     Dim eventHandle As IntPtr = API.cE(IntPtr.Zero, False, False, IntPtr.Zero)
                     Try
                         If eventHandle <> IntPtr.Zero Then
@@ -335,7 +335,7 @@ Friend MustInherit Class FileWatcherBase
                     End Try
                 End If
             Finally
-                If dirHandle <> AppConfig.ProcAddress1 Then API.CloseHandle(dirHandle)
+                If dirHandle <> AppConfig.InvalidHandleValue Then API.CloseHandle(dirHandle)
             End Try
         Finally
             _worker = Nothing

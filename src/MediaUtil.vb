@@ -121,7 +121,7 @@ Module MediaUtil
                     Dim hb As IntPtr
                     Dim str As String()
 
-                    hb = API.GlobalAlloc(0, AppConfig.ProcAddress9)
+                    hb = API.GlobalAlloc(0, AppConfig.ReplyBufferBytes)
                     Try
                         ' The reply is left, top, width, height separated by spaces. Fields 2 and
                         ' 3 are the frame size.
@@ -370,7 +370,7 @@ ca:         Return False
             Dim hb As IntPtr
             Dim str As String()
 
-            hb = API.GlobalAlloc(0, AppConfig.ProcAddress9)
+            hb = API.GlobalAlloc(0, AppConfig.ReplyBufferBytes)
             Try
                 If API.mciSendString("set npv time format milliseconds", IntPtr.Zero, 0, IntPtr.Zero) = 0 AndAlso API.mciSendString("status npv length", hb, 1024, IntPtr.Zero) = 0 AndAlso Int32.TryParse(Marshal.PtrToStringUni(hb), z) AndAlso z > 0 Then
                     _duration = z

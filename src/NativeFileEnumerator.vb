@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Walks folders through the Win32 find functions. Each method opens and closes its own search
-''' handles. A handle equal to AppConfig.ProcAddress1 counts as a failed search: nothing is read and
+''' handles. A handle equal to AppConfig.InvalidHandleValue counts as a failed search: nothing is read and
 ''' FindClose is not called.
 ''' </summary>
 Module NativeFileEnumerator
@@ -107,7 +107,7 @@ Module NativeFileEnumerator
             )
 
         Try
-            If AppConfig.ProcAddress1 <> handle Then
+            If AppConfig.InvalidHandleValue <> handle Then
                 suffixLength = AZ.Length + 1
 
                 If EL Is Nothing Then
@@ -134,7 +134,7 @@ Module NativeFileEnumerator
                 Loop While FindNextFile(handle, findData)
             End If
         Finally
-            If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+            If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
         End Try
     End Sub
     ''' <summary>
@@ -153,7 +153,7 @@ Module NativeFileEnumerator
             )
 
         Try
-            If AppConfig.ProcAddress1 <> handle Then
+            If AppConfig.InvalidHandleValue <> handle Then
                 suffixLength = AZ.Length + 1
 
                 If EL Is Nothing Then
@@ -175,7 +175,7 @@ Module NativeFileEnumerator
                 Loop While FindNextFile(handle, findData)
             End If
         Finally
-            If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+            If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
         End Try
     End Sub
     ''' <summary>
@@ -192,7 +192,7 @@ Module NativeFileEnumerator
             )
 
         Try
-            If AppConfig.ProcAddress1 <> handle Then
+            If AppConfig.InvalidHandleValue <> handle Then
                 ' This loop runs until the first entry is stored, and dot entries are checked only
                 ' here. If a file comes first, files are gathered until the first directory
                 ' appears.
@@ -244,7 +244,7 @@ L4:
                 Loop While FindNextFile(handle, findData)
             End If
         Finally
-            If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+            If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
         End Try
     End Sub
     ''' <summary>
@@ -264,7 +264,7 @@ L4:
                 FindFirstFile(FileHelper.aNC(BJ & "*"), findData)
                 )
             Try
-                If AppConfig.ProcAddress1 <> handle Then
+                If AppConfig.InvalidHandleValue <> handle Then
                     Do
                         If (findData.FileAttributes And 16) <> 16 Then
                             CK = CK + 1UI
@@ -283,7 +283,7 @@ L4:
                     Loop While FindNextFile(handle, findData)
                 End If
             Finally
-                If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+                If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
             End Try
         Loop While hasPending AndAlso pending.Pop(BJ)
     End Sub
@@ -322,7 +322,7 @@ L0:
                 FindFirstFile(FileHelper.aNC(BJ & "*"), buffer)
                 )
             Try
-                If AppConfig.ProcAddress1 <> handle Then
+                If AppConfig.InvalidHandleValue <> handle Then
                     Do
                         ' Attributes sit at offset 0 of the buffer, and bit 16 marks a directory.
                         If (ReadInt32(buffer, 0) And 16) <> 16 Then GoTo L2
@@ -376,7 +376,7 @@ L2:
                     Loop While FindNextFile(handle, buffer)
                 End If
             Finally
-                If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+                If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
             End Try
         Finally
             API.GlobalFree(buffer)
@@ -404,7 +404,7 @@ L2:
             FindFirstFile(FileHelper.aNC(BJ & "*"), findData)
             )
         Try
-            If AppConfig.ProcAddress1 <> handle Then
+            If AppConfig.InvalidHandleValue <> handle Then
                 Do
                     If (findData.FileAttributes And 18) <> 0 Then Continue Do
                     items(count) = New FileStamp(BJ, findData)
@@ -412,7 +412,7 @@ L2:
                 Loop While count < items.Length AndAlso FindNextFile(handle, findData)
             End If
         Finally
-            If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+            If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
         End Try
         Return count
     End Function
@@ -629,7 +629,7 @@ L0:         handle = If(useEx,
                 )
 
             Try
-                If AppConfig.ProcAddress1 <> handle Then
+                If AppConfig.InvalidHandleValue <> handle Then
                     Do
                         Dim attributes As Integer = findData.FileAttributes
                         If (attributes And 2) = 2 Then Continue Do
@@ -693,7 +693,7 @@ L0:         handle = If(useEx,
                     Loop While FindNextFile(handle, findData)
                 End If
             Finally
-                If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+                If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
             End Try
 
             If hasDirs Then
@@ -743,7 +743,7 @@ L0:         handle = If(useEx,
                 )
 
             Try
-                If AppConfig.ProcAddress1 <> handle Then
+                If AppConfig.InvalidHandleValue <> handle Then
                     Do
                         Dim attributes As Integer = findData.FileAttributes
                         If (attributes And 2) = 2 Then Continue Do
@@ -797,7 +797,7 @@ L0:         handle = If(useEx,
                     Loop While FindNextFile(handle, findData)
                 End If
             Finally
-                If AppConfig.ProcAddress1 <> handle Then FindClose(handle)
+                If AppConfig.InvalidHandleValue <> handle Then FindClose(handle)
             End Try
 
             If hasDirs Then

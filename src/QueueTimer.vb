@@ -123,13 +123,13 @@ Friend NotInheritable Class QueueTimer : Implements IDisposable
         ' itself runs (ProcAddress4) it is not called again.
         If g = AppConfig.ProcAddress3 Then
             g = Interlocked.Exchange(_active, IntPtr.Zero)
-            If g <> IntPtr.Zero Then API.DeleteTimerQueueTimer(IntPtr.Zero, g, AppConfig.ProcAddress1)
+            If g <> IntPtr.Zero Then API.DeleteTimerQueueTimer(IntPtr.Zero, g, AppConfig.InvalidHandleValue)
             _handler.Invoke(-1)
         ElseIf g = AppConfig.ProcAddress4 Then
             g = Interlocked.Exchange(_active, IntPtr.Zero)
-            If g <> IntPtr.Zero Then API.DeleteTimerQueueTimer(IntPtr.Zero, g, AppConfig.ProcAddress1)
+            If g <> IntPtr.Zero Then API.DeleteTimerQueueTimer(IntPtr.Zero, g, AppConfig.InvalidHandleValue)
         ElseIf g <> IntPtr.Zero Then
-            API.DeleteTimerQueueTimer(IntPtr.Zero, g, AppConfig.ProcAddress1)
+            API.DeleteTimerQueueTimer(IntPtr.Zero, g, AppConfig.InvalidHandleValue)
             _handler.Invoke(-1)
         End If
         _callback = Nothing

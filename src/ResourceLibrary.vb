@@ -5,7 +5,7 @@ Imports ResID = System.IntPtr, lPtr = System.IntPtr
 Imports D7 = AldaRix.ImageCache(Of System.String), lCon = AldaRix.SortedArrayMap(Of System.String, AldaRix.FastList(Of System.String))
 
 ''' <summary>
-''' Enumerates every resource name of type AppConfig.ProcAddress8 during construction. Each group's
+''' Enumerates every resource name of type AppConfig.ResourceTypeGroupIcon during construction. Each group's
 ''' member keys go into _groups and each member's ImageInfo goes into Entries. Numeric IDs are keyed
 ''' in the "#id" form.
 ''' </summary>
@@ -102,7 +102,7 @@ Inherits D7
          ' Returning False stops the enumeration, and the constructor then throws.
          If _currentName Is Nothing OrElse _currentName.Length = Nothing Then Return False
       End If
-      Dim hLibrary As lPtr = _module, rH As ResID = FindResource(hLibrary, _currentName, AppConfig.ProcAddress8)
+      Dim hLibrary As lPtr = _module, rH As ResID = FindResource(hLibrary, _currentName, AppConfig.ResourceTypeGroupIcon)
       If rH <> IntPtr.Zero Then
          Dim s As Integer = SizeofResource(hLibrary, rH)
          ' 20 bytes is the 6-byte header plus one 14-byte entry.
@@ -142,7 +142,7 @@ Inherits D7
    Private Sub New(hH As lPtr)
       ' _module must be set before enumerating, because the callback reads it.
       MyBase.New(GraphicsResources.OrdinalStringSorter) : _groups = New lCon(GraphicsResources.OrdinalStringSorter, 4) : _module = hH
-      If Not EnumResourceNames(hH, AppConfig.ProcAddress8, AddressOf EnumNameCallback, IntPtr.Zero) Then Throw New InvalidDataException
+      If Not EnumResourceNames(hH, AppConfig.ResourceTypeGroupIcon, AddressOf EnumNameCallback, IntPtr.Zero) Then Throw New InvalidDataException
    End Sub
 
    Friend Shared Function Open(p As String) As ResourceLibrary

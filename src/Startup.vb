@@ -866,7 +866,7 @@ Module Startup
             Dim y As IntPtr, ni As Integer, n As UIntPtr
             If IntPtr.Zero = _instanceMapping Then
 
-                _instanceMapping = API.CreateFileMapping(AppConfig.ProcAddress1, IntPtr.Zero, 4UI, 0UI, 5UI, "npmem")
+                _instanceMapping = API.CreateFileMapping(AppConfig.InvalidHandleValue, IntPtr.Zero, 4UI, 0UI, 5UI, "npmem")
                 If IntPtr.Zero = _instanceMapping Then
                     If Marshal.GetLastWin32Error = 183 Then
                         _instanceMapping = API.OpenFileMapping(6, True, "npmem")

@@ -464,7 +464,7 @@ _locked:
 
    Dim handle As IntPtr : handle = API.fFCN(FileHelper.aNr(e), 1, NotifyFilter)
    Try
-    If (handle = AppConfig.ProcAddress1) Then Exit Try
+    If (handle = AppConfig.InvalidHandleValue) Then Exit Try
 
     ' Published so StopWatching can signal this wait.
     _waitHandle = New API.ThreadHandle(handle)
@@ -489,7 +489,7 @@ _wait:
 
    Finally
     ' Not closed while StopWatching holds the marker; see StopWatching.
-    If (handle <> AppConfig.ProcAddress1) AndAlso (Interlocked.Exchange(Of API.HandleHolder)(_waitHandle, Nothing) IsNot AppConfig.NativeInfo) Then API.CloseHandle(handle)
+    If (handle <> AppConfig.InvalidHandleValue) AndAlso (Interlocked.Exchange(Of API.HandleHolder)(_waitHandle, Nothing) IsNot AppConfig.NativeInfo) Then API.CloseHandle(handle)
    End Try
 
   Finally
@@ -507,7 +507,7 @@ _wait:
 
    Dim dirHandle As IntPtr : dirHandle = FileHelper.HX(e)
    Try
-    If (dirHandle = AppConfig.ProcAddress1) Then Exit Try
+    If (dirHandle = AppConfig.InvalidHandleValue) Then Exit Try
 
     Dim eventHandle As IntPtr
     eventHandle = API.cE(IntPtr.Zero, False, False, IntPtr.Zero)
@@ -598,7 +598,7 @@ _next:
      If (eventHandle <> IntPtr.Zero) AndAlso (Interlocked.Exchange(Of API.HandleHolder)(_waitHandle, Nothing) IsNot AppConfig.NativeInfo) Then API.CloseHandle(eventHandle)
     End Try
 
-   Finally : If (dirHandle <> AppConfig.ProcAddress1) Then API.CloseHandle(dirHandle)
+   Finally : If (dirHandle <> AppConfig.InvalidHandleValue) Then API.CloseHandle(dirHandle)
    End Try
 
   Finally : _worker = Nothing : Interlocked.CompareExchange(_watchState, 1, 2)
