@@ -250,7 +250,7 @@ ex:     b3 = b4
         Dim bgc As Int32
         Dim l19 As Int32
         Dim tpg As GCHandle
-        Dim bax As IntPtr
+        Dim iconHandle As IntPtr
 
         ' pit becomes ceil(w / 8) mask bytes per row. The row is rounded up to 4 bytes, and pit
         ' then keeps the padding. Example w = h = 16: 2 bytes, row 4, padding 2, mask 64 bytes,
@@ -272,23 +272,23 @@ ex:     b3 = b4
         tpg = GCHandle.Alloc(bt, GCHandleType.Pinned)
 
         Try
-            Dim bxm As IntPtr
-            bxm = tpg.AddrOfPinnedObject
+            Dim resourcePtr As IntPtr
+            resourcePtr = tpg.AddrOfPinnedObject
 
-            Marshal.WriteInt32(bxm, 4, w)
-            Marshal.WriteInt32(bxm, 8, h << 1)
+            Marshal.WriteInt32(resourcePtr, 4, w)
+            Marshal.WriteInt32(resourcePtr, 8, h << 1)
 
             ' Bitmap rows in the resource run bottom-up.
             b.RotateFlip(RotateFlipType.RotateNoneFlipY)
 
-            Dim een As BitmapData = b.LockBits(New Rectangle(0, b.Height - h, w, h), ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
+            Dim bits As BitmapData = b.LockBits(New Rectangle(0, b.Height - h, w, h), ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
             Try
                 For r As Int32 = 0 To h - 1
-                    DynamicMemoryCopy.CopyPointerWithOffsets.Invoke(bxm, een.Scan0, 40 + r * (w << 2), r * een.Stride, w << 2)
+                    DynamicMemoryCopy.CopyPointerWithOffsets.Invoke(resourcePtr, bits.Scan0, 40 + r * (w << 2), r * bits.Stride, w << 2)
                 Next
 
             Finally
-                b.UnlockBits(een)
+                b.UnlockBits(bits)
             End Try
 
             Dim s As Int32
@@ -355,13 +355,13 @@ ex:     b3 = b4
 
                 tx += 4
             Loop
-            bax = API.CreateIconFromResourceEx(tpg.AddrOfPinnedObject, l2, True, 196608, w, h, 0)
+            iconHandle = API.CreateIconFromResourceEx(tpg.AddrOfPinnedObject, l2, True, 196608, w, h, 0)
         Finally
             If tpg.IsAllocated Then
                 tpg.Free()
             End If
         End Try
-        Return bax
+        Return iconHandle
     End Function
 
     ''' <summary>
