@@ -156,9 +156,9 @@ Public Class ImageTests
         End Try
     End Sub
 
-    ' Zoom: Ctrl+wheel and +/- step the scale, 0 and a double-click go to 1:1, a second
-    ' double-click fits the window; the scale stays within its limits (here at most 1:1 for a
-    ' 3000 px picture), and a picture under 100 px has no zoom.
+    ' Zoom: Ctrl+wheel and +/- step the scale (a step and its reverse end where they began), 0 and a
+    ' double-click go to 1:1, a second double-click fits the window; the scale stays within its
+    ' limits (here at most 1:1 for a 3000 px picture), and a picture under 100 px has no zoom.
     <Fact>
     Public Sub ZoomFollowsWheelKeysAndDoubleClickWithinLimits()
         Init()
@@ -178,6 +178,8 @@ Public Class ImageTests
             Message(viewer, 515, 0, 10, 10)
             Assert.True(WaitFor(Function() scale() = 1), "double-click to 1:1")
             Assert.StartsWith("big.jpg - [3000:2000]", viewer.Text)
+            Key(viewer, Keys.OemMinus) : Key(viewer, Keys.Oemplus)
+            Assert.False(WaitFor(Function() scale() <> 1), "minus and plus again stay at 1:1")
             Key(viewer, Keys.Oemplus)
             Assert.Equal(1.0, Field(Of Double)(viewer, "_requestedScale"))
             Message(viewer, 515, 0, 10, 10)
@@ -229,8 +231,8 @@ Public Class ImageTests
         End Try
     End Sub
 
-    ' Ctrl and a drag draw a circle; on release the picture inside it goes to the clipboard, its
-    ' outside transparent.
+    ' Ctrl and a drag draw a circle, Shift a freehand shape; on release the picture inside it goes to
+    ' the clipboard, its outside transparent.
     <Fact>
     Public Sub CircleCutOutIsCopiedToTheClipboard()
         Init()
@@ -255,6 +257,19 @@ Public Class ImageTests
             Assert.Equal(New Size(80, 80), copied.Size)
             Assert.True(copied.GetPixel(40, 40).A > 250)
             Assert.Equal(0, copied.GetPixel(1, 1).A)
+            ' Shift draws freehand: a stroke of 3 points or fewer copies nothing, and the next one copies only its own.
+            Dim stroke As Action(Of Point()) = Sub(points)
+                                                   Message(viewer, 513, 4, points(0).X, points(0).Y)
+                                                   For Each p As Point In points.Skip(1)
+                                                       Threading.Thread.Sleep(40) : Message(viewer, 512, 5, p.X, p.Y)
+                                                   Next
+                                                   Message(viewer, 514, 4, points.Last().X, points.Last().Y)
+                                               End Sub
+            stroke({New Point(200, 150), New Point(215, 150)})
+            Clipboard.Clear()
+            stroke({New Point(260, 160), New Point(300, 160), New Point(300, 200), New Point(260, 200)})
+            copied = New Bitmap(New MemoryStream(CType(Clipboard.GetDataObject().GetData("PNG"), MemoryStream).ToArray()))
+            Assert.True(copied.Width < 60, "freehand copies its own points only: " & copied.Width)
         Finally
             viewer.Close()
         End Try

@@ -53,6 +53,11 @@ Public Class MainWindowTests
             Assert.Equal("X-exit", Localizer.Translate("E&xit"))
             Assert.True(Localizer.RTL)
             Assert.Equal(ChrW(&H202A) & "Settings", Localizer.Translate("Settings"))
+            ' An empty title is left to right, and the file still loads.
+            File.WriteAllText(NameHelper.C1E & "TST.xml", text.Replace(ChrW(&H202B) & "Test", ""))
+            Localizer.IsLoaded = False : Localizer.RTL = False
+            Localizer.LoadLanguage()
+            Assert.Equal("X-exit", Localizer.Translate("E&xit"))
         Finally
             Localizer.IsLoaded = False : Localizer.RTL = False : Localizer.LayoutStyle = 0
             DirectCast(AppConfig.Database, IDisposable).Dispose()

@@ -368,6 +368,15 @@ Public Class PlaceTests
         Dim count As UInteger, size As ULong
         Assert.False(NativeFileEnumerator.CountFilesRecursive(folder, count, size))
         Assert.Equal(3UI, count)
+        ' Two subfolders: the first one entered stands for both, the top level's files count once.
+        Dim two As String = NewFolder()
+        File.WriteAllText(Path.Combine(two, "f1.txt"), "1") : File.WriteAllText(Path.Combine(two, "f2.txt"), "2")
+        For Each name As String In {"a", "b"}
+            Directory.CreateDirectory(Path.Combine(two, name)) : File.WriteAllText(Path.Combine(two, name, "g.txt"), "g")
+        Next
+        count = 0
+        Assert.True(NativeFileEnumerator.CountFilesRecursive(two, count, size))
+        Assert.Equal(4UI, count)
 
         Dim owner As New PlaceSorter(New PlaceRecord(HashUtil.CompactHash(folder), folder))
         Dim empty As New fini_directory() With {.CT = owner}

@@ -47,7 +47,11 @@ Public Class PortableTests
 
             Using dialog As New dialogPortabilityLocal()
                 dialog.Show()
+                ' Create follows the typed path, each time it changes.
+                dialog.DestinationBox.Text = ""
+                Assert.False(dialog.CreateButton.Enabled, "Create is disabled with no path")
                 dialog.DestinationBox.Text = destination
+                Assert.True(dialog.CreateButton.Enabled, "Create is enabled again with a path")
                 dialog.GetType().GetMethod("StartCopy", Flags).Invoke(dialog, Nothing)
                 Dim state As FieldInfo = dialog.GetType().GetField("copyState", Flags)
                 Assert.True(Pump(Function() CInt(state.GetValue(dialog)) >= 6))
@@ -74,6 +78,44 @@ Public Class PortableTests
         Finally
             NameHelper.F5 = oldData
             NameHelper.C1E = oldLanguages
+        End Try
+    End Sub
+
+    ' Installing a copy locally can be cancelled with its button while the copy runs: what was copied
+    ' is removed and no auto-start entry is written.
+    <Fact>
+    Public Sub CancelledLocalInstallLeavesNothingBehind()
+        Init()
+        Dim oldData As String = NameHelper.F5, oldProfile As String = NameHelper.ZRD
+        Dim oldP6 As String = NameHelper.zP6, oldP8 As String = NameHelper.zP8
+        Const RunKey As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Run"
+        Try
+            NameHelper.F5 = NameHelper.ZCb(NewFolder("Places"))
+            NameHelper.ZRD = NameHelper.ZCb(NewFolder("Profile"))
+            NameHelper.zP6 = NameHelper.ZCb(NewFolder("Programs"))
+            NameHelper.zP8 = NameHelper.zP6
+            ' A place to copy holds the copy until the dialog's thread takes its progress.
+            Dim db As New lib_database("np", False)
+            db.SetValue(Of String)("fld_a", "Places\Containers\Alpha\")
+            DirectCast(db, IDisposable).Dispose()
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey(RunKey).DeleteValue("AldaRix", False)
+
+            Using dialog As New dialogPortabilityPortable()
+                dialog.Show()
+                dialog.CreateLocalRadio.Checked = True
+                dialog.AutoStartCheck.Checked = True
+                dialog.ActionButton.PerformClick()
+                Assert.True(dialog.ActionButton.Enabled, "Cancel is enabled while the copy runs")
+                dialog.ActionButton.PerformClick()
+                Assert.True(Pump(Function() dialog._state3 >= 6))
+                Assert.Equal(7, dialog._state3)
+            End Using
+            Assert.False(Directory.Exists(NameHelper.zP6 & "AldaRix\"), "the cancelled program copy is removed")
+            Assert.False(Directory.Exists(NameHelper.ZRD & ".AldaRix\"), "the cancelled data copy is removed")
+            Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey(RunKey).GetValue("AldaRix"))
+        Finally
+            NameHelper.F5 = oldData : NameHelper.ZRD = oldProfile
+            NameHelper.zP6 = oldP6 : NameHelper.zP8 = oldP8
         End Try
     End Sub
 

@@ -141,4 +141,16 @@ Public Class RuleTests
         Assert.Equal(Windows.Forms.DialogResult.OK, dialog.DialogResult)
         dialog.Dispose()
     End Sub
+
+    ' The same folder as monitored and destination folder is refused, as the browse buttons refuse it.
+    <Fact>
+    Public Sub RuleDialogRefusesTheSameFolderTwice()
+        Init()
+        Dim folder As String = NewFolder()
+        Dim dialog As New dialogFileFolderRule(New MatchRule(0, folder, folder, New Regex("\.txt$")))
+        dialog.Show()
+        dialog.Controls.OfType(Of Controls.ActionsList)().First().Controls.OfType(Of Windows.Forms.Button)().First(Function(b) b.Text = "OK").PerformClick()
+        Assert.NotEqual(Windows.Forms.DialogResult.OK, dialog.DialogResult)
+        dialog.Dispose()
+    End Sub
 End Class

@@ -110,6 +110,19 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    ' Advanced options: a box turned on and back off again leaves nothing to save, so OK is off.
+    <Fact>
+    Public Sub AdvancedOptionTurnedBackLeavesOkOff()
+        OpenStore()
+        Using dialog As New dialogAdvancedSettings()
+            dialog.Show()
+            dialog.ProcessLargeFilesBox.Checked = Not dialog.ProcessLargeFilesBox.Checked
+            Assert.True(dialog.OkButton.Enabled)
+            dialog.ProcessLargeFilesBox.Checked = Not dialog.ProcessLargeFilesBox.Checked
+            Assert.False(dialog.OkButton.Enabled, "OK stays enabled with every box back as loaded")
+        End Using
+    End Sub
+
     ' Pack theme takes headerFontColor and counterFontColor only in hex digits (0-9, a-f, A-F).
     <Fact>
     Public Sub ThemeColourTakesOnlyHexDigits()
@@ -264,6 +277,10 @@ Public Class SettingsTests
                 Dim key As String = New MatchRule(0, source, destination, New Regex("\.txt$")).ComputeHash()
                 Assert.NotNull(db.GetOrDefault(Of MatchRule)("rule_" & key, Nothing))
                 Assert.Equal(1, window.ItemList.Categories("Rules").Count)
+                ' The move rule's row (Kind 1) shows the list's arrow badge, which must not be blank.
+                Assert.Equal(CByte(1), window.ItemList.Categories("Rules").Values(0).Kind)
+                Dim badge As Drawing.Bitmap = DirectCast(GetType(Controls.CategorizedListview).GetField("kindImage1", Flags).GetValue(window.ItemList), Drawing.Bitmap)
+                Assert.True(Enumerable.Range(0, badge.Width * badge.Height).Any(Function(i) badge.GetPixel(i Mod badge.Width, i \ badge.Width).A > 0), "The move rule's badge is blank")
                 Threading.Thread.Sleep(500) ' The watcher starts on its own thread.
                 File.WriteAllText(Path.Combine(source, "a.txt"), "a")
                 Assert.True(Arrives(Path.Combine(destination, "a.txt")))

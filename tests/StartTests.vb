@@ -1,7 +1,7 @@
 Imports System.Diagnostics
 
 ' J1: what the start runs — the settings store opened as Startup.Run opens it, the licence gate's key,
-' and one instance at a time.
+' and one instance at a time. J2: the quick setup of a first run without places.
 Public Class StartTests
 
     <Fact>
@@ -30,6 +30,38 @@ Public Class StartTests
             Assert.False(first.HasExited)
         Finally
             If Not first.HasExited Then first.Kill()
+        End Try
+    End Sub
+
+    ' Finishing the quick setup with a template stores its places and leaves the scaled sizes that
+    ' every form reads as they were.
+    <Fact>
+    Public Sub QuickSetupTemplateLeavesTheScaledSizes()
+        Init()
+        Dim live As lib_database = AppConfig.Database, places As SortedArrayMap(Of String, PlaceRecord) = AppConfig.ImageInfoCache
+        Dim oldData As String = NameHelper.F5, scaled100 As Integer = mDPI.Scaled100
+        Dim main As New AppCore(), previous As AppCore = Startup.ActiveWindow
+        Dim h As IntPtr = main.Handle ' The template's places open from its message loop, which does not run here.
+        Try
+            NameHelper.F5 = NameHelper.ZCb(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "setup_" & Guid.NewGuid().ToString("N"))).FullName)
+            AppConfig.Database = New lib_database(NameHelper.F5 & "np.dat", True)
+            AppConfig.ImageInfoCache = New SortedArrayMap(Of String, PlaceRecord)(GraphicsResources.OrdinalStringSorter)
+            Startup.ActiveWindow = main
+            Using dialog As New dialogQuickSetup()
+                dialog.Show()
+                dialog.FinishButton.PerformClick()
+                Assert.Equal(Windows.Forms.DialogResult.Yes, dialog.DialogResult)
+            End Using
+            Assert.Equal(4, AppConfig.Database.GetByPrefix(Of String)("fld_").Count)
+            Assert.Equal(scaled100, mDPI.Scaled100)
+        Finally
+            ' The places' opening, queued on the main window, finds none.
+            AppConfig.ImageInfoCache = Nothing : Windows.Forms.Application.DoEvents()
+            AppConfig.ImageInfoCache = places
+            Startup.ActiveWindow = previous
+            main.Dispose()
+            DirectCast(AppConfig.Database, IDisposable).Dispose()
+            AppConfig.Database = live : NameHelper.F5 = oldData
         End Try
     End Sub
 End Class

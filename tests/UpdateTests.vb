@@ -138,6 +138,27 @@ Public Class UpdateTests
         End Using
     End Sub
 
+    ' The options dialog with nothing stored yet: the interval chosen with a mode is kept by the first OK.
+    <Fact>
+    Public Sub FirstSaveKeepsTheChosenInterval()
+        Init()
+        Dim live As lib_database = AppConfig.Database
+        AppConfig.Database = New lib_database(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".dat"), True)
+        Try
+            Using dialog As New dialogUpdates()
+                dialog.Show()
+                dialog.DefaultUpdateOption.Checked = True
+                dialog.PrivacyAcceptCheck.Checked = True
+                dialog.CheckIntervalCombo.SelectedIndex = 0
+                dialog.OkButton.PerformClick()
+                Assert.Equal(864000000000UL, AppConfig.Database.GetOrDefault(Of ULong)("ucy", 0UL))
+            End Using
+        Finally
+            DirectCast(AppConfig.Database, IDisposable).Dispose()
+            AppConfig.Database = live
+        End Try
+    End Sub
+
     ' Nothing is downloaded when checks are off (mode 0), for the official source (mode 2, which has
     ' no address), or before the interval has passed since the last check.
     <Fact>
