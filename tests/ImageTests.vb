@@ -3,7 +3,7 @@ Imports System.Drawing.Imaging
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' J9 and J5: the image viewer opened the way a folder tile opens it (fini_directory → OpenFromList),
+' The image viewer opened the way a folder tile opens it (fini_directory → OpenFromList),
 ' the thumbnails as the items get them (Record.LoadFromPath → ThumbnailCache.GetItemImage), and the
 ' clear cache dialog.
 Public Class ImageTests
@@ -83,7 +83,7 @@ Public Class ImageTests
         Return New PlaceSorter(New PlaceRecord(HashUtil.CompactHash(folder), folder))
     End Function
 
-    ' J9 as a folder tile runs it (fini_directory.ShowDirectoryViewer): the folder's images, one
+    ' The viewer as a folder tile runs it (fini_directory.ShowDirectoryViewer): the folder's images, one
     ' of them through a shortcut, open in the viewer and page through, with zoom and pan on the way.
     <Fact>
     Public Sub FolderOfImagesOpensInTheViewerAndPagesThroughAll()
@@ -417,7 +417,7 @@ Public Class ImageTests
         Return result
     End Function
 
-    ' J5: every kind gets its own thumbnail, kept in the thumbnail folder; icons inside programs
+    ' Every kind gets its own thumbnail, kept in the thumbnail folder; icons inside programs
     ' (resources read through LoadLibraryEx, which the stand-in fails) and unknown extensions get
     ' the placeholder of their extension.
     <Fact>
@@ -475,7 +475,7 @@ Public Class ImageTests
         End Using
     End Sub
 
-    ' Clear cache (J12): the thumbnail folders are emptied and the remembered bounds of the places
+    ' Clear cache: the thumbnail folders are emptied and the remembered bounds of the places
     ' go (their "<id>_" keys, not the place itself); the thumbnails are made again when asked for.
     <Fact>
     Public Sub ClearCacheEmptiesTheCacheFoldersAndThumbnailsComeBack()

@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports System.Windows.Forms
 
-' J13: lock and unlock access as the tray menu starts them (StateGate.StartConfirmation / StartPrompt)
+' Lock and unlock access as the tray menu starts them (StateGate.StartConfirmation / StartPrompt)
 ' and as a guarded action asks (StateGate.AwaitAnswer); the passphrase dialog is answered as a user
 ' would, by typing into it and pressing its button.
 Public Class LockTests

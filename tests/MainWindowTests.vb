@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Text.RegularExpressions
 
-' J1, J4, J8: what the main window decides and reads at start, through its own code: a place's stored
+' What the main window decides and reads at start, through its own code: a place's stored
 ' conditions (PlaceRecord.Load) against the current location, the hour and the foreground title
 ' (AppCore.ShouldShow); the language file (Localizer); the crash report's text as it is saved.
 Public Class MainWindowTests

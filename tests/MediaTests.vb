@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.Windows.Forms
 
-' J10: media playback. A folder tile (or an audio or video tile) hands its path to
+' Media playback. A folder tile (or an audio or video tile) hands its path to
 ' MediaUtil.PlaybackController, which plays through MCI; a video opens windowMediaPlayer.
 Public Class MediaTests
 

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 
-' J5, J6, J8: the place window as the main window opens it (PlaceSorter.Open on a PlaceRecord), its
+' The place window as the main window opens it (PlaceSorter.Open on a PlaceRecord), its
 ' tiles following the folder (FileChangeTracker → CreateShortcut), and the rules the tiles rest on:
 ' the sort keys, the default name and the folder tile's count and mosaic.
 Public Class PlaceTests
@@ -90,7 +90,7 @@ Public Class PlaceTests
     ' A rename as mv -f does it: onto a taken name, replacing the file under it.
     Private Declare Ansi Function rename Lib "libc" (ByVal oldPath As String, ByVal newPath As String) As Integer
 
-    ' J5/J6: a place opens its window on its own thread, one tile a file or folder in the stored
+    ' A place opens its window on its own thread, one tile a file or folder in the stored
     ' order (here by name, descending), the folder tile with its count and mosaic; a file made,
     ' renamed and deleted from outside is followed within seconds.
     <Fact>
@@ -118,7 +118,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J5/J6: a rename onto a taken name from the window's own rename (ShellFileOps.Rename) is refused,
+    ' A rename onto a taken name from the window's own rename (ShellFileOps.Rename) is refused,
     ' as by Windows' shell, and both files stay; one from outside replaces the file under the name and
     ' leaves one tile of it; a hidden file made while the place is open gets no tile, as at load.
     <Fact>
@@ -144,7 +144,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J7: a place whose stored key is similarity (10) is sorted by similarity when it loads, in the
+    ' A place whose stored key is similarity (10) is sorted by similarity when it loads, in the
     ' order that choosing it gives; choosing folder order (0) then gives the folder's order at once.
     <Fact>
     Public Sub StoredSimilarityAppliesAtLoadAndFolderOrderAtOnce()
@@ -168,7 +168,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J5: while a place's similarity dialog shows (at start, as the other places open), only that
+    ' While a place's similarity dialog shows (at start, as the other places open), only that
     ' place takes no input; another place, a window of another thread, stays enabled.
     <Fact>
     Public Sub SimilarityDialogDisablesOnlyItsOwnPlace()
@@ -190,7 +190,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J5: Mono still hands a disabled window its mouse messages; a click on a tile of the place under
+    ' Mono still hands a disabled window its mouse messages; a click on a tile of the place under
     ' its similarity dialog, delivered on the place's thread as its loop does, selects nothing, as
     ' on Windows. Once the dialog has closed, the place has the keys again and the same click selects
     ' the tile.
@@ -225,7 +225,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J6/J7: a place clicked while another place's similarity dialog shows keeps the keys when that
+    ' A place clicked while another place's similarity dialog shows keeps the keys when that
     ' dialog closes by itself, as on Windows: the sorted place does not take them back.
     <Fact>
     Public Sub SimilarityDialogLeavesTheKeysWithAPlaceClickedMeanwhile()
@@ -252,7 +252,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J6: the rename box closed with Esc gives the place the keyboard again, so its keys act with no
+    ' The rename box closed with Esc gives the place the keyboard again, so its keys act with no
     ' click (the box's caller asks for the place's foreground, as F2 on a tile does); so does the
     ' place's rename dialog, opened by a double-click on its header.
     <Fact>
@@ -291,7 +291,7 @@ Public Class PlaceTests
         End Try
     End Sub
 
-    ' J6: files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
+    ' Files dropped on the window (DragEnter then DragDrop with FileDrop paths, as Windows Forms
     ' delivers a drop) are copied into the place's folder, and their tile appears.
     <Fact>
     Public Sub FileDroppedOnTheWindowIsCopiedIn()
@@ -411,7 +411,7 @@ Public Class PlaceTests
             tile.Dispose() : empty.Dispose()
         End Try
     End Sub
-    ' J5: a folder tile's watcher draws the text page of a changed file under the tile's gate, while
+    ' A folder tile's watcher draws the text page of a changed file under the tile's gate, while
     ' the place paints the tile under the paint lock: a paint waiting for the gate gives the paint
     ' lock back, so the page is drawn and neither waits for ever.
     <Fact>
@@ -443,7 +443,7 @@ Public Class PlaceTests
             ClosePlace(record)
         End Try
     End Sub
-    ' J9/J10: a folder tile of images opens the image viewer on the folder's images through the
+    ' A folder tile of images opens the image viewer on the folder's images through the
     ' window's own open (double-click, Enter), also once its watcher runs with "eds" (the change
     ' records), whose start gave back a use twice, so the tile never opened again.
     <Fact>

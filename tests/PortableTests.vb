@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 
-' J14: the portable copy. The settings window's copy dialog is driven as its Create button drives
+' The portable copy. The settings window's copy dialog is driven as its Create button drives
 ' it; the copy's first-run dialog is answered as a user answers it, while NameHelper.F2 waits.
 Public Class PortableTests
 

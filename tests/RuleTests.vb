@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' J15: rules file new files away. Rules are stored as the settings window stores them ("rule_" and
+' Rules file new files away. Rules are stored as the settings window stores them ("rule_" and
 ' the rule's key) and started by the main window's AppCore.LoadRules (one RuleBasedFileWatcher a
 ' source folder) over real temp folders; files land through the stand-in's change notifications
 ' and SHFileOperationW, links through lib_shortcut and the ShellLink stand-in.

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 
-' J11, J12: the settings window. Its add, list and option paths are private and reached as the
+' The settings window. Its add, list and option paths are private and reached as the
 ' window's own menu handlers reach them, on a window that is made but not shown.
 Public Class SettingsTests
 

@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 Imports System.Drawing
 Imports System.Windows.Forms
 
-' J7: the similarity sort of a place (SimilaritySorter with dialogSorting, started as the place
+' The similarity sort of a place (SimilaritySorter with dialogSorting, started as the place
 ' window starts it), the music tags it reads (ID3v1, v2.2, v2.3, v2.4), the text of ODF files
 ' (ZipEntryExtractor) and colours.
 Public Class SimilarityTests

@@ -1,7 +1,7 @@
 Imports System.Diagnostics
 
-' J1: what the start runs — the settings store opened as Startup.Run opens it, the licence gate's key,
-' and one instance at a time. J2: the quick setup of a first run without places.
+' What the start runs — the settings store opened as Startup.Run opens it, the licence gate's key,
+' and one instance at a time; the quick setup of a first run without places.
 Public Class StartTests
 
     <Fact>

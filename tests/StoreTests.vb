@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.Text.RegularExpressions
 
-' J16: the settings store (lib_database, saved on dispose) and the caches built on CacheBase give back,
+' The settings store (lib_database, saved on dispose) and the caches built on CacheBase give back,
 ' after a save and a fresh load of their file, what was put in.
 Public Class StoreTests
 

@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports System.Text
 Imports System.Threading
 
-' J12: the update check that the update options configure ("uce" mode, "uca"/"ucb" addresses, "ucy"
+' The update check that the update options configure ("uce" mode, "uca"/"ucb" addresses, "ucy"
 ' interval, "ucu" retry delay, "aua" last check), against a server on this machine.
 Public Class UpdateTests
 
