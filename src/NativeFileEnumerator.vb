@@ -193,9 +193,9 @@ Module NativeFileEnumerator
 
         Try
             If AppConfig.InvalidHandleValue <> handle Then
-                ' This loop runs until the first entry is stored, and dot entries are checked only
-                ' here. If a file comes first, files are gathered until the first directory
-                ' appears.
+                ' This loop runs until the first entry is stored, and dot entries are skipped here
+                ' and among the files gathered first. If a file comes first, files are gathered
+                ' until the first directory appears.
                 Do
                     If (findData.FileAttributes And 16) <> 16 Then
                         r = New FastList(Of FileEntry)(64)

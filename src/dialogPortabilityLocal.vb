@@ -422,20 +422,17 @@ Friend NotInheritable Class dialogPortabilityLocal
 	End Sub
 	Private Sub DestinationBox_TextChanged(ByVal s As System.Object, ByVal e As System.EventArgs) Handles DestinationBox.TextChanged
 		If Me.isLoaded Then
-			Try
-				If DestinationBox.TextLength > 0 Then
-					'enable
-					If Me.isCreateDisabled Then
-						Me.isCreateDisabled = False
-						CreateButton.Enabled = True
-					End If
-				ElseIf Not Me.isCreateDisabled Then
-					'disable
-					Me.isCreateDisabled = True
-					CreateButton.Enabled = False
+			If DestinationBox.TextLength > 0 Then
+				'enable
+				If Me.isCreateDisabled Then
+					Me.isCreateDisabled = False
+					CreateButton.Enabled = True
 				End If
-			Finally
-			End Try
+			ElseIf Not Me.isCreateDisabled Then
+				'disable
+				Me.isCreateDisabled = True
+				CreateButton.Enabled = False
+			End If
 		End If
 	End Sub
 	Protected Overrides Sub OnFormClosing(ByVal e As System.Windows.Forms.FormClosingEventArgs)

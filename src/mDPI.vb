@@ -93,8 +93,6 @@ Module mDPI
 
     Friend Height102 As Integer
 
-    Friend ScaledWidth35 As Single
-
     Friend Sub ComputeScales()
         Dim scale As Single = SystemMonitor.DpiScale
         ' Integer targets round the scaled Single to the nearest value, with ties going to even.
@@ -177,7 +175,6 @@ Module mDPI
         Height96 = 96 * scale
         Height96Float = Height96
         Height102 = Height96 + Px6
-        ScaledWidth35 = 35 * scale
         ' At scale 1 the gaps are 2 and 1 when OsVersionIndex is 6 or more, and 6 and 3 otherwise.
         ' GapDiffZ then becomes 94 or 90. Height96 must be set before these differences.
         If SystemMonitor.OsVersionIndex >= 6 Then

@@ -297,7 +297,7 @@ Friend Module TextBoxes
 
             ' The cue is held in cueText and applied here to each new handle. The handle is
             ' recorded again whenever it is recreated.
-            If IntPtr.Zero = editHandle OrElse editHandle <> Handle Then
+            If editHandle <> Handle Then
                 Dim w As String = cueText
                 If w IsNot Nothing AndAlso w.Length > 0 Then
                     editHandle = Handle

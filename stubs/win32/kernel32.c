@@ -460,7 +460,7 @@ static int find_fill(obj *o, FIND_DATA *d)
 {
     struct dirent *e;
     const char *n;
-    /* "." and ".." come first, as Windows lists them: the enumerators skip them only there. */
+    /* "." and ".." come first, as Windows lists them (though it promises no order). */
     while (o->first_done < 2 || (e = readdir(o->dir))) {
         if (o->first_done < 2) n = o->first_done++ ? ".." : ".";
         else if (!strcmp(n = e->d_name, ".") || !strcmp(n, "..")) continue;
