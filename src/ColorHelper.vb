@@ -38,7 +38,7 @@ Friend Module ColorHelper
   Return Color.FromArgb((CInt(&HFF000000) Or CInt(r << 16) Or CInt(g << 8) Or CInt(b)) And &HFFFFFFFF)
  End Function
  Friend Function WithAlpha(ByVal a As Integer, ByVal u As Color) As Color
-  Return Color.FromArgb((u.ToArgb << 8 >> 8) Or CInt(a << 24))
+  Return Color.FromArgb((u.ToArgb And &HFFFFFF) Or CInt(a << 24))
  End Function
 
  Friend Function IsHexColorString(ByVal s As String) As Boolean

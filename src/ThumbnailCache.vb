@@ -958,10 +958,10 @@ Friend Module ThumbnailCache
                             End Try
                             If thumb IsNot Nothing Then
                                 With DirectCast(thumb.Tag, ImageInfo)
-                                    ' A disk copy is used directly only when it is exactly size x
-                                    ' size; otherwise the image is rebuilt. The Finally below
-                                    ' disposes thumb on this return too.
-                                    If .Width = size AndAlso .Height = size Then Return DirectCast(thumb, Bitmap).GetHbitmap(GraphicsResources.TransparentColor)
+                                    ' A disk copy is used directly, its handle cached as below, only
+                                    ' when it is exactly size x size; otherwise the image is rebuilt.
+                                    ' The Finally below disposes thumb on this return too.
+                                    If .Width = size AndAlso .Height = size Then handle = DirectCast(thumb, Bitmap).GetHbitmap(GraphicsResources.TransparentColor) : _handleCache.AddSynchronized(key, handle) : Return handle
                                 End With
                             End If
                         End If
@@ -1032,6 +1032,9 @@ Friend Module ThumbnailCache
                         If thumb IsNot Nothing Then thumb.Dispose()
                     End Try
                     _handleCache.AddSynchronized(key, handle)
+                Else
+                    ' An ignored key has no picture, and nothing is written for it.
+                    Return IntPtr.Zero
                 End If
             Finally
                 ' Runs on every exit, including early returns and throws, so the pending key is

@@ -108,7 +108,7 @@ NextByte:
                     End If
                 Loop While Source.Read(Buffer, 0, 1) = 1
 
-                If Not HasFallback AndAlso BestPos <= 0 Then GoTo NotFound
+                If Not HasFallback OrElse BestPos <= 0 Then GoTo NotFound
 
                 Pos = BestPos
                 Size = BestSize
@@ -142,7 +142,7 @@ NextByte2:
                         Loop While Source.Read(Buffer, 0, 1) = 1
                     End If
 EndOfData:
-                    DataSize = CInt(Source.Position - If(IsDescriptor, Pos + 16, Pos - 4))
+                    DataSize = CInt(Source.Position - If(IsDescriptor, Pos + 16, Pos + 4))
 
                     If DataSize <= 0 Then GoTo NotFound
                     Source.Position = Pos
@@ -159,8 +159,8 @@ EndOfData:
                     Result = New IO.MemoryStream()
 
                     If Compressed Then
-                        ' Inflated data is read in chunks of DataSize bytes. A short or zero read
-                        ' ends the loop.
+                        ' Inflated data is read in chunks of DataSize bytes. Only a zero read ends
+                        ' the loop, since a chunk may come back short before the end.
                         Dim Output As Byte() = New Byte(DataSize - 1) {}
                         Dim Input As New IO.MemoryStream(Buffer)
                         Try
@@ -171,7 +171,7 @@ EndOfData:
                                     If Count = 0 Then Exit Do
                                     If Count < DataSize Then
                                         Result.Write(Output, 0, Count)
-                                        Exit Do
+                                        Continue Do
                                     End If
                                     Result.Write(Output, 0, Count)
                                 Loop

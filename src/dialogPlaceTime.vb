@@ -470,7 +470,7 @@ Partial Friend NotInheritable Class dialogPlaceTime
     ''' Enter saves from any of these controls and Escape closes. SuppressKeyPress stops the key
     ''' from reaching the control afterwards.
     ''' </summary>
-    Private Sub Control_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles HourlyCheck.KeyDown, OkButton.KeyDown, OkButton.KeyDown, TimeSpanSelector.KeyDown, PatternBox.KeyDown, WindowTitleCheck.KeyDown, HomePlaceCheck.KeyDown, WorkPlaceCheck.KeyDown, MovingPlaceCheck.KeyDown, RemotePlaceCheck.KeyDown, PlaceGroup.KeyDown
+    Private Sub Control_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles HourlyCheck.KeyDown, OkButton.KeyDown, TimeSpanSelector.KeyDown, PatternBox.KeyDown, WindowTitleCheck.KeyDown, HomePlaceCheck.KeyDown, WorkPlaceCheck.KeyDown, MovingPlaceCheck.KeyDown, RemotePlaceCheck.KeyDown, PlaceGroup.KeyDown
 
         Dim key As Keys = (e.KeyData And Keys.KeyCode)
         If key = Keys.Escape Then

@@ -75,10 +75,10 @@ Friend NotInheritable Class fini_directory : Inherits fini_counter : Implements 
    Do
     If (dlm()) Then Return
     available = NameHelper.ZDE(path)
-    If (ilm()) Then Return
+    If (Not ilm()) Then Return
 
     aR() : Dim current As String = E0 : rR()
-    If (path IsNot current) Then Exit Do
+    If (path Is current) Then Exit Do
     path = current
    Loop
 
@@ -388,6 +388,7 @@ _update:
     aR() : path = E0 : rR()
 
     If (Not dlm()) Then
+     _worker = worker
      If (detailed) Then WatchChanges(path) Else WatchNotifications(path)
     End If
    End If
@@ -493,7 +494,7 @@ _wait:
    End Try
 
   Finally
-   _worker = Nothing : Interlocked.CompareExchange(_watchState, 0, 1)
+   _worker = Nothing : Interlocked.CompareExchange(_watchState, 1, 2)
   End Try
  End Sub
  ''' <summary>
@@ -690,7 +691,9 @@ _next:
    Q5 = 0 : CFQ = False
   End If
   ' --------------------------------------
-  CFW = ThumbnailCache.ComposeMosaic(mDPI.Height96Alt, _fileCount, _files)
+  ' The mosaic it replaces is disposed, as is a scaled copy in RenderScaled.
+  Dim previous As Image = Interlocked.Exchange(Of Image)(CFW, ThumbnailCache.ComposeMosaic(mDPI.Height96Alt, _fileCount, _files))
+  If (previous IsNot Nothing) Then previous.Dispose()
   ii = DirectCast(CFW.Tag, ImageInfo)
   CFK = Me.CT.CB0
   ' The mosaic is composed at mDPI.Height96Alt; a scaled copy is rendered only when the tile side
@@ -775,7 +778,7 @@ _next:
     If (oldImage IsNot Nothing) Then oldImage.Dispose()
    End Try
    If (state <> mDPI.Height96Alt) Then GoTo _rescale
-   Return False
+   iM = 2 : Return False
   End If
   If (state <> 2) Then GoTo _other
   If (CT.CB0 = mDPI.Height96Alt) Then Return False
@@ -812,7 +815,8 @@ _other:
    If (scaled IsNot CFN) Then scaled.Dispose()
    Throw
   End Try
-  CFN = scaled : iM = 3
+  scaled = Interlocked.Exchange(Of Image)(CFN, scaled) : iM = 3
+  If (scaled IsNot Nothing) Then scaled.Dispose()
  End Sub
  Friend Overrides Sub ResetThumbnail()
   CFK = CT.CB0 : RenderScaled()

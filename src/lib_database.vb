@@ -643,7 +643,7 @@ Friend NotInheritable Class lib_database
             parts = source.Split(separators)
             pos = parts.Length
             If pos >= 4 AndAlso pos <= 6 Then
-                If Integer.TryParse(parts(0), first) AndAlso Integer.TryParse(parts(1), second) AndAlso pos = 4 OrElse second >= 0 AndAlso second <= 255 Then
+                If Integer.TryParse(parts(0), first) AndAlso Integer.TryParse(parts(1), second) AndAlso (pos = 4 OrElse second >= 0 AndAlso second <= 255) Then
                     If Integer.TryParse(parts(2), third) AndAlso Integer.TryParse(parts(3), fourth) Then
                         If pos = 4 Then
                             Dim rect As New Rectangle(first, second, third, fourth)

@@ -430,8 +430,8 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
                 Dim bx As Integer
                 Dim ex As Integer = .X
                 bx = barX
-                ' Only the filled part left of barX is painted, clipped to the clip rectangle and
-                ' the bar row.
+                ' The filled part left of barX is painted, clipped to the clip rectangle and the
+                ' bar row.
                 If ex < bx Then   ' Fill till bx
                     Dim ys As Integer = .Right
                     If bx > ys Then bx = ys
@@ -439,6 +439,10 @@ Partial Friend Class windowMediaPlayer : Inherits StatefulForm
                     If ys < barTop Then ys = barTop  ' Draw to bar not above
                     e.Graphics.FillRectangle(barBrush, ex, ys, bx - ex, erb - ys)
                 End If
+                ' Right of barX the row takes the background, so a bar that shrank (a seek back,
+                ' or the next item) leaves no old fill behind.
+                bx = Math.Max(ex, barX)
+                If .Right > bx Then e.Graphics.FillRectangle(GraphicsResources.BlackBrush, bx, Math.Max(.Top, barTop), .Right - bx, erb - Math.Max(.Top, barTop))
             End If
         End With
     End Sub   ' OnPaint

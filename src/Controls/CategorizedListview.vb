@@ -169,7 +169,7 @@ Namespace Controls
                             SelectedItem = hitItem
                             hoverId = -1
                             hoverItem = Nothing
-                            RaiseEvent ItemSelected(hitCategory, hoverId)
+                            RaiseEvent ItemSelected(hitCategory, hitId)
                         End If
                     ElseIf Not SelectedId = -1 Then
                         SelectedItem.Selected = False

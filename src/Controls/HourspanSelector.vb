@@ -99,7 +99,9 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
           MyBase.Cursor = GraphicsResources.DefaultCursor
         End If
 
-        Me._overSpan = (Me._mouseHour > Me._start AndAlso Me._mouseHour < Me._lastHour) <> Me._wraps
+        ' A span past midnight (start after its last hour) holds every hour outside the gap
+        ' between the two.
+        Me._overSpan = (Me._mouseHour > Math.Min(Me._start, Me._lastHour) AndAlso Me._mouseHour < Math.Max(Me._start, Me._lastHour)) <> (Me._start > Me._lastHour)
     End Select
   End Sub
 
@@ -585,11 +587,11 @@ Partial Friend NotInheritable Class HourspanSelector : Inherits Control
         g.FillRectangle(selectionBrush, mDPI.HalfBasePx, mDPI.HalfBasePx, hour * Me._hourWidth - mDPI.HalfBasePx, Me._barHeight)
       End If
 
-      ' labels(24 - _end) is the public StartHour. It is drawn at column hour - 1, counted from
-      ' _start.
+      ' labels(24 - _end) is the public StartHour, 0 for an _end of 0. It is drawn at column
+      ' hour - 1, counted from _start.
       g.TranslateTransform(((hour - 1) * Me._hourWidth) - mDPI.HalfBasePx, 0, MatrixOrder.Prepend)
 
-      g.DrawString(labels(24 - Me._end), Me._font, selectionTextBrush, Me._labelRect, Me._format)
+      g.DrawString(labels((24 - Me._end) Mod 24), Me._font, selectionTextBrush, Me._labelRect, Me._format)
     Else
       g.DrawString(labels(0), Me._font, textBrush, Me._labelRect, Me._format)
 

@@ -349,7 +349,7 @@ Namespace Controls
       End If
     End Function
 
-    Friend Sub Show(ByVal CL As String, ByVal FE As String, ByRef icon As Icon,
+    Friend Sub Show(ByVal CL As String, ByVal FE As String, ByRef icon As System.Drawing.Icon,
                   ByVal id As Int32)
       If SystemMonitor.OsVersionIndex >= 2 Then
         Dim a As New C95()
