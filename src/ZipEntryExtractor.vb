@@ -131,7 +131,7 @@ NextByte2:
                                             If Source.Read(Buffer, 0, 1) <> 1 Then GoTo EndOfData
                                             If Buffer(0) <> 3 Then GoTo NextByte2
                                             If Source.Read(Buffer, 0, 1) <> 1 Then GoTo EndOfData
-                                            If Buffer(0) = 4 Then Exit Do
+                                            If Buffer(0) = 4 Then GoTo EndOfData
                                             GoTo NextByte2
                                         Case 80
                                         Case Else
