@@ -387,7 +387,7 @@ Public Class PlaceTests
 
         Dim locked As Boolean = AppConfig.IsLocked
         AppConfig.IsLocked = False
-        Dim tile As New fini_directory() With {.CT = owner}
+        Dim tile As New fini_directory() With {.CT = owner}, share As New fini_directory() With {.CT = owner}
         Try
             tile.SetPath(folder & "\deeper", True)
             Assert.True(tile.LoadFromPath())
@@ -406,9 +406,19 @@ Public Class PlaceTests
             Assert.True(reader.Wait(2000), "readable")
             tile.Dispose()
             Assert.True(WaitFor(Function() tile.iM = 0 AndAlso tile.CFW Is Nothing), "released")
+
+            ' A share's folder ("//" first) is watched through session changes; one that comes while
+            ' the share is there leaves the tile to be released as before.
+            share.SetPath("/" & folder & "\deeper", True)
+            Assert.True(share.LoadFromPath())
+            Assert.True(WaitFor(Function() share.J1 = 3UI), "share counted")
+            Thread.Sleep(300)
+            SystemMonitor.RaiseSessionChanged()
+            share.Dispose()
+            Assert.True(WaitFor(Function() share.iM = 0 AndAlso share.CFW Is Nothing), "share released")
         Finally
             AppConfig.IsLocked = locked
-            tile.Dispose() : empty.Dispose()
+            tile.Dispose() : empty.Dispose() : share.Dispose()
         End Try
     End Sub
     ' A folder tile's watcher draws the text page of a changed file under the tile's gate, while

@@ -145,6 +145,18 @@ Public Class SettingsTests
             Invoke(selector, "InvertSelection", Nothing, EventArgs.Empty)
             Assert.Equal(0, selector.StartHour)
             Assert.Equal(18, selector.EndHour)
+
+            ' Right to left, where the range's end is its left column: the same inversion draws.
+            selector.Size = New Drawing.Size(241, 20)
+            Invoke(selector, "CreateBuffer")
+            Localizer.RTL = True
+            Try
+                selector.SetRange(9, 24)
+                Invoke(selector, "InvertSelection", Nothing, EventArgs.Empty)
+                Assert.Equal(9, selector.EndHour)
+            Finally
+                Localizer.RTL = False
+            End Try
         End Using
     End Sub
 
@@ -166,6 +178,14 @@ Public Class SettingsTests
                 Assert.Equal(8, (selector.EndHour - selector.StartHour + 24) Mod 24)
             Next
             Assert.Equal(19, selector.StartHour)
+
+            ' A press in the gap of a span past midnight (22 to 2) moves nothing.
+            selector.SetRange(22, 2)
+            Invoke(selector, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 105, 5, 0))
+            Invoke(selector, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 105, 5, 0))
+            Invoke(selector, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 145, 5, 0))
+            Invoke(selector, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 145, 5, 0))
+            Assert.Equal({22, 2}, {selector.StartHour, selector.EndHour})
         End Using
     End Sub
 

@@ -324,6 +324,15 @@ Public Class SimilarityTests
         Using entry As MemoryStream = ZipEntryExtractor.ExtractMatchingEntry(archive, New Regex("^cover\..{3,4}$"), New Regex("\.png$"))
             Assert.Equal("data of page1.png", New StreamReader(entry).ReadToEnd())
         End Using
+        ' No entry of either pattern: nothing, not bytes from elsewhere in the file.
+        archive = New MemoryStream()
+        Using zip As New ZipArchive(archive, ZipArchiveMode.Create, True)
+            Using writer As New StreamWriter(zip.CreateEntry("info.xml").Open())
+                writer.Write("data of info.xml")
+            End Using
+        End Using
+        archive.Position = 0
+        Assert.Null(ZipEntryExtractor.ExtractMatchingEntry(archive, New Regex("^cover\..{3,4}$"), New Regex("\.png$")))
     End Sub
 
     <Fact>
@@ -336,6 +345,8 @@ Public Class SimilarityTests
             Dim distance As Integer = Math.Abs(back.Hue - hue)
             Assert.True(Math.Min(distance, 256 - distance) <= 2, "hue " & hue & " came back as " & back.Hue)
         Next
+        ' A colour given a new alpha keeps that alpha and its own red, green and blue.
+        Assert.Equal(Color.FromArgb(200, 255, 128, 0), ColorHelper.WithAlpha(200, Color.FromArgb(255, 128, 0)))
     End Sub
 
 End Class

@@ -130,12 +130,14 @@ Public Class StoreTests
     <Fact>
     Public Sub PipeTextFileLoadsItsValues()
         GraphicsResources.InitializeCultureInfo() : NameHelper.F1()
-        File.WriteAllText(NameHelper.F5 & "st4.dat", "flag|TRUE" & vbCrLf & "off|false" & vbCrLf & "n|300" & vbCrLf & "r|10,20,30,40" & vbCrLf)
+        File.WriteAllText(NameHelper.F5 & "st4.dat", "flag|TRUE" & vbCrLf & "off|false" & vbCrLf & "n|300" & vbCrLf & "r|10,20,30,40" & vbCrLf & "t|xx,y,z,w,v" & vbCrLf)
         Dim db As New lib_database("st4", False)
         Assert.True(db.GetOrDefault(Of Boolean)("flag", False))
         Assert.False(db.GetOrDefault(Of Boolean)("off", True))
         Assert.Equal(300, db.GetOrDefault(Of Integer)("n", 0))
         Assert.Equal(New Rectangle(10, 20, 30, 40), db.GetOrDefault(Of Rectangle)("r", Rectangle.Empty))
+        ' Fields that are not numbers leave the text as it is.
+        Assert.Equal("xx,y,z,w,v", db.GetOrDefault(Of String)("t", Nothing))
         DirectCast(db, IDisposable).Dispose()
     End Sub
 
