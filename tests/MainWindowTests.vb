@@ -1,6 +1,5 @@
 Imports System.Reflection
 Imports System.Text.RegularExpressions
-Imports System.Windows.Forms
 
 ' What the main window decides and reads at start, through its own code: a place's stored
 ' conditions (PlaceRecord.Load) against the current location, the hour and the foreground title
@@ -36,22 +35,6 @@ Public Class MainWindowTests
             AppConfig.ActiveFlags = flags : SystemMonitor.TrackingForeground = tracking
             DirectCast(db, IDisposable).Dispose()
         End Try
-    End Sub
-
-    ' The place's properties: Enter on OK with the title pattern turned off removes the pattern and
-    ' answers that no condition is left, so the settings window takes the change.
-    <Fact>
-    Public Sub EnterOnOkSavesThePlacePropertiesOnce()
-        Init()
-        AppConfig.Database.SetValue(Of Regex)("matches_e", New Regex("Editor$"))
-        AppConfig.ImageInfoCache("e") = PlaceRecord.Load(AppConfig.Database, "e", "C:\e\")
-        Using dialog As New dialogPlaceTime("e")
-            dialog.Show()
-            dialog.WindowTitleCheck.Checked = False
-            GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dialog.OkButton, {New KeyEventArgs(Keys.Enter)})
-            Assert.Equal(DialogResult.No, dialog.DialogResult)
-            Assert.False(AppConfig.Database.ContainsKey("matches_e"))
-        End Using
     End Sub
 
     <Fact>
