@@ -863,6 +863,7 @@ Friend Module ThumbnailCache
                         ElseIf picture IsNot Nothing Then
                             picture.Dispose()
                         End If
+                        picture = Nothing
                     End Try
                     ' Once x reaches lastColumn, drawing wraps to the next row.
                     If x < lastColumn Then

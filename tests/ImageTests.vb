@@ -435,6 +435,22 @@ Public Class ImageTests
         For Each name As String In New String() {"b.bmp", "c.cbz", "i.ico", "l.lnk", "s.psd", "t.tiff", "u.url"}
             Assert.True(File.Exists(NameHelper.CXK & HashUtil.CompactHash(Path.Combine(folder, name)) & ".dat"), name)
         Next
+        ' A mosaic cell after a shared picture whose own picture cannot be stored (the thumbnail
+        ' folder gone) leaves that shared picture whole for its later users.
+        Dim lone As String = NewFolder(), other As String = NewFolder(), items(1), one(0) As NativeFileEnumerator.FileStamp
+        File.WriteAllText(Path.Combine(lone, "q.xyz"), "?")
+        SaveImage(Path.Combine(other, "m.png"), 40, 40, ImageFormat.Png)
+        NativeFileEnumerator.MA(lone, one) : items(0) = one(0)
+        NativeFileEnumerator.MA(other, one) : items(1) = one(0)
+        Dim cache As String = NameHelper.CXK.TrimEnd("\"c)
+        Directory.Move(cache, cache & ".away")
+        Try
+            Assert.ThrowsAny(Of IOException)(Function() ThumbnailCache.ComposeMosaic(96, 2, items))
+        Finally
+            Directory.Move(cache & ".away", cache)
+        End Try
+        Dim isShared As Boolean, picture As Image = ThumbnailCache.GetItemImage(items(0).Path, items(0).Extension, isShared)
+        Assert.Equal(page, picture.Width & "x" & picture.Height)
     End Sub
 
     ' The kind of each extension comes from a branch-free search of a sorted table: every entry,
